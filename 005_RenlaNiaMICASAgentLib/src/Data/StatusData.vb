@@ -1,0 +1,24 @@
+Imports System.Data.Common
+Imports System.Data.Sql
+Imports System.Data.SqlServerCe
+Imports System.Runtime.Serialization
+
+Namespace Data
+    ''' <summary>
+    ''' Only the members marked DataMember are serialized.
+    ''' </summary>
+    <DataContract()> Public Class StatusData
+        Public Enum StatusStates
+            NotUpgrading = 0
+            Upgrading = 1
+            ''' <summary>
+            ''' Complete is 7, and 2 through 6 are undefined. Renaming members changes the
+            ''' serialized form.
+            ''' </summary>
+            Complete = 7
+        End Enum
+        <DataMember()> Public Property CurrentState As StatusStates = StatusStates.NotUpgrading
+        <DataMember()> Public Property PercentComplete As Integer = 0
+    End Class
+
+End Namespace

@@ -1,0 +1,48 @@
+Imports System.ComponentModel
+Imports System.Web.Services
+Imports System.Web.Services.Protocols
+Imports System.Xml.Serialization
+
+Namespace OSA45
+    ''' <summary>
+    ''' A named group of property values; arrays of it form the Result of ActHello, ActAlive and
+    ''' ActNotifyJobResults.
+    ''' </summary>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.7.2612.0"), _
+     System.SerializableAttribute(), _
+     Global.System.Diagnostics.DebuggerStepThroughAttribute(), _
+     Global.System.ComponentModel.DesignerCategoryAttribute("code"), _
+     System.Xml.Serialization.XmlTypeAttribute([Namespace]:="urn:schemas-sc-jp:mfp:osa-2-1")> _
+    Public Class COMPLEX_TYPE
+
+        Private propertyField() As PROPERTY_TYPE
+
+        Private sysnameField As String
+
+        ''' <summary>
+        ''' Entries are repeated property elements with no wrapper element.
+        ''' </summary>
+        <System.Xml.Serialization.XmlElementAttribute("property")> _
+        Public Property [property]() As PROPERTY_TYPE()
+            Get
+                Return Me.propertyField
+            End Get
+            Set(ByVal value As PROPERTY_TYPE())
+                Me.propertyField = value
+            End Set
+        End Property
+
+        ''' <summary>
+        ''' The attribute is spelled sys-name on the wire.
+        ''' </summary>
+        <System.Xml.Serialization.XmlAttributeAttribute("sys-name")> _
+        Public Property sysname() As String
+            Get
+                Return Me.sysnameField
+            End Get
+            Set(ByVal value As String)
+                Me.sysnameField = value
+            End Set
+        End Property
+    End Class
+End Namespace
