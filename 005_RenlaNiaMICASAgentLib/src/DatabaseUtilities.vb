@@ -364,9 +364,9 @@ Public Class DeviceSNMPQueryList
 End Class
 
 Public Class DeviceTonerLevelList
-    Inherits Dictionary(Of String, TonerLevelList)
+    Inherits Dictionary(Of String, Models.TonerLevelList)
 
-    Public Function GetDeviceTonerLevels(ByVal DeviceID As String) As TonerLevelList
+    Public Function GetDeviceTonerLevels(ByVal DeviceID As String) As Models.TonerLevelList
         If ContainsKey(DeviceID) Then
             Return Item(DeviceID)
 

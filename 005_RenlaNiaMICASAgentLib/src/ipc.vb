@@ -22,7 +22,7 @@ Public Class IPCServiceProxy
     Public Sub New()
         ' Security mode None must match the service's binding, or the connection fails.
         mobjConnection = New ChannelFactory(Of IIPCService)(New NetNamedPipeBinding(NetNamedPipeSecurityMode.None), IPC.IPC_URI)
-        mobjConnection.Credentials.Windows.AllowedImpersonationLevel = Security.Principal.TokenImpersonationLevel.Impersonation
+        mobjConnection.Credentials.Windows.AllowedImpersonationLevel = System.Security.Principal.TokenImpersonationLevel.Impersonation
         mobjConnection.Credentials.Windows.ClientCredential = CredentialCache.DefaultNetworkCredentials
         ' The pipe connects on the first call through Service, so a missing status service shows
         ' up there, not here.

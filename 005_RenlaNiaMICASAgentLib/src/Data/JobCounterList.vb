@@ -93,7 +93,7 @@ Namespace Data
 		''' </summary>
 		Public Function GetPrintCount(TonerType As TonerLevel.TonerTypes, IncludeOther As Boolean) As Integer
 			Select Case TonerType
-				Case TonerLevel.TonerTypes.BW
+				Case TonerLevel.TonerTypes.Black
 					Return GetValue(JobCounter.JobColorTypes.Monochrome, JobCounter.JobCounterTypes.Copy) _
 				   + GetValue(JobCounter.JobColorTypes.Monochrome, JobCounter.JobCounterTypes.Print) _
 				   + GetValue(JobCounter.JobColorTypes.Monochrome, JobCounter.JobCounterTypes.DocFile) _

@@ -8,11 +8,11 @@ Namespace Data
 ''' </summary>
 Public Class SkywellPreviousResults
     Public Sub New()
-        Me.CurrentSettings = New SkywellSettings
+        Me.CurrentSettings = New Models.SkywellSettings
         Me.CurrentStatus = New Dictionary(Of SkywellEvent.SkywellEventTypes, Boolean)
         Me.CurrentReadingList = New SkywellReadingsList
     End Sub
-    Public Property CurrentSettings As SkywellSettings
+    Public Property CurrentSettings As Models.SkywellSettings
     Public Property CurrentStatus As Dictionary(Of SkywellEvent.SkywellEventTypes, Boolean)
     Public Property CurrentReadingList As SkywellReadingsList
 End Class

@@ -4,6 +4,7 @@ Option Compare Binary
 
 Imports RenlaNia.MICASAgent.Lib.Data
 Imports RenlaNia.MICASAgent.Lib.Discovery
+Imports RenlaNia.MICASAgent.Lib.Models
 
 Imports System
 Imports System.Data

@@ -167,7 +167,7 @@ Partial Public Class SqlCeProvider
         Dim result As AuthorizationRolePermission.PermissionTypes = AuthorizationRolePermission.PermissionTypes.None
         Dim sql As String
 
-        Dim myUsr As User = GetUser(Username)
+        Dim myUsr As Models.User = GetUser(Username)
         ' A user whose AuthorizationRoleID is NULL, as DeleteAuthorizationRole leaves them,
         ' matches no permission row and falls through to None.
         sql = "SELECT PermissionTypeIndex FROM Users, AuthorizationRolePermissions " &
@@ -440,8 +440,8 @@ Partial Public Class SqlCeProvider
         ' The enum values are written into the SQL text as their numeric values. A NULL
         ' DeviceTypeIndex is treated as an MFP.
         sql = "SELECT * FROM Devices WHERE " &
-                " (ConnectionType = " & DeviceInfo.DeviceConnectionType.AgentProxy & ") " &
-                " AND (DeviceTypeIndex = " & Devices.DeviceTypeBase.DeviceTypes.Mfp & " OR DeviceTypeIndex IS NULL) " &
+                " (ConnectionType = " & MfpDevice.MfpConnectionTypes.Network & ") " &
+                " AND (DeviceTypeIndex = " & MfpDevice.DeviceTypes.Printer & " OR DeviceTypeIndex IS NULL) " &
                 " ORDER BY Name" & OrderDirection(False)
         Dim rdr As System.Data.IDataReader
         rdr = SqlCeHelper.ExecuteReader(Me.Connection, sql)

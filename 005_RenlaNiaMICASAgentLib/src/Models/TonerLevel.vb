@@ -20,4 +20,26 @@ Public Class TonerLevel
     End Enum
 
 End Class
+
+  Public Class TonerLevelList
+    Inherits System.Collections.ObjectModel.KeyedCollection(Of TonerLevel.TonerTypes, TonerLevel)
+#Region "IKeyedItemList Implementation"
+
+    Protected Overrides Function GetKeyForItem(ByVal item As TonerLevel) As TonerLevel.TonerTypes
+      Return item.TonerType
+    End Function
+
+#End Region
+
+    Public Function Exists(TonerType As TonerLevel.TonerTypes) As Boolean
+      If Items.Count > 0 Then
+        If Contains(TonerType) Then
+          Return True
+        End If
+      End If
+      Return False
+    End Function
+
+  End Class
+
 End Namespace

@@ -54,7 +54,7 @@ Public Class AgentServices
     Public Function SearchCustomers(Username As String, Password As String, SearchTerm As String, CurrentPage As Integer, PageSize As Integer) As IEnumerable(Of Customer)
         ' CurrentPage is zero-based: page 2 with PageSize 25 gives $skip=50&$top=25. The password
         ' is placed in the URL only as the HashString output, never as typed.
-        Dim oMessage As HttpRequestMessage = CreateMessage(HttpMethod.Get, String.Format("Customers/Search(Username='{0}',Password='{1}',SearchTerm='{2}')?$skip={3}&$top={4}", ToODataLiteral(Username), Data.User.HashString(Password), ToODataLiteral(SearchTerm), CurrentPage * PageSize, PageSize))
+        Dim oMessage As HttpRequestMessage = CreateMessage(HttpMethod.Get, String.Format("Customers/Search(Username='{0}',Password='{1}',SearchTerm='{2}')?$skip={3}&$top={4}", ToODataLiteral(Username), Models.User.HashString(Password), ToODataLiteral(SearchTerm), CurrentPage * PageSize, PageSize))
         ' Throw is passed here, unlike the product reads, which pass LogAndReturnEmpty.
         Return GetResults(Of Customer)(oMessage, ExceptionHandlingOptions.Throw)
     End Function

@@ -3,7 +3,7 @@ Imports RenlaNia.MICASAgent.Lib.Data
 Imports RenlaNia.MICASAgent.Lib.Models
 Imports RenlaNia.MICASAgent.Lib.Proxy
 Imports Newtonsoft.Json
-Imports OsaBO
+Imports RemoteDiscoveryCommand = RenlaNia.MICASAgent.Lib.Models.RemoteDiscoveryCommand
 Imports SnmpSharpNet
 Imports System.Configuration
 Imports System.Data.SqlServerCe
@@ -66,7 +66,7 @@ Public Class SNMPHelper
             ' A flag is tested by masking, so a combined value such as TonerLevels Or JobCounters
             ' (34) runs both sections.
             If (Flags And ExecuteQueryFlags.OIDs) > 0 Then
-              Dim objQuery As SNMPQuery
+              Dim objQuery As Data.SNMPQuery
               objQuery = mobjDeviceSNMPQueryList.GetDeviceSNMPQuery(objDevice.ID)
               ' The OID list is cached per local device ID and fetched from the server again only
               ' when missing, expired or a refresh is forced.
@@ -75,9 +75,9 @@ Public Class SNMPHelper
                 Dim objDeviceData As Device
                 objDeviceData = objProxy.GetDevice(MfpHelperID, objDevice.RenlaNiaRegistrationId, True)
                 If objDeviceData.SNMPQueries Is Nothing Then
-                  objQuery = New SNMPQuery
+                  objQuery = New Data.SNMPQuery
                 Else
-                  objQuery = New SNMPQuery(objDeviceData.SNMPQueries.ToArray)
+                  objQuery = New Data.SNMPQuery(objDeviceData.SNMPQueries.ToArray)
                 End If
                 objProxy = Nothing
                 mobjDeviceSNMPQueryList.Item(objDevice.ID) = objQuery
@@ -243,7 +243,7 @@ Public Class SNMPHelper
     Dim result As Boolean = False
 
     If Agent.RemoteRegisterCommands IsNot Nothing Then
-      For Each Command In Agent.RemoteRegisterCommands
+      For Each Command As RemoteRegisterCommand In Agent.RemoteRegisterCommands
         ExecuteRegisterCommand(Command)
         Dim objProxy As New AgentServices
         objProxy.UpdateRemoteCommandState(Agent.ID, Command)
@@ -252,7 +252,7 @@ Public Class SNMPHelper
     End If
 
     If Agent.RemoteFirmwareUpdateCommands IsNot Nothing Then
-      For Each Command In Agent.RemoteFirmwareUpdateCommands
+      For Each Command As RemoteFirmwareUpdateCommand In Agent.RemoteFirmwareUpdateCommands
         ExecuteFirmwareScheduleCommand(Command)
         Dim objProxy As New AgentServices
         objProxy.UpdateRemoteCommandState(Agent.ID, Command)
@@ -261,7 +261,7 @@ Public Class SNMPHelper
     End If
 
     If Agent.RemoteDiscoveryCommands IsNot Nothing Then
-      For Each Command In Agent.RemoteDiscoveryCommands
+      For Each Command As RemoteDiscoveryCommand In Agent.RemoteDiscoveryCommands
         ' Only discovery and SNMP walk commands can ask for a server notification.
         If ExecuteRemoteDiscoveryCommand(Command) Then result = True
         Dim objProxy As New AgentServices
@@ -270,7 +270,7 @@ Public Class SNMPHelper
       Next
     End If
     If Agent.RemoteSNMPWalkCommands IsNot Nothing Then
-      For Each Command In Agent.RemoteSNMPWalkCommands
+      For Each Command As RemoteSNMPWalkCommand In Agent.RemoteSNMPWalkCommands
         If ExecuteRemoteSNMPWalkCommand(Command) Then result = True
         Dim objProxy As New AgentServices
         objProxy.UpdateRemoteCommandState(Agent.ID, Command)
@@ -381,7 +381,7 @@ Public Class SNMPHelper
       Select Case Command.Command
         ' Both commands insert or overwrite the range keyed by RangeStart, so sending the same
         ' start again replaces its end, name and schedule.
-        Case RemoteDiscoveryCommand.Commands.StartDiscovery, RemoteDiscoveryCommand.Commands.AddRange
+        Case RemoteDiscoveryCommand.CommandTypes.Update, RemoteDiscoveryCommand.CommandTypes.Add
           Using objProvider As New SqlCeProvider
             objRange = objProvider.GetDiscoveryRange(Command.RangeStart)
             If objRange Is Nothing Then
@@ -407,7 +407,7 @@ Public Class SNMPHelper
           End Using
           Command.Status = 99
           Command.StatusMessage = ""
-        Case RemoteDiscoveryCommand.Commands.RemoveRange
+        Case RemoteDiscoveryCommand.CommandTypes.Delete
           Using objProvider As New SqlCeProvider
             objRange = objProvider.GetDiscoveryRange(Command.RangeStart)
             If objRange IsNot Nothing Then
@@ -420,7 +420,7 @@ Public Class SNMPHelper
             End If
           End Using
 
-        Case RemoteDiscoveryCommand.Commands.RescanKnownDevices
+        Case RemoteDiscoveryCommand.CommandTypes.ScanDetected
           Using objProvider As New SqlCeProvider
             objDevices = objProvider.ListMfpDevices(MfpDevice.RegistrationStates.Registered Or MfpDevice.RegistrationStates.Detected)
             objSettings = objProvider.GetMfpHelperSettings
@@ -438,7 +438,7 @@ Public Class SNMPHelper
           End Using
           Command.Status = 99
           Command.StatusMessage = ""
-        Case RemoteDiscoveryCommand.Commands.ScanForPrinters
+        Case RemoteDiscoveryCommand.CommandTypes.ScanRange
           Using objProvider As New SqlCeProvider
             Dim SubNetNumber As Integer
             Dim DeviceNumber As Integer

@@ -230,7 +230,7 @@ Namespace SNMP
 
             objSNMPV1Helper = New SNMPV1(Device)
             objSNMPV1Helper.SuppressExceptions = SuppressExceptions
-            objSNMPV1Helper.Community = Device.GetSNMPCommunity(objMfpHelper.DealershipID)
+            objSNMPV1Helper.Community = Device.SNMPCommunity(objMfpHelper.DealershipID)
             objSNMPV1Helper.Timeout = Timeout
             objSNMPV1Helper.Retry = Retry
             Select Case SNMPCommand

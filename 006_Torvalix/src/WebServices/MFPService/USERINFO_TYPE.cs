@@ -1,0 +1,23 @@
+namespace Torvalix.WebServices.MFPService {
+    using System.Xml.Serialization;
+    
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42")]
+    [System.SerializableAttribute()]
+    [System.Xml.Serialization.XmlTypeAttribute(Namespace="urn:schemas-sc-jp:mfp:osa-1-1")]
+    [System.Diagnostics.DebuggerStepThroughAttribute()]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    public partial class USERINFO_TYPE {
+        
+        private PROPERTY_SET_TYPE[] metadataField;
+        
+        [System.Xml.Serialization.XmlArrayItemAttribute("property", IsNullable=false)]
+        public PROPERTY_SET_TYPE[] metadata {
+            get {
+                return this.metadataField;
+            }
+            set {
+                this.metadataField = value;
+            }
+        }
+    }
+}

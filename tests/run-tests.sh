@@ -1,0 +1,19 @@
+#!/usr/bin/env bash
+# Builds the solution and runs the xunit tests under Mono; prints "N passed, N failed".
+set -uo pipefail
+cd "$(dirname "$0")/.."
+dotnet build RenlaNia.sln -nologo -v q || exit 1
+packages="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')"
+runner="$packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
+export MONO_IOMAP=all
+out="$(mktemp)"
+mono "$runner" tests/RenlaNia.Tests/bin/Debug/RenlaNia.Tests.dll -parallel none -noappdomain "$@" 2>&1 | tee "$out"
+rc=${PIPESTATUS[0]}
+total=$(grep -oE 'Total: [0-9]+' "$out" | tail -1 | grep -oE '[0-9]+')
+failed=$(grep -oE 'Failed: [0-9]+' "$out" | tail -1 | grep -oE '[0-9]+')
+errors=$(grep -oE 'Errors: [0-9]+' "$out" | tail -1 | grep -oE '[0-9]+')
+skipped=$(grep -oE 'Skipped: [0-9]+' "$out" | tail -1 | grep -oE '[0-9]+')
+rm -f "$out"
+total=${total:-0}; failed=$(( ${failed:-0} + ${errors:-0} )); skipped=${skipped:-0}
+echo "$(( total - failed - skipped )) passed, $failed failed"
+if [ "$rc" -ne 0 ] || [ "$failed" -ne 0 ] || [ "$total" -eq 0 ]; then exit 1; fi
