@@ -7,7 +7,7 @@ packages="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //
 runner="$packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 export MONO_IOMAP=all
 out="$(mktemp)"
-mono "$runner" tests/RenlaNia.Tests/bin/Debug/RenlaNia.Tests.dll -parallel none -noappdomain "$@" 2>&1 | tee "$out"
+mono "$runner" tests/RenlaNia.Tests/bin/Debug/RenlaNia.Tests.dll -parallel none "$@" 2>&1 | tee "$out"
 rc=${PIPESTATUS[0]}
 total=$(grep -oE 'Total: [0-9]+' "$out" | tail -1 | grep -oE '[0-9]+')
 failed=$(grep -oE 'Failed: [0-9]+' "$out" | tail -1 | grep -oE '[0-9]+')

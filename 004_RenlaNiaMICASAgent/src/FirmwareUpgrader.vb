@@ -610,7 +610,7 @@ Public Class DeviceDetectListener
 
     Private Function GetConfigPath() As String
         If HttpContext.Current Is Nothing Then
-            Return IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(GetType(DeviceDetectListener).Assembly.CodeBase.Replace("file:///", "")))
+            Return IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(New Uri(GetType(DeviceDetectListener).Assembly.CodeBase).LocalPath))
         Else
             Return HttpContext.Current.Server.MapPath("")
         End If

@@ -570,7 +570,7 @@ Public Class ServiceMain
     Sub StartAgentServices()
         Const FILE_EXT As String = ".dll"
 
-        Dim strPath As String = Path.GetDirectoryName(GetType(ServiceMain).Assembly.CodeBase.Replace("file:///", ""))
+        Dim strPath As String = Path.GetDirectoryName(New Uri(GetType(ServiceMain).Assembly.CodeBase).LocalPath)
         Dim arrFiles() As String = Directory.GetFiles(strPath)
 
         For Each strFile As String In arrFiles

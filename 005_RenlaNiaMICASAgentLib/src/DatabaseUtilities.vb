@@ -30,7 +30,7 @@ Public Class DatabaseUtilities
     End Function
 
     Public Shared Function GetMasterDataDirectory() As String
-        Return Path.Combine(New DirectoryInfo(Path.GetDirectoryName(GetType(DatabaseUtilities).Assembly.CodeBase.Replace("file:///", ""))).Parent.FullName, "App_Data")
+        Return Path.Combine(New DirectoryInfo(Path.GetDirectoryName(New Uri(GetType(DatabaseUtilities).Assembly.CodeBase).LocalPath)).Parent.FullName, "App_Data")
     End Function
 
     Public Shared Function GetConnectionString() As String
@@ -294,7 +294,7 @@ Public Class DatabaseUtilities
 
         ' Under ASP.NET, the site's ~\DataProvider folder is preferred when it exists.
         ' Otherwise the folder beside the assembly folder's parent is used.
-        With New DirectoryInfo(Path.GetDirectoryName(GetType(DatabaseUtilities).Assembly.CodeBase.Replace("file:///", "")))
+        With New DirectoryInfo(Path.GetDirectoryName(New Uri(GetType(DatabaseUtilities).Assembly.CodeBase).LocalPath))
             If HttpContext.Current IsNot Nothing Then
                 If Directory.Exists(HttpContext.Current.Server.MapPath("~\" & ScriptDirectory)) Then
                     result = HttpContext.Current.Server.MapPath("~\" & ScriptDirectory)

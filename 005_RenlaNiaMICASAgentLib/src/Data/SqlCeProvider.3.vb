@@ -29,10 +29,10 @@ Namespace Data
             Dim strSQL As String = "INSERT INTO Devices  " +
                 " (Manufacturer, ModelName, SerialNumber, Department, Name, Location, IsThirdParty, NetworkAddress, MACAddress, WebServicePort, HostName, RenlaNiaRegistrationID,   " +
                 " LastNotification, OSAPageID, OSAPortalID, OSAPageDateTime, AllowEmailToPrint, DataCollectionEnabled, RegistrationStatusIndex,   " +
-                " Salt, SNMPCommunity, SNMPV3UserName, SNMPV3AuthenticationKey, SNMPV3PrivacyKey, SNMPV3Enabled, SNMPV3ContextName, HasReportedError, ConnectionType, DeviceTypeIndex, DateAdded) VALUES  " +
+                " Salt, SNMPCommunity, SNMPV3UserName, SNMPV3AuthenticationKey, SNMPV3PrivacyKey, SNMPV3AuthenticationAlgorithm, SNMPV3PrivacyAlgorithm, SNMPV3Enabled, SNMPV3ContextName, HasReportedError, ConnectionType, DeviceTypeIndex, DateAdded) VALUES  " +
                 " (@Manufacturer, @ModelName, @SerialNumber, @Department, @Name, @Location, @IsThirdParty, @NetworkAddress, @MACAddress, @WebServicePort, @HostName, @RenlaNiaRegistrationID,   " +
                 " @LastNotification, @OSAPageID, @OSAPortalID, @OSAPageDateTime, @AllowEmailToPrint, @DataCollectionEnabled, @RegistrationStatusIndex,   " +
-                " @Salt, @SNMPCommunity, @SNMPV3UserName, @SNMPV3AuthenticationKey, @SNMPV3PrivacyKey, @SNMPV3Enabled, @SNMPV3ContextName, @HasReportedError, @ConnectionType, @DeviceTypeIndex, @DateAdded) "
+                " @Salt, @SNMPCommunity, @SNMPV3UserName, @SNMPV3AuthenticationKey, @SNMPV3PrivacyKey, @SNMPV3AuthenticationAlgorithm, @SNMPV3PrivacyAlgorithm, @SNMPV3Enabled, @SNMPV3ContextName, @HasReportedError, @ConnectionType, @DeviceTypeIndex, @DateAdded) "
 
             SqlCeHelper.ExecuteNonQuery(Me.Connection,
                                         strSQL,
@@ -60,6 +60,8 @@ Namespace Data
                                         New SqlCeParameter("@SNMPV3UserName", MfpDevice.SNMPV3UserName),
                                         New SqlCeParameter("@SNMPV3AuthenticationKey", MfpDevice.EncryptedSNMPV3AuthenticationKey),
                                         New SqlCeParameter("@SNMPV3PrivacyKey", MfpDevice.EncryptedSNMPV3PrivacyKey),
+                                        New SqlCeParameter("@SNMPV3AuthenticationAlgorithm", MfpDevice.SNMPV3AuthenticationAlgorithm),
+                                        New SqlCeParameter("@SNMPV3PrivacyAlgorithm", MfpDevice.SNMPV3PrivacyAlgorithm),
                                         New SqlCeParameter("@SNMPV3Enabled", MfpDevice.SNMPV3Enabled),
                                         New SqlCeParameter("@SNMPV3ContextName", MfpDevice.SNMPV3ContextName),
                                         New SqlCeParameter("@HasReportedError", MfpDevice.HasReportedError),
