@@ -5,9 +5,20 @@ cd "$(dirname "$0")/.."
 dotnet build RenlaNia.sln -nologo -v q || exit 1
 packages="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')"
 runner="$packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
-export MONO_IOMAP=all
+# The tests start the agent and the stand-in printer; their SSDP, mDNS and SNMP stay inside a
+# network namespace of the run, whose only way out is a veth pair with both ends inside.
+ns=micas-tests
+ip netns add "$ns" 2>/dev/null || true
+ip netns exec "$ns" ip link set lo up
+ip netns exec "$ns" ip route replace 224.0.0.0/4 dev lo
+if ! ip netns exec "$ns" ip link show micas0 >/dev/null 2>&1; then
+  ip netns exec "$ns" ip link add micas0 type veth peer name micas1
+  ip netns exec "$ns" ip addr add 10.254.0.1/24 dev micas0
+  ip netns exec "$ns" ip link set micas0 up
+  ip netns exec "$ns" ip link set micas1 up
+fi
 out="$(mktemp)"
-mono "$runner" tests/RenlaNia.Tests/bin/Debug/RenlaNia.Tests.dll -parallel none "$@" 2>&1 | tee "$out"
+ip netns exec "$ns" mono "$runner" tests/RenlaNia.Tests/bin/Debug/RenlaNia.Tests.dll -parallel none "$@" 2>&1 | tee "$out"
 rc=${PIPESTATUS[0]}
 total=$(grep -oE 'Total: [0-9]+' "$out" | tail -1 | grep -oE '[0-9]+')
 failed=$(grep -oE 'Failed: [0-9]+' "$out" | tail -1 | grep -oE '[0-9]+')

@@ -126,7 +126,8 @@ Public Class DeviceQueryEngine
                 End If
             End If
 
-            If objExecuteQueryFlags = -1 Then
+            ' dnsapi.dll exists only on Windows; elsewhere the resolver keeps no cache to flush.
+            If objExecuteQueryFlags = -1 AndAlso Environment.OSVersion.Platform = PlatformID.Win32NT Then
                 DnsFlushResolverCache()
             End If
 
@@ -153,7 +154,7 @@ Public Class DeviceQueryEngine
                         objMfpDevice.DataCollectionEnabled = True Then
                         If objMfpDevice.ConnectionType = MfpDevice.MfpConnectionTypes.Network Then
 
-                            If objMfpDevice.DeviceType = MfpDevice.DeviceTypes.Copier OrElse
+                            If objMfpDevice.DeviceType = MfpDevice.DeviceTypes.Printer OrElse
                                 objMfpDevice.DeviceType = MfpDevice.DeviceTypes.Skywell Then
 
                                 objThread = New ExecuteQueryThread(objHelperSettings.MFPHelperID, objMfpDevice, False, objExecuteQueryFlags)
@@ -161,12 +162,12 @@ Public Class DeviceQueryEngine
                                 objAction = AddressOf objThread.Start
                                 listQueryActions.Add(objAction)
 
-                            ElseIf objMfpDevice.DeviceType = MfpDevice.DeviceTypes.MFPScannerPrinter Then
+                            ElseIf objMfpDevice.DeviceType = MfpDevice.DeviceTypes.Aquos Then
                                 ' Scanner-printers are queried only on complete cycles, and only
                                 ' for device info. Their flag is not -1, so they never trigger
                                 ' discovery in SendResults.
                                 If objExecuteQueryFlags = -1 Then
-                                    objThread = New ExecuteQueryThread(objHelperSettings.MFPHelperID, objMfpDevice, False, RenlaNia.MICASAgent.Lib.SNMP.SNMPHelper.ExecuteQueryFlags.DeviceInfo)
+                                    objThread = New ExecuteQueryThread(objHelperSettings.MFPHelperID, objMfpDevice, False, RenlaNia.MICASAgent.Lib.SNMP.SNMPHelper.ExecuteQueryFlags.AquosSettings)
                                     listQueryThreads.Add(objThread)
                                     objAction = AddressOf objThread.Start
                                     listQueryActions.Add(objAction)
@@ -276,22 +277,22 @@ Public Class DeviceQueryEngine
                     Dim objUpdate As New JobCounter()
                     ' A colour or job type not listed leaves the index at its default value.
                     Select Case objCounter.ColorType
-                        Case DeviceCounter.ColorTypes.MonoType
-                            objUpdate.JobColorTypeIndex = JobCounter.JobColorTypes.MonoType
+                        Case DeviceCounter.ColorTypes.Monochrome
+                            objUpdate.JobColorTypeIndex = JobCounter.JobColorTypes.Monochrome
 
-                        Case DeviceCounter.ColorTypes.ColorType
-                            objUpdate.JobColorTypeIndex = JobCounter.JobColorTypes.ColorType
+                        Case DeviceCounter.ColorTypes.Color
+                            objUpdate.JobColorTypeIndex = JobCounter.JobColorTypes.FullColor
 
                     End Select
 
                     Select Case objCounter.JobType
-                        Case DeviceCounter.JobTypes.CopyJob
+                        Case DeviceCounter.JobTypes.Copy
                             objUpdate.JobCounterTypeIndex = JobCounter.JobCounterTypes.Copy
-                        Case DeviceCounter.JobTypes.FaxJob
-                            objUpdate.JobCounterTypeIndex = JobCounter.JobCounterTypes.Fax
-                        Case DeviceCounter.JobTypes.ScanJob
+                        Case DeviceCounter.JobTypes.Fax
+                            objUpdate.JobCounterTypeIndex = JobCounter.JobCounterTypes.FAXReceivedLine1
+                        Case DeviceCounter.JobTypes.Scan
                             objUpdate.JobCounterTypeIndex = JobCounter.JobCounterTypes.Scan
-                        Case DeviceCounter.JobTypes.PrintJob
+                        Case DeviceCounter.JobTypes.Print
                             objUpdate.JobCounterTypeIndex = JobCounter.JobCounterTypes.Print
                     End Select
 
@@ -308,7 +309,7 @@ Public Class DeviceQueryEngine
 
             If listUpdates.Count > 0 Then
                 Dim objServices As New AgentServices()
-                Dim objResult As New TelemetryUpdate(MfpDevice.DeviceTypes.Copier)
+                Dim objResult As New TelemetryUpdate(MfpDevice.DeviceTypes.Printer)
                 objResult.Device.ID = Device.RenlaNiaRegistrationId
                 objResult.PrinterTelemetry.JobCounters = listUpdates
 
@@ -338,7 +339,7 @@ Public Class DeviceQueryEngine
                 Exit For
             End If
 
-            If objItem.State = DiscoveryQueueItem.Status.Pending Then
+            If objItem.State = DiscoveryQueueItem.Status.Queued Then
                 ' Each pending item gets its own worker. Items in other states are left as they
                 ' are.
                 Dim objAction As New System.Action(AddressOf (New ExecuteDiscoveryThread(objItem, AddressOf OnDeviceAddedLocal, AddressOf OnNoResponse)).Start)
@@ -362,7 +363,7 @@ Public Class DeviceQueryEngine
 #Region " Private methods "
 
     Private Sub OnNoResponse(Address As IPAddress, Comment As String)
-        Dim objItem As New DiscoveryQueueItem(DiscoveryQueueItem.Status.Failed, Address)
+        Dim objItem As New DiscoveryQueueItem(DiscoveryQueueItem.Status.NoResponse, Address)
         objItem.Comment = Comment
 
         ' Locks on the DetectedDevice type, so queue writes from parallel discovery workers run
@@ -378,7 +379,7 @@ Public Class DeviceQueryEngine
 
     Private Sub OnDeviceAddedLocal(Device As DetectedDevice)
 
-        Dim objItem As New DiscoveryQueueItem(DiscoveryQueueItem.Status.Succeeded, Device.Address)
+        Dim objItem As New DiscoveryQueueItem(DiscoveryQueueItem.Status.Found, Device.Address)
         ' IIf evaluates both branches, so the SNMP V3 text is built even for V1 devices. Format:
         ' Manufacturer/Model, Serial number: serial, then SNMP V1 or SNMP V3 auth/privacy
         ' [context].
@@ -449,7 +450,7 @@ Public Class DeviceQueryEngine
     End Sub
 
     Public Shared Sub FlushCache()
-        DnsFlushResolverCache()
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then DnsFlushResolverCache()
     End Sub
 
 #End Region
@@ -530,7 +531,7 @@ Public Class DeviceQueryEngine
                     QueryMFP(mobjDiscoveryItem)
                 Catch ex As Exception
                     Dim objSqlProvider As New SqlCeProvider()
-                    mobjDiscoveryItem.State = DiscoveryQueueItem.Status.Failed
+                    mobjDiscoveryItem.State = DiscoveryQueueItem.Status.NoResponse
                     mobjDiscoveryItem.Comment = "Error: " & ex.Message
                     objSqlProvider.SaveDiscoveryQueue(mobjDiscoveryItem)
                     objSqlProvider.Dispose()

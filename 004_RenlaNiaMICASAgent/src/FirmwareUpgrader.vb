@@ -4,6 +4,7 @@ Imports System.Web
 Imports System.Net.Sockets
 Imports RenlaNia.MICASAgent.Lib
 Imports RenlaNia.MICASAgent.Lib.Data
+Imports RenlaNia.MICASAgent.Lib.Installer.mDNS
 
 Public Class FirmwareUpgrader
 
@@ -66,10 +67,10 @@ Public Class FirmwareUpgrader
             'ReadyToTransmit state
             For Each objFirmwareUpdate In objFirmwareUpdates
                 Select Case objFirmwareUpdate.Status
-                    Case FirmwareUpdate.FirmwareUpdateStatus.Downloading, FirmwareUpdate.FirmwareUpdateStatus.Transmitting
+                    Case FirmwareUpdate.FirmwareUpdateStatus.Downloading, FirmwareUpdate.FirmwareUpdateStatus.SendingToMFP
                         'an update task was interruped and the application restarted
                         'reset it to ReadyToTransmit so it can be handled normally
-                        Me.UpdateFirmwareUpdateStatus(objFirmwareUpdate, FirmwareUpdate.FirmwareUpdateStatus.ReadyToTransmit)
+                        Me.UpdateFirmwareUpdateStatus(objFirmwareUpdate, FirmwareUpdate.FirmwareUpdateStatus.Scheduled)
 
                 End Select
             Next
@@ -77,7 +78,7 @@ Public Class FirmwareUpgrader
         End If
 
         For Each objFirmwareUpdate In objFirmwareUpdates
-            If objFirmwareUpdate.Status = FirmwareUpdate.FirmwareUpdateStatus.ReadyToTransmit Then
+            If objFirmwareUpdate.Status = FirmwareUpdate.FirmwareUpdateStatus.Scheduled Then
 
                 'check if this update is scheduled for the future
                 If objFirmwareUpdate.ScheduledDateTime <> Nothing AndAlso objFirmwareUpdate.ScheduledDateTime > Now Then
@@ -90,7 +91,7 @@ Public Class FirmwareUpgrader
                 objDevice = objProvider.GetMfpDeviceByRegistrationID(objFirmwareUpdate.ProductRegistrationID)
                 objProvider = Nothing
                 If objDevice Is Nothing Then
-                    Me.UpdateFirmwareUpdateStatus(objFirmwareUpdate, FirmwareUpdate.FirmwareUpdateStatus.TransmissionError, "Device not found in local database.")
+                    Me.UpdateFirmwareUpdateStatus(objFirmwareUpdate, FirmwareUpdate.FirmwareUpdateStatus.Failed, "Device not found in local database.")
                     LogException(New ApplicationException("Firmware update failed for " & objFirmwareUpdate.FirmwareID.ToString & ". Device not found in local database."))
                 End If
 
@@ -108,14 +109,14 @@ Public Class FirmwareUpgrader
 
                             objFirmwareID = objFirmwareUpdate.FirmwareID
                         Catch ex As Exception
-                            Me.UpdateFirmwareUpdateStatus(objFirmwareUpdate, FirmwareUpdate.FirmwareUpdateStatus.TransmissionError, "Error downloading firmware from RenlaNia: " & ex.Message)
+                            Me.UpdateFirmwareUpdateStatus(objFirmwareUpdate, FirmwareUpdate.FirmwareUpdateStatus.Failed, "Error downloading firmware from RenlaNia: " & ex.Message)
                             LogException(ex, "Error downloading firmware from RenlaNia [" & objFirmwareUpdate.FirmwareID.ToString & "]")
                         End Try
 
 
                         If objFirmwareUpdate.Status = FirmwareUpdate.FirmwareUpdateStatus.Downloading Then
                             'send the firmware update
-                            Me.UpdateFirmwareUpdateStatus(objFirmwareUpdate, FirmwareUpdate.FirmwareUpdateStatus.Transmitting)
+                            Me.UpdateFirmwareUpdateStatus(objFirmwareUpdate, FirmwareUpdate.FirmwareUpdateStatus.SendingToMFP)
 
                             Try
 
@@ -124,9 +125,9 @@ Public Class FirmwareUpgrader
                                     objFirmwareUpdate.ScheduledDateTime = Now
                                 End If
 
-                                Me.UpdateFirmwareUpdateStatus(objFirmwareUpdate, FirmwareUpdate.FirmwareUpdateStatus.UpdateScheduled)
+                                Me.UpdateFirmwareUpdateStatus(objFirmwareUpdate, FirmwareUpdate.FirmwareUpdateStatus.Complete)
                             Catch ex As Exception
-                                Me.UpdateFirmwareUpdateStatus(objFirmwareUpdate, FirmwareUpdate.FirmwareUpdateStatus.TransmissionError, "Error transmitting firmware to MFP: " & ex.Message)
+                                Me.UpdateFirmwareUpdateStatus(objFirmwareUpdate, FirmwareUpdate.FirmwareUpdateStatus.Failed, "Error transmitting firmware to MFP: " & ex.Message)
                                 LogException(ex, "Error transmitting firmware to MFP: [" & objFirmwareUpdate.ProductRegistrationID.ToString & "]. ")
 
                             End Try
@@ -267,11 +268,11 @@ Public Class FirmwareUpgrader
 
         Select Case objFtpResponse.StatusCode
             Case Net.FtpStatusCode.CommandOK, Net.FtpStatusCode.ClosingData
-                FirmwareUpdate.Status = FirmwareUpdate.FirmwareUpdateStatus.UpdateScheduled
+                FirmwareUpdate.Status = FirmwareUpdate.FirmwareUpdateStatus.Complete
                 Return True
 
             Case Else
-                FirmwareUpdate.Status = FirmwareUpdate.FirmwareUpdateStatus.TransmissionError
+                FirmwareUpdate.Status = FirmwareUpdate.FirmwareUpdateStatus.Failed
                 FirmwareUpdate.StatusDescription = "Error sending update to MFP: " & _
                             objFtpResponse.StatusDescription & " [" & objFtpResponse.StatusCode & "]"
                 Return False

@@ -209,7 +209,8 @@ Public Class HttpListenerWrapper
             Dim p As New IPCServiceProxy()
             data.CurrentState = p.Service.GetCurrentState
             data.PercentComplete = p.Service.GetPercentComplete
-            p = Nothing
+            ' Each open channel holds one of the status service's few sessions.
+            p.Dispose()
         Catch ex As Exception
 
         End Try
@@ -222,6 +223,8 @@ Public Class HttpListenerWrapper
             ms.Position = 0
             ms.CopyTo(ctx.Response.OutputStream)
             ms.Close()
+            ' Closing hands the connection back, so a keep-alive client's next request is read.
+            ctx.Response.Close()
         Catch ex As Exception
 
         End Try
@@ -239,7 +242,8 @@ Public Class HttpListenerWrapper
         Return Path1 & Path2
     End Function
     Public Function MapPath(ByVal Path As String) As String
-        Return System.Web.Hosting.HostingEnvironment.MapPath(Path)
+        ' Mono's HostingEnvironment maps no path until the runtime has served a request.
+        Return If(System.Web.Hosting.HostingEnvironment.MapPath(Path), IO.Path.Combine(mstrPhysicalDir, Path.TrimStart("~"c, "/"c).Replace("/"c, IO.Path.DirectorySeparatorChar)))
     End Function
     Public Sub ProcessRequest(ByVal objCtx As Object)
         Dim ctx As HttpListenerContext = CType(objCtx, HttpListenerContext)
@@ -266,7 +270,6 @@ Public Class HttpListenerWrapper
 
             If ctx.Response.StatusCode = 202 Then
                 RaiseEvent TriggerServerEvent(Me, New EventArgs, EventFlags.StartDiscovery, False)
-                ctx.Response.StatusCode = 200
             End If
         Catch ex As Exception
             LogException(ex)

@@ -5,8 +5,8 @@ Class IPCService
     Implements IIPCService
     Private mobjHost As ServiceHost
     Public Sub Start()
-        mobjHost = New ServiceHost(GetType(IPCService), New Uri() {New Uri("net.pipe://localhost/RenlaNia.Agent.CurrentStatus")})
-        Dim bnd As New NetNamedPipeBinding(NetNamedPipeSecurityMode.None)
+        mobjHost = New ServiceHost(GetType(IPCService), New Uri() {New Uri(IPC.IPC_URI)})
+        Dim bnd As New NetTcpBinding(SecurityMode.None)
         mobjHost.AddServiceEndpoint(GetType(IIPCService), bnd, "")
 
         mobjHost.Open()

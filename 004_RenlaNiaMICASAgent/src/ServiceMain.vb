@@ -29,7 +29,7 @@ Public Class ServiceMain
     Dim mobjCheckRegistrationsThread As Thread
     Dim mobjSSDPServer As SsdpServer
     Dim mobjComputerListener As ComputerListener
-    Dim mobjAutomaticUpdateCheck As AutomaticUpdateCheck
+    Dim mobjAutomaticUpdateCheck As AutomaticUpdateController
     Dim mobjFirmwareUpgrader As FirmwareUpgrader
     Dim mobjDeviceSubscriptionHandler As DeviceSubscriptionProcessor
     Dim mobjAutomaticDeviceRegistration As AutomaticDeviceRegistration
@@ -139,10 +139,8 @@ Public Class ServiceMain
 
     Sub CheckUserSettings()
         Dim strDir As String = AppDomain.CurrentDomain.BaseDirectory
-        ' Lowercases the path and removes "\bin" so settings live beside bin, e.g. "C:\Agent\bin\"
-        ' becomes "c:\agent\". Windows paths ignore case, so the lowercasing does not change the
-        ' target.
-        strDir = strDir.ToLower.Replace("\bin", "")
+        ' Settings live beside bin, e.g. "C:\Agent\bin\" gives "C:\Agent".
+        strDir = Path.GetDirectoryName(strDir.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar))
 
         Try
             ' The sample is copied only when settings.config is absent, so existing settings are
@@ -160,25 +158,25 @@ Public Class ServiceMain
         Dim objAppUpdateHistory As AppUpdateHistory
         Dim objSqlCeProvider As New SqlCeProvider
 
-        objAppUpdateHistory = objSqlCeProvider.GetLatestAppUpdateHistoryByStatus(AppUpdateHistory.AppUpdateHistoryStatus.Completed)
+        objAppUpdateHistory = objSqlCeProvider.GetLatestAppUpdateHistoryByStatus(AppUpdateHistory.AppUpdateHistoryStatus.InProgress)
         objSqlCeProvider = Nothing
 
-        ' With no Completed history the state is OK. With history outside the window below, the
+        ' With no install in progress the state is NotUpgrading. With history outside the window below, the
         ' state is left untouched.
         If objAppUpdateHistory Is Nothing Then
-            ServiceMain.CurrentStatus.CurrentState = StatusData.StatusStates.OK
+            ServiceMain.CurrentStatus.CurrentState = StatusData.StatusStates.NotUpgrading
             Exit Sub
         End If
 
         ' An update counts as just installed if InstalledDate lies within 3 minutes of now either
         ' way. For example, installed at 10:00 and started at 10:02 gives 2, so it is recorded as
-        ' Succeeded and reported at 100%.
+        ' Successful and reported at 100%.
         If Math.Abs(DateDiff(DateInterval.Minute, objAppUpdateHistory.InstalledDate, Now)) <= 3 Then
-            ServiceMain.CurrentStatus.CurrentState = StatusData.StatusStates.UpdateComplete
+            ServiceMain.CurrentStatus.CurrentState = StatusData.StatusStates.Complete
             ServiceMain.CurrentStatus.PercentComplete = 100
             ' The upgrader utility has not run.
             Dim objUpdateUtilities As New UpdateUtilities(System.Reflection.Assembly.GetExecutingAssembly().CodeBase)
-            objUpdateUtilities.UpdateAppUpdateHistory(objAppUpdateHistory.ID, AppUpdateHistory.AppUpdateHistoryStatus.Succeeded)
+            objUpdateUtilities.UpdateAppUpdateHistory(objAppUpdateHistory.ID, AppUpdateHistory.AppUpdateHistoryStatus.Successful)
             objUpdateUtilities.SaveAgentUpdateHistory(objAppUpdateHistory)
             objUpdateUtilities = Nothing
         End If
@@ -307,7 +305,7 @@ Public Class ServiceMain
             If blnDoCheckRegistration Then
                 Dim objSqlCeProvider2 As New SqlCeProvider
 
-                objMfpDevices = objSqlCeProvider2.ListMfpDevices(MfpDevice.RegistrationStates.All, MfpDevice.MfpDeviceSortOrders.IPAddress, False)
+                objMfpDevices = objSqlCeProvider2.ListMfpDevices(MfpDevice.RegistrationStates.All, MfpDevice.MfpDeviceSortOrders.NetworkAddress, False)
                 objSqlCeProvider2 = Nothing
 
                 ' Each device has its own Try so one failure does not stop the rest. Only
@@ -348,7 +346,7 @@ Public Class ServiceMain
 
         Try
             If mobjAutomaticUpdateCheck IsNot Nothing Then
-                mobjAutomaticUpdateCheck.CheckNow()
+                mobjAutomaticUpdateCheck.CheckNow(True)
             End If
         Catch ex As Exception
             Globals.LogException(ex)
@@ -368,7 +366,7 @@ Public Class ServiceMain
 
         Try
             Dim objSqlCeProvider As New SqlCeProvider
-            Dim objMfpDevices As MfpDeviceList = objSqlCeProvider.ListMfpDevices(MfpDevice.RegistrationStates.RegistrationQueued)
+            Dim objMfpDevices As MfpDeviceList = objSqlCeProvider.ListMfpDevices(MfpDevice.RegistrationStates.Detected)
 
             For Each objMfpDevice As MfpDevice In objMfpDevices
                 If objMfpDevice IsNot Nothing Then
@@ -404,7 +402,7 @@ Public Class ServiceMain
             Dim objSqlCeProvider As New SqlCeProvider
             ' This uses the same RegisterRenlaNiaDevice call as RegisterAllThread; only the queue
             ' state selected differs.
-            Dim objMfpDevices As MfpDeviceList = objSqlCeProvider.ListMfpDevices(MfpDevice.RegistrationStates.TakeControlQueued)
+            Dim objMfpDevices As MfpDeviceList = objSqlCeProvider.ListMfpDevices(MfpDevice.RegistrationStates.HandledByOtherAgent)
 
             For Each objMfpDevice As MfpDevice In objMfpDevices
                 If objMfpDevice IsNot Nothing Then
@@ -664,7 +662,7 @@ Public Class ServiceMain
 
         ' Settings are fetched only for devices that are not third-party, excluding the two listed
         ' models.
-        If Not Device.IsThirdParty AndAlso Not [Lib].Globals.ValueIsAnyOf(Device.Model, "DX-B351PL", "DX-B352P") Then
+        If Not Device.IsThirdParty AndAlso Not [Lib].Globals.ValueIsAnyOf(Device.Model, {"DX-B351PL", "DX-B352P"}) Then
             objOsaController.GetDeviceSettings(objMfpDevice, True)
         End If
 
@@ -711,7 +709,7 @@ Public Class ServiceMain
     End Sub
 
     Sub StartUpdateVersionListener()
-        mobjAutomaticUpdateCheck = New AutomaticUpdateCheck()
+        mobjAutomaticUpdateCheck = New AutomaticUpdateController()
         mobjAutomaticUpdateCheck.Start()
     End Sub
 

@@ -8,9 +8,10 @@ Imports System.ServiceModel.Channels
 
 Public Class IPC
     ''' <summary>
-    ''' The status service must listen on this same address.
+    ''' The status service must listen on this same address. Named pipes don't exist under Mono,
+    ''' so the contract runs over TCP on the loopback address.
     ''' </summary>
-    Public Const IPC_URI As String = "net.pipe://localhost/RenlaNia.Agent.CurrentStatus"
+    Public Const IPC_URI As String = "net.tcp://127.0.0.1:8733/RenlaNia.Agent.CurrentStatus"
 End Class
 
 Public Class IPCServiceProxy
@@ -21,7 +22,7 @@ Public Class IPCServiceProxy
 
     Public Sub New()
         ' Security mode None must match the service's binding, or the connection fails.
-        mobjConnection = New ChannelFactory(Of IIPCService)(New NetNamedPipeBinding(NetNamedPipeSecurityMode.None), IPC.IPC_URI)
+        mobjConnection = New ChannelFactory(Of IIPCService)(New NetTcpBinding(SecurityMode.None), IPC.IPC_URI)
         mobjConnection.Credentials.Windows.AllowedImpersonationLevel = System.Security.Principal.TokenImpersonationLevel.Impersonation
         mobjConnection.Credentials.Windows.ClientCredential = CredentialCache.DefaultNetworkCredentials
         ' The pipe connects on the first call through Service, so a missing status service shows

@@ -28,6 +28,7 @@ Namespace Data
             DocFilePrint = 5
             OtherPrint = 11
             Fax = 34
+            Scan = 2
         End Enum
 
         Public Enum ColorTypes

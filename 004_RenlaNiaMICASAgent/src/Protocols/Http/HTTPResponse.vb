@@ -68,15 +68,15 @@ Public Class HttpResponse
   Dim mobjOutputStream As MemoryStream
   Dim mstrContentType As String = "text/html"
   Dim mintStatus As HttpStatusCode = HttpStatusCode.OK
-  Dim mobjHeaders As New HttpHeaderCollection
+  Dim mobjHeaders As New RequestParameterCollection
   Dim mblnHeadersSent As Boolean
-  Public ReadOnly Property Headers As HttpHeaderCollection
+  Public ReadOnly Property Headers As RequestParameterCollection
     Get
       Return mobjHeaders
     End Get
   End Property
   Public Sub AddHeader(Field As String, Value As String)
-    mobjHeaders.Add(New HTTPHeader(Field, Value))
+    mobjHeaders.Add(New RequestParameter(Field, Value))
   End Sub
   Public Sub RemoveHeader(Field As String)
     mobjHeaders.Remove(Field)
@@ -123,7 +123,7 @@ Public Class HttpResponse
     ' NotFound".
     strHeaders = strHeaders & CInt(HttpStatus).ToString & " " & HttpStatus.ToString & vbCrLf
     For Each kvp As DictionaryEntry In Headers
-      Dim hdr As HTTPHeader
+      Dim hdr As RequestParameter
       hdr = kvp.Value
       ' Headers with an empty field or a Nothing value are left out.
       If hdr.Field <> "" And hdr.Value IsNot Nothing Then strHeaders = strHeaders & hdr.Field & ": " & hdr.Value & vbCrLf
