@@ -15,7 +15,7 @@ Public Class AuthorityGroups
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         ' Checked on every request, postbacks included, before any data is read or changed.
-        CheckPermission(MICASAgent.Lib.Data.AuthorizationRolePermission.PermissionTypes.EditAuthorityGroups)
+        CheckPermission(MICASAgent.Lib.Data.AuthorizationRolePermission.PermissionTypes.FullControl)
         LocalizePage()
         ' Postbacks keep repeater contents in view state, and handlers that change data call
         ' LoadData themselves.

@@ -339,7 +339,7 @@ Public Class OsaEventManager
         Dim enumLimitType As Data.Limit.LimitTypes
         Dim enumColorType As Data.Limit.ColorTypes
 
-        Dim objUser As User
+        Dim objUser As Models.User
         Dim objLimitGroup As LimitGroup
         Dim intAccountId As Integer
 
@@ -387,28 +387,28 @@ Public Class OsaEventManager
                 Case "print"
                     enumLimitType = Data.Limit.LimitTypes.Print
                 Case "list_print"
-                    enumLimitType = Data.Limit.LimitTypes.ListPrint
+                    enumLimitType = Data.Limit.LimitTypes.LIST_PRINT
                 Case "fax_send"
-                    enumLimitType = Data.Limit.LimitTypes.FaxSend1
+                    enumLimitType = Data.Limit.LimitTypes.FAX_SEND
                 Case "fax2_send"
-                    enumLimitType = Data.Limit.LimitTypes.FaxSend2
+                    enumLimitType = Data.Limit.LimitTypes.FAX2_SEND
                 Case "fax3_send"
-                    enumLimitType = Data.Limit.LimitTypes.FaxSend3
+                    enumLimitType = Data.Limit.LimitTypes.FAX3_SEND
                 Case "i_fax_send"
-                    enumLimitType = Data.Limit.LimitTypes.InternetFaxSend
+                    enumLimitType = Data.Limit.LimitTypes.I_FAX_SEND
                 Case "scanner"
-                    enumLimitType = Data.Limit.LimitTypes.Scan
+                    enumLimitType = Data.Limit.LimitTypes.SCANNER
                 Case "doc_filing_print"
-                    enumLimitType = Data.Limit.LimitTypes.DocumentFilingPrint
+                    enumLimitType = Data.Limit.LimitTypes.DOC_FILING_PRINT
                 Case "scan_to_hdd"
-                    enumLimitType = Data.Limit.LimitTypes.ScanToHDD
+                    enumLimitType = Data.Limit.LimitTypes.SCAN_TO_HDD
                 Case "none"
                     Exit Sub
             End Select
 
             ' subtract count from user limit
             objDb = New SqlCeProvider()
-            objDb.DecrementLimit(objLimitGroup.ID, enumLimitType, Data.Limit.PropertyTypes.NumberOfOriginals, enumColorType, Convert.ToInt32(Count))
+            objDb.DecrementLimit(objLimitGroup.ID, enumLimitType, Data.Limit.PropertyTypes.ColorMode, enumColorType, Convert.ToInt32(Count))
             objDb = Nothing
         End If
 
@@ -432,26 +432,26 @@ Public Class OsaEventManager
 
         Select Case strColorMode
             Case "auto"
-                jobColorType = Models.JobCounter.JobColorTypes.Color
+                jobColorType = Models.JobCounter.JobColorTypes.FullColor
             Case "fullcolor"
-                jobColorType = Models.JobCounter.JobColorTypes.Color
+                jobColorType = Models.JobCounter.JobColorTypes.FullColor
             Case "triplecolor"
-                jobColorType = Models.JobCounter.JobColorTypes.Color
+                jobColorType = Models.JobCounter.JobColorTypes.FullColor
             Case "dualcolor"
-                jobColorType = Models.JobCounter.JobColorTypes.Color
+                jobColorType = Models.JobCounter.JobColorTypes.FullColor
             Case "singlecolor"
-                jobColorType = Models.JobCounter.JobColorTypes.Color
+                jobColorType = Models.JobCounter.JobColorTypes.FullColor
             Case "monochrome"
-                jobColorType = Models.JobCounter.JobColorTypes.Mono
+                jobColorType = Models.JobCounter.JobColorTypes.Monochrome
             Case "grayscale"
-                jobColorType = Models.JobCounter.JobColorTypes.Mono
+                jobColorType = Models.JobCounter.JobColorTypes.Monochrome
         End Select
 
         If intCount > 0 Then
             Select Case jobColorType
-                Case Models.JobCounter.JobColorTypes.Color
+                Case Models.JobCounter.JobColorTypes.FullColor
                     JobLog.ColorCount = intCount
-                Case Models.JobCounter.JobColorTypes.Mono
+                Case Models.JobCounter.JobColorTypes.Monochrome
                     JobLog.MonoCount = intCount
             End Select
         End If
@@ -487,7 +487,7 @@ Public Class OsaEventManager
                 Try
                     objUserInfo = GetUserInfo(authUserInfo)
                     WriteDebug("GetUserInfo OK", 2)
-                Catch ex As Security.SecurityException
+                Catch ex As System.Security.SecurityException
                     WriteDebug("GetUserInfo failed", 2)
                     Return False
                 End Try
@@ -583,7 +583,7 @@ Public Class OsaEventManager
                 Try
                     objLdapUser = GetUserInfo(authUserInfo)
                     WriteDebug("GetUserInfo succeeded", 1)
-                Catch ex As Security.SecurityException
+                Catch ex As System.Security.SecurityException
                     WriteDebug("GetUserInfo failed", 1)
                     Return False
                 End Try
@@ -648,12 +648,12 @@ Public Class OsaEventManager
             Try
                 Dim objDevice As MfpDevice
                 Dim objDb As SqlCeProvider
-                Dim objUser As Data.User
+                Dim objUser As Models.User
 
                 objDevice = RegisterDevice(deviceinfo)
                 Dim objUserInfo As New USER_INFO_CACHE_TYPE
 
-                objUser = New Data.User()
+                objUser = New Models.User()
                 objDb = New SqlCeProvider()
                 objUser = objDb.GetUser(Convert.ToInt32(userInfo.accountId))
                 objUserInfo.accountId = objUser.ID.ToString()
@@ -864,7 +864,7 @@ Public Class OsaEventManager
         If AuthUserInfo.authResult = "1" Then
             Return GetUserInfo(AuthUserInfo.authType, AuthUserInfo.metadata)
         End If
-        Throw New Security.SecurityException()
+        Throw New System.Security.SecurityException()
     End Function
 
     Public Function GetUserInfo(ByVal AuthUserInfo As AUTH_USER_INFO_TYPE) As ExtendedUserInfo
@@ -981,7 +981,7 @@ Public Class OsaEventManager
 
                     If objJumpcloudUser Is Nothing Then
                         WriteDebug("User for card not found", 5)
-                        Throw New Security.SecurityException()
+                        Throw New System.Security.SecurityException()
                     Else
                         WriteDebug(String.Format("User for card found: {0}", objJumpcloudUser.username), 5)
                     End If
@@ -1014,10 +1014,10 @@ Public Class OsaEventManager
                                                           CreateProperty(SettingsConstant.UserInfo.EMAIL_ADDRESS, objLogin.Email)}
 
         Dim objDb As SqlCeProvider
-        Dim objUser As User
+        Dim objUser As Models.User
         objDb = New SqlCeProvider()
 
-        objUser = New User()
+        objUser = New Models.User()
         objUser.Username = objLogin.LoginName
         objUser.LimitGroup = objLogin.LimitGroup
         objUser.AuthorityGroup = objLogin.AuthorityGroup
@@ -1068,12 +1068,12 @@ Public Class OsaEventManager
             objResponse = DirectCast(connection.SendRequest(New SearchRequest(GetConfigItem(ConfigItems.LDAP_SEARCH_ROOT), LdapFilter, SearchScope.Subtree)), SearchResponse)
         Catch ex As Exception
             If ex.Message.StartsWith("Logon failure: unknown user name or bad password") Then
-                Throw New Security.SecurityException
+                Throw New System.Security.SecurityException
             End If
         End Try
 
         If objResponse Is Nothing OrElse objResponse.Entries.Count = 0 OrElse CInt(objResponse.ResultCode) <> 0 Then
-            Throw New Security.SecurityException
+            Throw New System.Security.SecurityException
         End If
 
         Return objResponse
@@ -1437,7 +1437,7 @@ Public Class OsaEventManager
 
             ' job start and end date
             For Each objTimeStamp In objJobResult.timestamp
-                If objTimeStamp.mark = E_TDSTAMP_MARK_TYPE.start Then
+                If objTimeStamp.mark = E_TDSTAMP_MARK_TYPE.JobStart Then
                     objJobLogItem.JobStartDate = objTimeStamp.Value
                 Else
                     objJobLogItem.JobEndDate = objTimeStamp.Value
@@ -1496,7 +1496,7 @@ Public Class OsaEventManager
                  "JOB_MODE_DIRECT_PRINT_SMB"
                 Return Data.JobLogItem.JobTypes.Print
             Case "JOB_MODE_REPRINT"
-                Return Data.JobLogItem.JobTypes.DocumentFilingPrint
+                Return Data.JobLogItem.JobTypes.DocFilePrint
             Case "JOB_MODE_INTERNET_FAX_RECEIVE", _
                 "JOB_MODE_INTERNET_FAX_PRINT", _
                 "JOB_MODE_INTERNET_FAX_STORE", _

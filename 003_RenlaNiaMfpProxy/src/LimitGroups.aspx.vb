@@ -13,7 +13,7 @@ Public Class LimitGroups
     Dim mstrPreviousLimitType As String = ""
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        CheckPermission(AuthorizationRolePermission.PermissionTypes.ManageLimitGroupsInAdministrativeSettings)
+        CheckPermission(AuthorizationRolePermission.PermissionTypes.FullControl)
         LocalizePage()
 
         ' Postbacks keep the bound repeaters, and each handler rebinds what it shows.

@@ -11,7 +11,7 @@ Public Class LocalizationManager
     Inherits PageBase
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        CheckPermission(AuthorizationRolePermission.PermissionTypes.LocalizationManager)
+        CheckPermission(AuthorizationRolePermission.PermissionTypes.FullControl)
         LocalizePage()
 
         If Not IsPostBack Then
@@ -49,7 +49,7 @@ Public Class LocalizationManager
         Dim languages As New SortedDictionary(Of String, String)
 
         ' One entry per two-letter code, from the first culture seen with that code.
-        For Each culture As Globalization.CultureInfo In Globalization.CultureInfo.GetCultures(Globalization.CultureTypes.AllCultures)
+        For Each culture As System.Globalization.CultureInfo In System.Globalization.CultureInfo.GetCultures(System.Globalization.CultureTypes.AllCultures)
             If Not cultures.ContainsKey(culture.TwoLetterISOLanguageName) Then
                 cultures.Add(culture.TwoLetterISOLanguageName, culture.DisplayName)
             End If

@@ -8,7 +8,7 @@ Public Class SSDPDesc : Implements IHttpHandler
 
     Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
 
-        Dim device As New SSDP.SsdpDevice(String.Format("Example MICAS Agent Service on {0}", My.Computer.Name), SSDP.DeviceType.ServiceProgrammer, "EF08B933-8BDF-4E4B-833C-AD6625D3573F")
+        Dim device As New SSDP.SsdpDevice(String.Format("Example MICAS Agent Service on {0}", My.Computer.Name), SSDP.DeviceType.Basic, "EF08B933-8BDF-4E4B-833C-AD6625D3573F")
         context.Response.ContentType = "text/xml"
         ' The caller's address family selects the description format. Parse throws when the host
         ' address is not a literal IP, so such a request fails here.

@@ -9,7 +9,7 @@ Public Class Settings
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
         ' Ensure user is logged in with appropriate permission
-        CheckPermission(AuthorizationRolePermission.PermissionTypes.MFPHelper_EditSystemSettings)
+        CheckPermission(AuthorizationRolePermission.PermissionTypes.FullControl)
 
         LocalizePage()
 

@@ -40,7 +40,7 @@ Partial Public Class Upgrade
     ''' <param name="e">Required Parameter</param>
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
-        CheckPermission(AuthorizationRolePermission.PermissionTypes.ApplyUpdates)
+        CheckPermission(Data.AuthorizationRolePermission.PermissionTypes.FullControl)
         Dim objIPCServiceClient As MICASAgent.Lib.IPCServiceProxy
 
         LocalizePage()
@@ -61,15 +61,15 @@ Partial Public Class Upgrade
                 End If
             ElseIf Request("emulateupgrade") IsNot Nothing Then
                 objIPCServiceClient = New IPCServiceProxy()
-                objIPCServiceClient.Service().SetCurrentState(0, Data.StatusData.StatusStates.PerformingInstall)
+                objIPCServiceClient.Service().SetCurrentState(0, Data.StatusData.StatusStates.Upgrading)
                 objIPCServiceClient = Nothing
             ElseIf Request("emulatecomplete") IsNot Nothing Then
                 objIPCServiceClient = New IPCServiceProxy()
-                objIPCServiceClient.Service().SetCurrentState(100, Data.StatusData.StatusStates.Running)
+                objIPCServiceClient.Service().SetCurrentState(100, Data.StatusData.StatusStates.Complete)
                 objIPCServiceClient = Nothing
             Else
                 objIPCServiceClient = New IPCServiceProxy()
-                objIPCServiceClient.Service().SetCurrentState(0, Data.StatusData.StatusStates.Initializing)
+                objIPCServiceClient.Service().SetCurrentState(0, Data.StatusData.StatusStates.NotUpgrading)
                 objIPCServiceClient = Nothing
                 CheckForUpgrade()
             End If
@@ -513,7 +513,7 @@ Partial Public Class Upgrade
         Dim objIPCServiceClient As MICASAgent.Lib.IPCServiceProxy
 
         objIPCServiceClient = New IPCServiceProxy()
-        objIPCServiceClient.Service().SetCurrentState(0, Data.StatusData.StatusStates.PerformingInstall)
+        objIPCServiceClient.Service().SetCurrentState(0, Data.StatusData.StatusStates.Upgrading)
         objIPCServiceClient = Nothing
         ctlUploadDialogHeading.Text = Localize("ctlUploadDialogHeading.Upgrading", "Installing Upgrade")
 
@@ -564,7 +564,7 @@ Partial Public Class Upgrade
         'download the file that needs to be updated
         Try
             objIPCServiceClient = New IPCServiceProxy()
-            objIPCServiceClient.Service().SetCurrentState(0, Data.StatusData.StatusStates.PerformingInstall)
+            objIPCServiceClient.Service().SetCurrentState(0, Data.StatusData.StatusStates.Upgrading)
             objIPCServiceClient = Nothing
             ctlUploadDialogHeading.Text = Localize("ctlUploadDialogHeading.Installing", "Installing Plug-in")
 
@@ -621,7 +621,7 @@ Partial Public Class Upgrade
 
             UpgradeClient = Data.AppUpdateHistory.AppUpdateHistoryMethods.Automatic
         Else
-            UpgradeClient = Data.AppUpdateHistory.AppUpdateHistoryMethods.Manual
+            UpgradeClient = Data.AppUpdateHistory.AppUpdateHistoryMethods.ManualFileUpload
             If (strFileName <> String.Empty) Then
                 If (System.IO.Path.GetExtension(strFileName).ToLower() = ".zip") Then
                     ctlFile.PostedFile.SaveAs(strDestPath)
@@ -644,7 +644,7 @@ Partial Public Class Upgrade
         pnlManualUpdate.DefaultButton = "lnkManualUpgradeCancel"
 
         objIPCServiceClient = New IPCServiceProxy()
-        objIPCServiceClient.Service().SetCurrentState(0, Data.StatusData.StatusStates.PerformingInstall)
+        objIPCServiceClient.Service().SetCurrentState(0, Data.StatusData.StatusStates.Upgrading)
         objIPCServiceClient = Nothing
 
         'send update status
@@ -662,7 +662,7 @@ Partial Public Class Upgrade
 
             'reset status
             Dim objIPCServices As New IPCServiceProxy()
-            objIPCServices.Service().SetCurrentState(0, Data.StatusData.StatusStates.Initializing)
+            objIPCServices.Service().SetCurrentState(0, Data.StatusData.StatusStates.NotUpgrading)
             objIPCServices = Nothing
             pnlProgressBar.Visible = False
 

@@ -8,7 +8,7 @@ Public Class SnmpWalk
     Inherits PageBase
 
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
-        CheckPermission(AuthorizationRolePermission.PermissionTypes.ViewReportSNMPWalk)
+        CheckPermission(AuthorizationRolePermission.PermissionTypes.View)
 
         LocalizePage()
 
@@ -77,7 +77,7 @@ Public Class SnmpWalk
                 lblOID.Text = Server.HtmlEncode(result.Value.OID)
                 lblValue.Text = Server.HtmlEncode(result.Value.Value)
 
-                If Array.IndexOf(Globals.KeyOIDs(MfpDevice.DeviceTypes.SNMPDevice), result.Value.OID) >= 0 Then
+                If Array.IndexOf(Globals.KeyOIDs(MfpDevice.DeviceTypes.Printer), result.Value.OID) >= 0 Then
                     ctlRow.Attributes("class") = "Highlight"
 
                     Select Case result.Value.OID

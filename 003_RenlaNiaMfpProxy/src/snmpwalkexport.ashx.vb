@@ -11,7 +11,7 @@ Public Class SnmpWalkExport
 
     Sub ProcessRequest(ByVal context As System.Web.HttpContext) Implements System.Web.IHttpHandler.ProcessRequest
 
-        CheckPermission("snmpwalk.aspx", AuthorizationRolePermission.PermissionTypes.Export)
+        CheckPermission("snmpwalk.aspx", AuthorizationRolePermission.PermissionTypes.View)
 
         Dim address As String = context.Request("address").ToString
         Dim connDetail As String = ""

@@ -63,7 +63,9 @@ Namespace System.Data.SqlServerCe
             If Inner IsNot Nothing Then Throw New InvalidOperationException("The connection is already open.")
             If mPath = "" Then Throw New InvalidOperationException("The connection string names no Data Source.")
 
-            Dim connection As New SqliteConnection(New SqliteConnectionStringBuilder With {.DataSource = mPath}.ConnectionString)
+            ' No enlistment in an ambient transaction: Mono's WCF leaves TransactionScopes on its threads,
+            ' and an enlisted connection would hold the database's write lock until they end.
+            Dim connection As New SqliteConnection(New SqliteConnectionStringBuilder With {.DataSource = mPath, .Enlist = False}.ConnectionString)
             Try
                 SqlCeException.Wrap(Sub() connection.Open(), mPath)
             Catch

@@ -429,7 +429,7 @@ Public Class AlertsPanel
     ctlLocal = Nothing
     If Firmware Is Nothing Then Return True
     Select Case Firmware.Status
-      Case MICASAgent.Lib.Data.FirmwareUpdate.FirmwareUpdateStatus.Queued
+      Case MICASAgent.Lib.Data.FirmwareUpdate.FirmwareUpdateStatus.Scheduled
         ' MinValue means the update was queued to run immediately.
         If Firmware.ScheduledDateTime = DateTime.MinValue Then
           lblMessage.Text = Localize("FirmwareUpdateStatus.Immediate", "Firmware Update is scheduled (immediate).")

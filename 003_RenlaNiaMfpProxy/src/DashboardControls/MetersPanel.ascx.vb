@@ -309,23 +309,23 @@ Partial Public Class MetersPanel
         ' Matched in lower case, so the markup's CommandArgument casing does not matter; an
         ' argument not listed here does nothing and no reload happens.
         Select Case lnkSort.CommandArgument.ToLower
-            Case "customer" : ReloadData(DeviceMeter.DeviceMeterSortOrders.SortByCustomer)
-            Case "model" : ReloadData(DeviceMeter.DeviceMeterSortOrders.SortByModel)
-            Case "location" : ReloadData(DeviceMeter.DeviceMeterSortOrders.SortByLocation)
-            Case "serial" : ReloadData(DeviceMeter.DeviceMeterSortOrders.SortBySerial)
-            Case "startmonocount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.SortByStartMonoCount)
-            Case "startcolorcount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.SortByStartColorCount)
-            Case "starttotalcount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.SortByStartTotalCount)
-            Case "endmonocount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.SortByEndMonoCount)
-            Case "endcolorcount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.SortByEndColorCount)
-            Case "endtotalcount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.SortByEndTotalCount)
-            Case "periodmonocount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.SortByPeriodMonoCount)
-            Case "periodcolorcount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.SortByPeriodColorCount)
-            Case "periodtotalcount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.SortByPeriodTotalCount)
-            Case "startscancount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.SortByStartScanCount)
-            Case "endscancount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.SortByEndScanCount)
-            Case "periodscancount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.SortByPeriodScanCount)
-            Case "manufacturer" : ReloadData(DeviceMeter.DeviceMeterSortOrders.SortByManufacturer)
+            Case "customer" : ReloadData(DeviceMeter.DeviceMeterSortOrders.Customer)
+            Case "model" : ReloadData(DeviceMeter.DeviceMeterSortOrders.Model)
+            Case "location" : ReloadData(DeviceMeter.DeviceMeterSortOrders.Location)
+            Case "serial" : ReloadData(DeviceMeter.DeviceMeterSortOrders.SerialNumber)
+            Case "startmonocount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.StartMonoCount)
+            Case "startcolorcount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.StartColorCount)
+            Case "starttotalcount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.StartTotalCount)
+            Case "endmonocount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.EndMonoCount)
+            Case "endcolorcount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.EndColorCount)
+            Case "endtotalcount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.EndTotalCount)
+            Case "periodmonocount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.PeriodMonoCount)
+            Case "periodcolorcount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.PeriodColorCount)
+            Case "periodtotalcount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.PeriodTotalCount)
+            Case "startscancount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.StartScanCount)
+            Case "endscancount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.EndScanCount)
+            Case "periodscancount" : ReloadData(DeviceMeter.DeviceMeterSortOrders.PeriodScanCount)
+            Case "manufacturer" : ReloadData(DeviceMeter.DeviceMeterSortOrders.Manufacturer)
         End Select
 
         lnkSort = Nothing
@@ -336,7 +336,7 @@ Partial Public Class MetersPanel
             If ViewState("SortOrder") Is Nothing Then
                 ' Default.
                 If Request("SortOrder") Is Nothing OrElse Request("SortOrder") = String.Empty Then
-                    ViewState("SortOrder") = DeviceMeter.DeviceMeterSortOrders.SortByModel
+                    ViewState("SortOrder") = DeviceMeter.DeviceMeterSortOrders.Model
                 Else
                     ViewState("SortOrder") = Request("SortOrder")
                 End If

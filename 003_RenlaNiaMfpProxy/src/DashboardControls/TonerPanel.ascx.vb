@@ -58,7 +58,7 @@ Public Class TonerPanel
         ' The query carries the current threshold and sort so the export matches the list, for
         ' example
         ' "...dashboard.Export.ashx?type=Toner&threshold=25&sortorder=DeviceOwner&sortdescending=False".
-        Return VirtualPathUtility.ToAbsolute(String.Format("{4}?type={0}&threshold={1}&sortorder={2}&sortdescending={3}", Dashboard.ExportType.Toner, SelectedTonerLevel, SortOrder.ToString(), Descending.ToString(), VirtualPathUtility.ToAbsolute("~/dashboardcontrols/dashboard.Export.ashx")))
+        Return System.Web.VirtualPathUtility.ToAbsolute(String.Format("{4}?type={0}&threshold={1}&sortorder={2}&sortdescending={3}", Dashboard.ExportType.Toner, SelectedTonerLevel, SortOrder.ToString(), Descending.ToString(), System.Web.VirtualPathUtility.ToAbsolute("~/dashboardcontrols/dashboard.Export.ashx")))
     End Function
 
     Public Sub LoadData(ByVal ResetPage As Boolean)
@@ -263,10 +263,10 @@ Public Class TonerPanel
                 Case Data.FirmwareUpdate.FirmwareUpdateStatus.Downloading
                     lblMessage.Text = "Downloading Firmware Update"
                     Return False
-                Case Data.FirmwareUpdate.FirmwareUpdateStatus.Updating
+                Case Data.FirmwareUpdate.FirmwareUpdateStatus.SendingToMFP
                     lblMessage.Text = "Sending Firmware Update to MFP"
                     Return False
-                Case Data.FirmwareUpdate.FirmwareUpdateStatus.Successful
+                Case Data.FirmwareUpdate.FirmwareUpdateStatus.Complete
                     lblMessage.Text = "Firmware was updated to " & update.NewVersion & " on " & update.ScheduledDateTime.ToShortDateString
                     Return True
                 Case Data.FirmwareUpdate.FirmwareUpdateStatus.Failed
@@ -378,9 +378,9 @@ Public Class TonerPanel
         Dim lnkSort As LinkButton = DirectCast(sender, LinkButton)
         Select Case lnkSort.CommandArgument.ToLower
             Case "customer"
-                ReloadData(MICASAgent.Lib.Models.DeviceTonerLevel.DeviceTonerLevelSortOrders.DeviceOwner)
+                ReloadData(MICASAgent.Lib.Models.DeviceTonerLevel.DeviceTonerLevelSortOrders.Customer)
             Case "model"
-                ReloadData(MICASAgent.Lib.Models.DeviceTonerLevel.DeviceTonerLevelSortOrders.ModelName)
+                ReloadData(MICASAgent.Lib.Models.DeviceTonerLevel.DeviceTonerLevelSortOrders.Model)
             Case "location"
                 ReloadData(MICASAgent.Lib.Models.DeviceTonerLevel.DeviceTonerLevelSortOrders.Location)
             Case "serial"
@@ -396,13 +396,13 @@ Public Class TonerPanel
             Case "tonerblack"
                 ReloadData(MICASAgent.Lib.Models.DeviceTonerLevel.DeviceTonerLevelSortOrders.TonerBlack)
             Case "monocount"
-                ReloadData(MICASAgent.Lib.Models.DeviceTonerLevel.DeviceTonerLevelSortOrders.Monochrome)
+                ReloadData(MICASAgent.Lib.Models.DeviceTonerLevel.DeviceTonerLevelSortOrders.MonoCount)
             Case "colorcount"
-                ReloadData(MICASAgent.Lib.Models.DeviceTonerLevel.DeviceTonerLevelSortOrders.Color)
+                ReloadData(MICASAgent.Lib.Models.DeviceTonerLevel.DeviceTonerLevelSortOrders.ColorCount)
             Case "totalcount"
-                ReloadData(MICASAgent.Lib.Models.DeviceTonerLevel.DeviceTonerLevelSortOrders.Total)
+                ReloadData(MICASAgent.Lib.Models.DeviceTonerLevel.DeviceTonerLevelSortOrders.TotalCount)
             Case "scancount"
-                ReloadData(MICASAgent.Lib.Models.DeviceTonerLevel.DeviceTonerLevelSortOrders.Scan)
+                ReloadData(MICASAgent.Lib.Models.DeviceTonerLevel.DeviceTonerLevelSortOrders.ScanCount)
             Case "manufacturer"
                 ReloadData(MICASAgent.Lib.Models.DeviceTonerLevel.DeviceTonerLevelSortOrders.Manufacturer)
         End Select
@@ -418,7 +418,7 @@ Public Class TonerPanel
         Get
             If ViewState("SortOrder") Is Nothing Then
                 If Request("SortOrder") Is Nothing OrElse Request("SortOrder") = String.Empty Then
-                    ViewState.Item("SortOrder") = Models.DeviceTonerLevel.DeviceTonerLevelSortOrders.DeviceOwner
+                    ViewState.Item("SortOrder") = Models.DeviceTonerLevel.DeviceTonerLevelSortOrders.Customer
                 Else
                     ViewState.Item("SortOrder") = Request("SortOrder")
                 End If

@@ -58,7 +58,7 @@ Namespace DashboardControls
 
             Dim s As DateTime = Now
 
-            CheckPermission("dashboard.aspx", RenlaNia.MICASAgent.Lib.Data.AuthorizationRolePermission.PermissionTypes.Read)
+            CheckPermission("dashboard.aspx", RenlaNia.MICASAgent.Lib.Data.AuthorizationRolePermission.PermissionTypes.View)
 
             context.Response.Cache.SetCacheability(HttpCacheability.NoCache)
             DataType = [Enum].Parse(GetType(DataTypes), GetQueryValue(context, "datatype", DataType.ToString()))

@@ -61,7 +61,7 @@ Namespace Data
         ''' so the two can be compared directly. Detail must not be Nothing, because ToString is
         ''' called on it. Any other part that is Nothing adds nothing between its separators.
         ''' </summary>
-        Public Shared Function CreateKey(MFPFeature As String, MFPProperty As String, MFPSetting As String, SubFeature As String, Detail As String) As String
+        Public Shared Function CreateKey(MFPFeature As String, MFPProperty As String, MFPSetting As String, Optional SubFeature As String = "", Optional Detail As String = "") As String
 
             ' MFPDetail_OSA names are zero-padded to two digits. Without this, "application_1"
             ' would never match "application_01" from key. Values from "application_10" upward
