@@ -13,7 +13,7 @@
     <li><a href="devicediscovery.aspx">Device discovery</a></li>
     <li><a href="Computers.aspx">Computers</a> and <a href="Centro.aspx">Centro</a></li>
     <li><a href="AuthorityGroups.aspx">Authority groups</a> and <a href="LimitGroups.aspx">limit groups</a></li>
-    <li><a href="Settings.aspx">Settings</a>, <a href="LocalizationManager.aspx">localization</a>, <a href="Troubleshooting.aspx">troubleshooting</a>, <a href="Upgrade.aspx">upgrade</a></li>
+    <li><a href="Settings.aspx">Settings</a>, <a href="LocalizationManager.aspx">localization</a>, <a href="Troubleshooting.aspx">troubleshooting</a>, <a href="upgrade.aspx">upgrade</a></li>
   </ul>
 </form>
 </body>

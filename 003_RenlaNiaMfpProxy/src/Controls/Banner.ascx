@@ -10,6 +10,6 @@
   <a href="Settings.aspx">Settings</a> |
   <a href="LocalizationManager.aspx">Localization</a> |
   <a href="Troubleshooting.aspx">Troubleshooting</a> |
-  <a href="Upgrade.aspx">Upgrade</a> |
+  <a href="upgrade.aspx">Upgrade</a> |
   <a href="login.aspx">Log in</a>
 </div>
