@@ -1,5 +1,6 @@
 <%@ Page Language="C#" AutoEventWireup="false" Inherits="RenlaNia.MfpProxy.Settings" %>
 <%@ Register TagPrefix="uc" TagName="Banner" Src="~/Controls/Banner.ascx" %>
+<%@ Register TagPrefix="uc" TagName="AutoUpgradeConfig" Src="~/AutoUpgradeConfig.ascx" %>
 <!DOCTYPE html>
 <html>
 <head runat="server" id="Head1">
@@ -35,6 +36,11 @@
       </table>
     </asp:Panel>
     <p><asp:LinkButton ID="lnkSaveWebProxy" runat="server" Text="Save" /></p>
+  </fieldset>
+
+  <fieldset>
+    <legend>Automatic Updates</legend>
+    <uc:AutoUpgradeConfig ID="ctlAutoUpgradeConfig" runat="server" />
   </fieldset>
 </form>
 </body>

@@ -256,6 +256,9 @@ Public Class DatabaseTests
         Assert.Equal(older.FileName, latest.FileName)
         Assert.Equal(AppUpdateHistory.AppUpdateHistoryMethods.ManualFileUpload, latest.UpdateMethod)
         Assert.Equal(newer.ID, provider.GetLatestAppUpdateHistoryByStatus(AppUpdateHistory.AppUpdateHistoryStatus.Failed).ID)
+        ' No install is left in progress: an agent a later test starts within three minutes would
+        ' report it to the (unreachable) cloud in CheckUpgradeStatus and fail to start.
+        provider.UpdateAppUpdateHistory(older.ID, AppUpdateHistory.AppUpdateHistoryStatus.Failed)
     End Sub
 
     <Fact>

@@ -49,7 +49,7 @@ namespace Torvalix.BusinessObjects
 			OsaConfigurations copy = new OsaConfigurations(MfpUrl, EventManagerUrl, CacheTimeout, UseSSL, CloseSessionOnDeviceLogout, MultiPageScanPromptPage, FrontBackScanPromptPage);
 			copy["scanService"] = this["scanService"];
 			copy["accountingService"] = this["accountingService"];
-			copy["scanMethod"] = new Service(ScanMethod);
+			copy["scanMethod"] = new Configuration.Service(ScanMethod);
 			copy["transferServices"] = new TransferServices(TransferServices);
 			return copy;
 		}
@@ -102,17 +102,17 @@ namespace Torvalix.BusinessObjects
 		/// Gets the transfer method scans use (its Id: FTP, HTTPPUT or SMB).
 		/// </summary>
 		[ConfigurationProperty("scanMethod")]
-		public Service ScanMethod
+		public Configuration.Service ScanMethod
 		{
-			get { return (Service)this["scanMethod"]; }
+			get { return (Configuration.Service)this["scanMethod"]; }
 		}
 
 		/// <summary>
 		/// Gets the transfer service scans are delivered to, or null when none is named.
 		/// </summary>
-		public Service ScanService
+		public Configuration.Service ScanService
 		{
-			get { return TransferServices[(string)this["scanService"]]; }
+			get { return TransferServices[ScanServiceId]; }
 		}
 
 		[ConfigurationProperty("scanService", DefaultValue = "")]

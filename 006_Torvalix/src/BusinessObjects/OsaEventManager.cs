@@ -161,7 +161,7 @@ namespace Torvalix.BusinessObjects
 
                     //is customized scan sequence?
                     string promptUrl = null;
-                    if ((job.CustomScan & ScanJobPromptEnum.Multipage) != 0 || job.CurrentPage > 2)
+                    if (((ScanJobPromptEnum)job.CustomScan & ScanJobPromptEnum.Multipage) != 0 || job.CurrentPage > 2)
                     {
                         promptUrl = job.Device.ConfigSettings.MultiPageScanPromptPage;
                         if (String.IsNullOrEmpty(promptUrl))
@@ -169,7 +169,7 @@ namespace Torvalix.BusinessObjects
                             throw new OsaJobException(job, Resource.ResourceManager["Exception.MissingMultiPagePromptUrl"]);
                         }
                     }
-                    else if ((job.CustomScan & ScanJobPromptEnum.FrontBack) != 0 && job.CurrentPage == 1)
+                    else if (((ScanJobPromptEnum)job.CustomScan & ScanJobPromptEnum.FrontBack) != 0 && job.CurrentPage == 1)
                     {
                         promptUrl = job.Device.ConfigSettings.FrontBackScanPromptPage;
                         if (String.IsNullOrEmpty(promptUrl))
@@ -178,7 +178,7 @@ namespace Torvalix.BusinessObjects
                         }
                     }
 
-                    if ((job.CustomScan & ScanJobPromptEnum.FrontBack) != 0 && job.CurrentPage == 2)
+                    if (((ScanJobPromptEnum)job.CustomScan & ScanJobPromptEnum.FrontBack) != 0 && job.CurrentPage == 2)
                     {
                         job.NotifyEnd();
                     }

@@ -6,6 +6,7 @@ namespace Torvalix.BusinessObjects
 
 	using log4net;
 
+	using Torvalix.BusinessObjects.Device;
 	using Torvalix.BusinessObjects.Event;
 	using Torvalix.BusinessObjects.Job;
 
@@ -116,7 +117,8 @@ namespace Torvalix.BusinessObjects
 		protected internal virtual void OnExited(OsaEventArgs e) { Raise(Exited, e, "Exited"); }
 
 		/// <summary>
-		/// Raises Logout; when the configuration says so, the session then ends with its jobs.
+		/// Raises Logout; when the configuration says so, the session then ends: it leaves its device
+		/// and its jobs are forgotten.
 		/// </summary>
 		protected internal virtual void OnLogout(OsaLogoutEventArgs e)
 		{
@@ -125,6 +127,11 @@ namespace Torvalix.BusinessObjects
 			{
 				log.Info("Closing " + this.ToString());
 				RemoveSession(_remoteAddress);
+				OsaDevice device = OsaDeviceManager.GetManager().GetDeviceById(_deviceId);
+				if (device != null && device.OsaSession == this)
+				{
+					device.SetDeviceSession(null);
+				}
 				OsaJobManager.GetJobManager().Clear(this);
 			}
 		}

@@ -702,60 +702,60 @@ namespace Torvalix.BusinessObjects.Modules
 				}
 				#endregion
 			}
-			catch(OsaSessionTimeoutException e)
+			catch(OsaSessionTimeoutException ex)
 			{
 				if (log.IsErrorEnabled)
 				{
-					log.Error("Error in AcquireRequestState method, error: " + e.Message);
+					log.Error("Error in AcquireRequestState method, error: " + ex.Message);
 				}
 
-				throw e;
+				throw ex;
 			}
-			catch(ArgumentOutOfRangeException e)
+			catch(ArgumentOutOfRangeException ex)
 			{
 				if (log.IsErrorEnabled)
 				{
-					log.Error("Error in AcquireRequestState method, error: " + e.Message);
+					log.Error("Error in AcquireRequestState method, error: " + ex.Message);
 				}
 				// intentionally do nothing here. This is just DBC, adding this for not disturbing debugging
 			}
-			catch(ArgumentNullException e)
+			catch(ArgumentNullException ex)
 			{
 				if (log.IsErrorEnabled)
 				{
-					log.Error("Error in AcquireRequestState method, error: " + e.Message);
+					log.Error("Error in AcquireRequestState method, error: " + ex.Message);
 				}
 							// intentionally do nothing here. This is just DBC, adding this for not disturbing debugging
 			}
-			catch(NullReferenceException e)
+			catch(NullReferenceException ex)
 			{
 				if (log.IsErrorEnabled)
 				{
-					log.Error("Error in AcquireRequestState method, error: " + e.Message);
+					log.Error("Error in AcquireRequestState method, error: " + ex.Message);
 				}
 							// intentionally do nothing here. This is just DBC, adding this for not disturbing debugging
 			}
-			catch(ArgumentException e)
+			catch(ArgumentException ex)
 			{
 				if (log.IsErrorEnabled)
 				{
-					log.Error("Error in AcquireRequestState method, error: " + e.Message);
+					log.Error("Error in AcquireRequestState method, error: " + ex.Message);
 				}
 							// intentionally do nothing here. This is just DBC, adding this for not disturbing debugging
 			}
-			catch(NotSupportedException e)
+			catch(NotSupportedException ex)
 			{
 				if (log.IsErrorEnabled)
 				{
-					log.Error("Error in AcquireRequestState method, error: " + e.Message);
+					log.Error("Error in AcquireRequestState method, error: " + ex.Message);
 				}
 							// intentionally do nothing here. This is just DBC, adding this for not disturbing debugging
 			}
-			catch(IndexOutOfRangeException e)
+			catch(IndexOutOfRangeException ex)
 			{
 				if (log.IsErrorEnabled)
 				{
-					log.Error("Error in AcquireRequestState method, error: " + e.Message);
+					log.Error("Error in AcquireRequestState method, error: " + ex.Message);
 				}
 							// intentionally do nothing here. This is just DBC, adding this for not disturbing debugging
 			}
