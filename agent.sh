@@ -3,6 +3,8 @@
 # mono-service, inside a network namespace made for the run: its SSDP and mDNS code sends
 # multicast on every interface, and nothing may leave this machine.
 #   bash agent.sh start   |   bash agent.sh stop   |   bash agent.sh exec <command...>
+#   bash agent.sh cloud <url>   points the agent's cloud settings (AgentServicesURL, RenlaNiaURL in the
+#                               database) at the cloud services, e.g. the stand-in in stubs/CloudStandIn
 set -euo pipefail
 root="$(cd "$(dirname "$0")" && pwd)/deploy"
 ns="${MICAS_NETNS:-micas}"
@@ -31,5 +33,13 @@ case "${1:-}" in
   exec)
     shift; exec ip netns exec "$ns" "$@"
     ;;
-  *) echo "usage: $0 start|stop|exec <command...>"; exit 2 ;;
+  cloud)
+    python3 - "$2" <<'PY'
+import sqlite3, sys
+db = sqlite3.connect("/usr/share/Contoso/MICAS Agent/micas-agent.sdf", timeout=10)
+db.execute("UPDATE System SET AgentServicesURL = ?, RenlaNiaURL = ?", (sys.argv[1], sys.argv[1]))
+db.commit()
+PY
+    ;;
+  *) echo "usage: $0 start|stop|exec <command...>|cloud <url>"; exit 2 ;;
 esac

@@ -41,7 +41,9 @@ Public NotInheritable Class AgentFixture
         ' The listener is logged before its host has started; the first answer tells it is up.
         Do Until Now > dtmUntil
             Try
-                WebRequest.Create("http://127.0.0.1:8080/status").GetResponse().Close()
+                Dim objProbe As HttpWebRequest = CType(WebRequest.Create("http://127.0.0.1:8080/status"), HttpWebRequest)
+                objProbe.KeepAlive = False
+                objProbe.GetResponse().Close()
                 Exit Do
             Catch ex As WebException
                 Threading.Thread.Sleep(250)
@@ -85,6 +87,8 @@ Public Class AgentTests
     Friend Shared Function Request(Url As String, Optional Method As String = "GET", Optional Headers As Dictionary(Of String, String) = Nothing, Optional Body As String = Nothing) As HttpWebResponse
         Dim objRequest As HttpWebRequest = CType(WebRequest.Create(Url), HttpWebRequest)
         objRequest.AllowAutoRedirect = False
+        ' A connection kept from before an agent restart would be dead.
+        objRequest.KeepAlive = False
         objRequest.Method = Method
         objRequest.Timeout = 120000
         If Headers IsNot Nothing Then

@@ -416,12 +416,11 @@ Public Class WebSiteTests
 
     <Fact>
     Public Sub UpgradeListsTheInstalledComponentsAndAutoUpgradeConfigSavesTheSetting()
-        Dim objSaved As MfpHelperSettings = mobjProvider.GetMfpHelperSettings()
         Dim objAutomatic As AutomaticUpdateSettings = mobjProvider.GetAutomaticUpdateSettings()
         Dim blnEnabled As Boolean = objAutomatic Is Nothing OrElse Not objAutomatic.IsConfigured OrElse objAutomatic.IsEnabled
-        mobjProvider.UpdateServerUrlSettings(UpdateServerStandIn.Url, objSaved.RenlaNiaURL)
         Try
-            Using objServer As New UpdateServerStandIn, objRequired As New RequireAuthentication(True)
+            Using objCloud As New CloudStandInFixture, objRequired As New RequireAuthentication(True)
+                objCloud.RegisterAgent()
                 Dim objBrowser As Browser = SignIn(Admin)
                 objBrowser.Get("Settings.aspx")
                 Assert.Equal(blnEnabled, objBrowser.Field("ctlAutoUpgradeConfig$chkAutomaticUpdateEnabled") IsNot Nothing)
@@ -430,62 +429,15 @@ Public Class WebSiteTests
                 Assert.Equal(Not blnEnabled, mobjProvider.GetAutomaticUpdateSettings().IsEnabled)
 
                 objBrowser.Get("upgrade.aspx")
-                Assert.Equal({"MICAS Agent"}, objBrowser.Texts("lblName"))
-                Assert.Equal(objServer.AgentVersion, objBrowser.Text("lblCurrentVersion"))
+                Assert.Equal({"MICASAgent"}, objBrowser.Texts("lblName"))
+                Assert.Equal(Globals.ToLongString(GetType(UpdateUtilities).Assembly.GetName().Version), objBrowser.Text("lblCurrentVersion"))
                 Assert.Equal(If(blnEnabled, "Manually", "Automatically"), objBrowser.Text("lblUpdatesInfo"))
                 Assert.Equal(Not blnEnabled, objBrowser.Field("chkAutomaticUpdateEnabled") IsNot Nothing)
             End Using
         Finally
             mobjProvider.SaveAutomaticUpdateSetting(blnEnabled)
-            mobjProvider.UpdateServerUrlSettings(objSaved.AgentServicesURL, objSaved.RenlaNiaURL)
         End Try
     End Sub
-
-    ''' <summary>
-    ''' The update server's package list, until the cloud has its stand-in: it answers the agent's
-    ''' Packages/Updates query with the agent at the version the query names and every plug-in the
-    ''' agent posts at its own version, all of them current.</summary>
-    Private NotInheritable Class UpdateServerStandIn
-        Implements IDisposable
-        Public Const Url As String = "http://127.0.0.1:8099/"
-        Private ReadOnly mobjListener As New HttpListener
-        Public AgentVersion As String
-
-        Public Sub New()
-            mobjListener.Prefixes.Add(Url)
-            mobjListener.Start()
-            Dim objThread As New Threading.Thread(AddressOf Serve) With {.IsBackground = True}
-            objThread.Start()
-        End Sub
-
-        Private Sub Serve()
-            Do
-                Dim objContext As HttpListenerContext
-                Try
-                    objContext = mobjListener.GetContext()
-                Catch ex As Exception
-                    Return
-                End Try
-                If objContext.Request.Url.AbsolutePath.EndsWith("/Packages/Updates") Then
-                    AgentVersion = Regex.Match(objContext.Request.QueryString("$filter"), "AgentVersion eq '([^']*)'").Groups(1).Value
-                    Dim objPosted As AgentPluginsList = JsonConvert.DeserializeObject(Of AgentPluginsList)(New StreamReader(objContext.Request.InputStream).ReadToEnd())
-                    Dim objAgent As New AgentPlugin With {.Name = "MICASAgent", .FriendlyName = "MICAS Agent", .VersionString = AgentVersion}
-                    Dim lstPackages As List(Of AgentAppInstallPackage) = {objAgent}.Concat(If(objPosted.Plugins, New List(Of AgentPlugin))).Select(
-                        Function(p) New AgentAppInstallPackage With {.AgentPlugin = p, .AgentInstallPackage = New AgentInstallPackage With {.Version = p.Version}}).ToList()
-                    Dim arrBody() As Byte = Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(New With {.value = lstPackages}))
-                    objContext.Response.ContentType = "application/json"
-                    objContext.Response.OutputStream.Write(arrBody, 0, arrBody.Length)
-                Else
-                    objContext.Response.StatusCode = 404
-                End If
-                objContext.Response.Close()
-            Loop
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            mobjListener.Close()
-        End Sub
-    End Class
 
     <Fact>
     Public Sub PagerMovesWithinItsPagesAndTellsWhereItWas()
