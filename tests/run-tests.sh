@@ -17,6 +17,8 @@ if ! ip netns exec "$ns" ip link show micas0 >/dev/null 2>&1; then
   ip netns exec "$ns" ip link set micas0 up
   ip netns exec "$ns" ip link set micas1 up
 fi
+# What a run that crashed left running there (an agent holds port 8080) would answer for this one.
+ip netns pids "$ns" | xargs -r kill 2>/dev/null; sleep 1
 out="$(mktemp)"
 ip netns exec "$ns" mono "$runner" tests/RenlaNia.Tests/bin/Debug/RenlaNia.Tests.dll -parallel none "$@" 2>&1 | tee "$out"
 rc=${PIPESTATUS[0]}

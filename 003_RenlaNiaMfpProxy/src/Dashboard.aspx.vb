@@ -1,3 +1,4 @@
+Imports System.Web.UI
 Imports RenlaNia.MICASAgent.Lib.Data
 
 ''' <summary>
@@ -13,9 +14,25 @@ Public Class Dashboard
     Public Enum ExportType
         Meters = 0
         Toner = 1
-        Alerts = 2
         Summary = 3
     End Enum
+
+    Protected WithEvents ctlOverviewPanel As DashboardControls.OverviewPanel
+    Protected WithEvents ctlAlertsPanel As DashboardControls.AlertsPanel
+
+    Private Sub Page_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
+        CheckPermission(AuthorizationRolePermission.PermissionTypes.View)
+    End Sub
+
+    ''' <summary>
+    ''' The overview tells, once its data is in, whether the cloud has alerts on for this agent: the
+    ''' alerts panel then loads by a postback to its update panel, or else is hidden.
+    ''' </summary>
+    Private Sub ctlOverviewPanel_EnableAlerts(ByVal Enable As Boolean) Handles ctlOverviewPanel.EnableAlerts
+        Dim strScript As String = "jQuery('#ctlAlertsSection').hide();"
+        If Enable Then strScript = "__doPostBack('" & ctlAlertsPanel.FindControl("pnlAlerts").ClientID & "', '');"
+        ScriptManager.RegisterStartupScript(Me, GetType(Dashboard), "EnableAlerts", strScript, True)
+    End Sub
 
     ''' <summary>
     ''' The address of the local device registered under the cloud's device ID: "USB" for a USB

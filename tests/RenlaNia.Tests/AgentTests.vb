@@ -230,7 +230,11 @@ Public Class AgentTests
         objService.StartHttpListener()
         Try
             Assert.Equal(HttpStatusCode.OK, WaitFor("http://127.0.0.1:8090/status").StatusCode)
+            ' The listener is killed as OnStop would, so that its Stopped event doesn't rebuild it
+            ' first: that rebuild would race the watchdog's, which aborts a host still being made.
+            objType.GetField("mblnIsStopping", flags).SetValue(objService, True)
             CType(objType.GetField("mobjController", flags).GetValue(objService), HttpListenerController).Stop()
+            objType.GetField("mblnIsStopping", flags).SetValue(objService, False)
             objService.CheckHttpServiceListener(Nothing, Nothing)
             Assert.Equal(HttpStatusCode.OK, WaitFor("http://127.0.0.1:8090/status").StatusCode)
         Finally

@@ -16,7 +16,8 @@ Public NotInheritable Class CloudStandInFixture
     Private ReadOnly mobjProcess As Process
     Private ReadOnly mobjSaved As MfpHelperSettings = New SqlCeProvider().GetMfpHelperSettings()
 
-    Public Sub New()
+    ''' <summary>Arguments are the stand-in's further options, such as --firmware.</summary>
+    Public Sub New(Optional Arguments As String = "")
         Dim strExe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "CloudStandIn", "bin", "Debug", "CloudStandIn.exe")
         ' An agent package at version 1.0.0, for the update lists.
         Dim strPackage As String = Path.Combine(Path.GetTempPath(), "micas-agent-package.zip")
@@ -25,7 +26,7 @@ Public NotInheritable Class CloudStandInFixture
                 objWriter.Write("agent package")
             End Using
         End Using
-        mobjProcess = Process.Start(New ProcessStartInfo("mono", """" & strExe & """ --quiet --port 8099 --customer ""Acme Print:" & Key & """ --package """ & strPackage & ":MICASAgent:1.0.0""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        mobjProcess = Process.Start(New ProcessStartInfo("mono", """" & strExe & """ --quiet --port 8099 --customer ""Acme Print:" & Key & """ --package """ & strPackage & ":MICASAgent:1.0.0"" " & Arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         mobjProcess.BeginOutputReadLine()
         Call New SqlCeProvider().UpdateServerUrlSettings(Url, Url)
         For intTry As Integer = 1 To 60

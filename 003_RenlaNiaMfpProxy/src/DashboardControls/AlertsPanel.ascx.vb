@@ -132,7 +132,7 @@ Public Class AlertsPanel
         xLiteral.Text = Server.HtmlEncode(Alert.Description)
         xSubUnitType.Text = GetSubUnitType(Alert.SubUnitType)
         ' Shows name and number, e.g. "Jam (8)". An unlisted code shows only " (29)".
-        xAlertCode.Text = GetAlertCode(Alert.AlertCode.ToString) & " (" & Convert.ToInt32(Alert.AlertCode) & ")"
+        xAlertCode.Text = GetAlertCode(Convert.ToInt32(Alert.AlertCode).ToString) & " (" & Convert.ToInt32(Alert.AlertCode) & ")"
         xSubUnitName.Text = Server.HtmlEncode(StrConv(Alert.SubUnitName, vbProperCase))
         ' Critical is red, Warning is yellow, and any other level is orange.
         Select Case Alert.SeverityLevel
