@@ -168,8 +168,8 @@ Public Class OsaEventManager
     Public Function RetrieveLCLCache(ByVal Device As MfpDevice) As LCL_TYPE
         Dim strFolder As String = GetCacheFolder()
         Dim objLCL As LCL_TYPE = Nothing
-        If File.Exists(Path.Combine(strFolder, Device.ID & " Lcl.xml")) Then
-            Dim lclStream As Stream = File.OpenRead(Path.Combine(strFolder, Device.ID & " Lcl.xml"))
+        If File.Exists(Path.Combine(strFolder, Device.ID & " LCL.xml")) Then
+            Dim lclStream As Stream = File.OpenRead(Path.Combine(strFolder, Device.ID & " LCL.xml"))
             Dim serial As New XmlSerializer(GetType(LCL_TYPE))
             objLCL = CType(serial.Deserialize(lclStream), LCL_TYPE)
             serial = Nothing
@@ -794,6 +794,7 @@ Public Class OsaEventManager
         LIMIT_GROUP_ATTRIBUTE
         USE_JUMPCLOUD_ATTRIBUTE
         JUMPCLOUD_API_KEY
+        JUMPCLOUD_URL
         EA_DEBUG
     End Enum
 
@@ -838,6 +839,9 @@ Public Class OsaEventManager
             Case ConfigItems.JUMPCLOUD_API_KEY
                 strDefaultValue = ""
                 strConfigKey = "jumpcloud-api-key"
+            Case ConfigItems.JUMPCLOUD_URL
+                strDefaultValue = "https://console.jumpcloud.com"
+                strConfigKey = "jumpcloud-url"
             Case ConfigItems.EA_DEBUG
                 strDefaultValue = "False"
                 strConfigKey = "ea-debug"
@@ -1584,10 +1588,10 @@ Public Class OsaEventManager
 
         ' Null Query means simple Get
         If Query Is Nothing Then
-            objRequest = DirectCast(WebRequest.Create("https://console.jumpcloud.com/api/systemusers"), HttpWebRequest)
+            objRequest = DirectCast(WebRequest.Create(GetConfigItem(ConfigItems.JUMPCLOUD_URL) & "/api/systemusers"), HttpWebRequest)
             objRequest.Method = "GET"
         Else
-            objRequest = DirectCast(WebRequest.Create("https://console.jumpcloud.com/api/search/systemusers"), HttpWebRequest)
+            objRequest = DirectCast(WebRequest.Create(GetConfigItem(ConfigItems.JUMPCLOUD_URL) & "/api/search/systemusers"), HttpWebRequest)
             objRequest.Method = "POST"
             objRequest.ContentType = "application/json"
             ' serialize request to send to webapi

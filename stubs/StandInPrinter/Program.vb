@@ -1,7 +1,10 @@
 ' Stand-in printer: command line, start-up and a clean stop on SIGTERM, SIGINT or Ctrl+C.
 '   StandInPrinter.exe [--address 127.0.0.1] [--port 161] [--walk printer.walk] [--community public]
 '                      [--auth-key PASS] [--priv-key PASS] [--user NAME:AUTH:AUTHPASS:PRIV:PRIVPASS]...
-'                      [--engine-id HEX] [--verbose]
+'                      [--engine-id HEX] [--webapi-port N] [--verbose]
+' --webapi-port N also serves the device's web API (WebApi.vb) at http://<address>:N/: the
+' /mfpaccounting/ReqJobResults/v1 request the OSA accounting service sends when JobCounter is on, and
+' /standin/requests listing what was asked. Without it there is no web API, only SNMP.
 Imports System.Threading
 
 Public Module Program
@@ -18,6 +21,7 @@ Public Module Program
         Dim users As New List(Of V3User)
         Dim engineHex As String = Nothing
         Dim verbose As Boolean = False
+        Dim webApiPort As Integer = 0
         Try
             Dim i As Integer = 0
             While i < args.Length
@@ -36,6 +40,9 @@ Public Module Program
                     Case "--priv-key" : privKey = value()
                     Case "--user" : users.Add(ParseUser(value()))
                     Case "--engine-id" : engineHex = value()
+                    Case "--webapi-port"
+                        webApiPort = Integer.Parse(value())
+                        If webApiPort <= 0 OrElse webApiPort > 65535 Then Throw New ArgumentException("--webapi-port N: N from 1 to 65535")
                     Case "--verbose", "-v" : verbose = True
                     Case "--help", "-h", "/?"
                         Usage()
@@ -101,6 +108,19 @@ Public Module Program
                                            End Sub
         WatchUnixSignals(stopRequested)
 
+        Dim web As WebApi = Nothing
+        If webApiPort > 0 Then
+            Dim host As String = If(address.AddressFamily = AddressFamily.InterNetworkV6, "[" & address.ToString() & "]", address.ToString())
+            web = New WebApi("http://" & host & ":" & webApiPort & "/") With {.Verbose = verbose}
+            Try
+                web.Start()
+            Catch ex As Exception
+                Console.Error.WriteLine("StandInPrinter: cannot serve the web API on {0}:{1}: {2}", host, webApiPort, ex.Message)
+                Return 1
+            End Try
+            Console.WriteLine("StandInPrinter: web API on http://{0}:{1}/mfpaccounting/ReqJobResults/v1 (and /standin/requests)", host, webApiPort)
+        End If
+
         Console.WriteLine("StandInPrinter: SNMP agent on udp {0}:{1}", address, port)
         Console.WriteLine("  walk: {0} ({1} objects, {2} recorded)", walk, view.Count, recorded.Count)
         Console.WriteLine("  v1/v2c community: {0}", community)
@@ -110,6 +130,8 @@ Public Module Program
         Catch ex As SocketException
             Console.Error.WriteLine("StandInPrinter: cannot serve on {0}:{1}: {2}", address, port, ex.Message)
             Return 1
+        Finally
+            If web IsNot Nothing Then web.Stop()
         End Try
         Console.WriteLine("StandInPrinter: stopped")
         Return 0
@@ -129,11 +151,14 @@ Public Module Program
 
     Private Sub Usage()
         Console.WriteLine("usage: StandInPrinter.exe [--address IP] [--port N] [--walk FILE] [--community NAME]")
-        Console.WriteLine("         [--auth-key PASS] [--priv-key PASS] [--user NAME:AUTH:AUTHPASS:PRIV:PRIVPASS]... [--engine-id HEX] [--verbose]")
+        Console.WriteLine("         [--auth-key PASS] [--priv-key PASS] [--user NAME:AUTH:AUTHPASS:PRIV:PRIVPASS]... [--engine-id HEX]")
+        Console.WriteLine("         [--webapi-port N] [--verbose]")
         Console.WriteLine("  defaults: 127.0.0.1, port 161, printer.walk beside the program, community public;")
         Console.WriteLine("  v3 users (without --user): mfpadmin SHA1/AES128, mfpmd5 MD5/DES, mfpaes192 MD5/AES192, mfpaes256 SHA1/AES256,")
         Console.WriteLine("  mfp3des SHA1/TripleDES, mfpauth SHA1/no privacy; pass phrases " & DefaultAuthKey & " / " & DefaultPrivKey & ".")
         Console.WriteLine("  AUTH: MD5, SHA1 or None; PRIV: DES, AES128, AES192, AES256, TripleDES or None.")
+        Console.WriteLine("  --webapi-port N: also answer the device web API's GET /mfpaccounting/ReqJobResults/v1 on http://IP:N/")
+        Console.WriteLine("  (200 <result>OK</result>; 400 without vkey) and list the query strings received at GET /standin/requests.")
     End Sub
 
     ''' <summary>On Mono, SIGTERM and SIGINT are caught through Mono.Posix (loaded by name, so the

@@ -17,9 +17,14 @@ Public NotInheritable Class StandInPrinterFixture
     Private ReadOnly mobjProcess As Process
 
     Public Sub New()
+        Me.New("")
+    End Sub
+
+    ''' <summary>Arguments are the printer's further options, such as --webapi-port.</summary>
+    Friend Sub New(Arguments As String)
         Dim strFolder As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "StandInPrinter", "bin", "Debug")
         WalkFile = Path.GetFullPath(Path.Combine(strFolder, "printer.walk"))
-        mobjProcess = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(strFolder, "StandInPrinter.exe") & """ --port 161") With {.UseShellExecute = False})
+        mobjProcess = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(strFolder, "StandInPrinter.exe") & """ --port 161 " & Arguments) With {.UseShellExecute = False})
         Dim objProbe As New SimpleSnmp("127.0.0.1") With {.Timeout = 200, .Retry = 0, .SuppressExceptions = True}
         For intTry As Integer = 1 To 50
             If objProbe.Get(SnmpVersion.Ver1, {"1.3.6.1.2.1.1.1.0"}) IsNot Nothing Then Return
