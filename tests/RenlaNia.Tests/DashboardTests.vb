@@ -91,10 +91,6 @@ Public Class DashboardTests
         Return objBrowser
     End Function
 
-    Private Shared Function Values(ParamArray Pairs() As String) As Dictionary(Of String, String)
-        Return Enumerable.Range(0, Pairs.Length \ 2).ToDictionary(Function(i) Pairs(2 * i), Function(i) Pairs(2 * i + 1))
-    End Function
-
     Private Shared Function Image(Url As String) As Bitmap
         ' As a browser asks for it: the handler reads the first of the accepted languages.
         Dim objResponse As HttpWebResponse = AgentTests.Request("http://127.0.0.1:8080" & Url, Headers:=New Dictionary(Of String, String) From {{"Accept-Language", "en-US"}})
@@ -162,12 +158,12 @@ Public Class DashboardTests
         Assert.Contains("Paper jam (tray)", objBrowser.Html)
         Assert.Contains("Toner low, 5% remaining (Black)", objBrowser.Html)
 
-        objBrowser.Post("ctlAlertsPanel_pnlHistory", Values("__EVENTARGUMENT", mobjFixture.Sharp.ID.ToString()))
+        objBrowser.Post("ctlAlertsPanel_pnlHistory", WebSiteTests.Values("__EVENTARGUMENT", mobjFixture.Sharp.ID.ToString()))
         Assert.Contains("Jam (8)", objBrowser.Html)
 
         objBrowser.Post(objBrowser.LinkIn(mobjFixture.Sharp.SerialNumber, "lnkUpdateFirmware"))
         Assert.Equal("2.0.0", objBrowser.Text("lblNewFirmwareVersion"))
-        objBrowser.Post("ctlAlertsPanel$lnkStartFirmwareUpdate", Values("ctlAlertsPanel$lstScheduledDate", ""))
+        objBrowser.Post("ctlAlertsPanel$lnkStartFirmwareUpdate", WebSiteTests.Values("ctlAlertsPanel$lstScheduledDate", ""))
         Assert.Equal("Firmware update has been scheduled to run immediately.", objBrowser.Text("lblUpdateResult"))
         Dim objUpdate As FirmwareUpdate = New SqlCeProvider().GetFirmwareUpdate(mobjFixture.Sharp.ID)
         Assert.Equal("2.0.0", objUpdate.NewVersion)
@@ -177,10 +173,10 @@ Public Class DashboardTests
     <Fact>
     Public Sub MetersShowTheReadingsBetweenTwoDatesAndExportThem()
         Dim objBrowser As Browser = Dashboard()
-        objBrowser.Post("ctlMetersPanel$lnkSearch", Values("ctlMetersPanel$txtStartDate", Date.Today.AddDays(-20).ToShortDateString(), "ctlMetersPanel$txtFinishDate", Date.Today.AddDays(-30).ToShortDateString()))
+        objBrowser.Post("ctlMetersPanel$lnkSearch", WebSiteTests.Values("ctlMetersPanel$txtStartDate", Date.Today.AddDays(-20).ToShortDateString(), "ctlMetersPanel$txtFinishDate", Date.Today.AddDays(-30).ToShortDateString()))
         Assert.Equal("Please select a finish date which is not less than the start date.", objBrowser.Text("lblDatePrompt"))
 
-        objBrowser.Post("ctlMetersPanel$lnkSearch", Values("ctlMetersPanel$txtStartDate", Date.Today.AddDays(-20).ToShortDateString(), "ctlMetersPanel$txtFinishDate", Date.Today.ToShortDateString()))
+        objBrowser.Post("ctlMetersPanel$lnkSearch", WebSiteTests.Values("ctlMetersPanel$txtStartDate", Date.Today.AddDays(-20).ToShortDateString(), "ctlMetersPanel$txtFinishDate", Date.Today.ToShortDateString()))
         For Each objDevice As Device In {mobjFixture.Sharp, mobjFixture.Other}
             Assert.Equal({"100", "50", "150", "0", "400", "200", "600", "0", "300", "150", "450", "0"}, Cells(objBrowser, objDevice.SerialNumber).Skip(5))
         Next
@@ -194,7 +190,7 @@ Public Class DashboardTests
     <Fact>
     Public Sub TonerListsDevicesUnderTheLevelExportsThemAndOrdersToner()
         Dim objBrowser As Browser = Dashboard()
-        objBrowser.Post("ctlTonerPanel$lnkRefresh", Values("ctlTonerPanel$lstTonerLevel", "10"))
+        objBrowser.Post("ctlTonerPanel$lnkRefresh", WebSiteTests.Values("ctlTonerPanel$lstTonerLevel", "10"))
         Assert.DoesNotContain(mobjFixture.Other.SerialNumber, objBrowser.Html)
         Assert.Equal("5%", Cells(objBrowser, mobjFixture.Sharp.SerialNumber)(7))
 
@@ -208,7 +204,7 @@ Public Class DashboardTests
         Assert.Contains("return (ctlTonerPanel_ValidateOrderTonerDialog());", WebUtility.HtmlDecode(objBrowser.Html))
         objBrowser.Post(objBrowser.LinkIn(mobjFixture.Sharp.SerialNumber, "lnkOrderToner"))
         Assert.Equal(mobjFixture.Sharp.ID.ToString(), objBrowser.Field("ctlTonerPanel$ctlRegistrationID"))
-        objBrowser.Post("ctlTonerPanel$lnkSend", Values("ctlTonerPanel$chkBlack", "on"))
+        objBrowser.Post("ctlTonerPanel$lnkSend", WebSiteTests.Values("ctlTonerPanel$chkBlack", "on"))
         Assert.Equal("Last order: " & Date.Today.ToShortDateString(), objBrowser.Text("lblOrderDate"))
     End Sub
 

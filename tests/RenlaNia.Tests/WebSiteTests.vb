@@ -170,7 +170,7 @@ Public Class WebSiteTests
         Viewer = "viewer-" & Site.Tag
     End Sub
 
-    Private Shared Function Values(ParamArray Pairs() As String) As Dictionary(Of String, String)
+    Friend Shared Function Values(ParamArray Pairs() As String) As Dictionary(Of String, String)
         Return Enumerable.Range(0, Pairs.Length \ 2).ToDictionary(Function(i) Pairs(2 * i), Function(i) Pairs(2 * i + 1))
     End Function
 
