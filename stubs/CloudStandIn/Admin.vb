@@ -6,6 +6,7 @@
 '   POST /standin/printjobs       {"SerialNumber" or "ProductRegistrationId", "Subject", ...,
 '                                  "Attachments": [{"FileName", "ContentType", "Content" (base64) or "File"}]}
 '   GET  /standin/printjobs       every message with its attachments' print states and status reports
+'   GET  /standin/discoveryranges the discovery ranges each agent last reported, by agent ID
 ' AgentID may be left out while exactly one agent is registered.
 
 Public Module Admin
@@ -22,7 +23,8 @@ Public Module Admin
                 Case "GET remotecommands" : x.SendJson(200, New JArray(Store.Commands.Select(AddressOf CommandView)))
                 Case "POST printjobs" : x.SendJson(201, MessageView(AddPrintJob(x.BodyJson())))
                 Case "GET printjobs" : x.SendJson(200, New JArray(Store.PrintMessages.Select(AddressOf MessageView)))
-                Case Else : Throw New HttpError(404, "NotFound", "The stand-in has /standin/remotecommands and /standin/printjobs (GET, POST).")
+                Case "GET discoveryranges" : x.SendJson(200, New JObject(Store.Agents.Values.Select(Function(a) New JProperty(a.ID.ToString(), a.DiscoveryRanges))))
+                Case Else : Throw New HttpError(404, "NotFound", "The stand-in has /standin/remotecommands and /standin/printjobs (GET, POST) and /standin/discoveryranges (GET).")
             End Select
         End SyncLock
     End Sub

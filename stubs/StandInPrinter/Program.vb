@@ -1,10 +1,11 @@
 ' Stand-in printer: command line, start-up and a clean stop on SIGTERM, SIGINT or Ctrl+C.
 '   StandInPrinter.exe [--address 127.0.0.1] [--port 161] [--walk printer.walk] [--community public]
 '                      [--auth-key PASS] [--priv-key PASS] [--user NAME:AUTH:AUTHPASS:PRIV:PRIVPASS]...
-'                      [--engine-id HEX] [--webapi-port N] [--verbose]
+'                      [--engine-id HEX] [--webapi-port N] [--mdns] [--verbose]
 ' --webapi-port N also serves the device's web API (WebApi.vb) at http://<address>:N/: the
 ' /mfpaccounting/ReqJobResults/v1 request the OSA accounting service sends when JobCounter is on, and
-' /standin/requests listing what was asked. Without it there is no web API, only SNMP.
+' /standin/requests listing what was asked, and the device's OSA SOAP service. Without it there is no web
+' API, only SNMP. --mdns also answers mDNS queries for the print service (Mdns.vb).
 Imports System.Threading
 
 Public Module Program
@@ -22,6 +23,7 @@ Public Module Program
         Dim engineHex As String = Nothing
         Dim verbose As Boolean = False
         Dim webApiPort As Integer = 0
+        Dim mdnsOn As Boolean = False
         Try
             Dim i As Integer = 0
             While i < args.Length
@@ -43,6 +45,7 @@ Public Module Program
                     Case "--webapi-port"
                         webApiPort = Integer.Parse(value())
                         If webApiPort <= 0 OrElse webApiPort > 65535 Then Throw New ArgumentException("--webapi-port N: N from 1 to 65535")
+                    Case "--mdns" : mdnsOn = True
                     Case "--verbose", "-v" : verbose = True
                     Case "--help", "-h", "/?"
                         Usage()
@@ -121,6 +124,13 @@ Public Module Program
             Console.WriteLine("StandInPrinter: web API on http://{0}:{1}/mfpaccounting/ReqJobResults/v1 (and /standin/requests)", host, webApiPort)
         End If
 
+        Dim mdnsAnswer As Mdns = Nothing
+        If mdnsOn Then
+            mdnsAnswer = New Mdns(address, If(view.Recorded(New Oid("1.3.6.1.2.1.1.5.0")), New OctetString("StandInPrinter")).ToString())
+            mdnsAnswer.Start()
+            Console.WriteLine("StandInPrinter: mDNS answers for _pdl-datastream._tcp.local from {0}", address)
+        End If
+
         Console.WriteLine("StandInPrinter: SNMP agent on udp {0}:{1}", address, port)
         Console.WriteLine("  walk: {0} ({1} objects, {2} recorded)", walk, view.Count, recorded.Count)
         Console.WriteLine("  v1/v2c community: {0}", community)
@@ -132,6 +142,7 @@ Public Module Program
             Return 1
         Finally
             If web IsNot Nothing Then web.Stop()
+            If mdnsAnswer IsNot Nothing Then mdnsAnswer.Stop()
         End Try
         Console.WriteLine("StandInPrinter: stopped")
         Return 0
@@ -152,13 +163,15 @@ Public Module Program
     Private Sub Usage()
         Console.WriteLine("usage: StandInPrinter.exe [--address IP] [--port N] [--walk FILE] [--community NAME]")
         Console.WriteLine("         [--auth-key PASS] [--priv-key PASS] [--user NAME:AUTH:AUTHPASS:PRIV:PRIVPASS]... [--engine-id HEX]")
-        Console.WriteLine("         [--webapi-port N] [--verbose]")
+        Console.WriteLine("         [--webapi-port N] [--mdns] [--verbose]")
         Console.WriteLine("  defaults: 127.0.0.1, port 161, printer.walk beside the program, community public;")
         Console.WriteLine("  v3 users (without --user): mfpadmin SHA1/AES128, mfpmd5 MD5/DES, mfpaes192 MD5/AES192, mfpaes256 SHA1/AES256,")
         Console.WriteLine("  mfp3des SHA1/TripleDES, mfpauth SHA1/no privacy; pass phrases " & DefaultAuthKey & " / " & DefaultPrivKey & ".")
         Console.WriteLine("  AUTH: MD5, SHA1 or None; PRIV: DES, AES128, AES192, AES256, TripleDES or None.")
         Console.WriteLine("  --webapi-port N: also answer the device web API's GET /mfpaccounting/ReqJobResults/v1 on http://IP:N/")
-        Console.WriteLine("  (200 <result>OK</result>; 400 without vkey) and list the query strings received at GET /standin/requests.")
+        Console.WriteLine("  (200 <result>OK</result>; 400 without vkey), the OSA SOAP service /MfpWebServices/MFPCoreWS.asmx (refusing")
+        Console.WriteLine("  the licence it is sent), and list the requests received at GET /standin/requests.")
+        Console.WriteLine("  --mdns: answer mDNS queries for _pdl-datastream._tcp.local (and announce it at start).")
     End Sub
 
     ''' <summary>On Mono, SIGTERM and SIGINT are caught through Mono.Posix (loaded by name, so the

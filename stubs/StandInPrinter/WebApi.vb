@@ -6,6 +6,10 @@
 ' <result>OK</result>, 400 without vkey, 404 for other paths. GET /standin/requests lists the query
 ' strings received on that route, one a line, as they arrived (still percent-encoded), so a test can see
 ' what the agent asked.
+'   POST http://<device>/MfpWebServices/MFPCoreWS.asmx   the device's OSA SOAP service
+' The stand-in holds no licence: like a device without the application's licence, it answers every
+' operation with a SOAP fault naming the licence key of the request's security header, and lists the
+' request at /standin/requests as "MFPCoreWS <operation> licensekey=<key>".
 Imports System.Threading
 
 Public Class WebApi
@@ -66,6 +70,19 @@ Public Class WebApi
             Else
                 Send(ctx, 200, "text/xml; charset=utf-8", "<?xml version=""1.0"" encoding=""utf-8""?><result>OK</result>")
             End If
+        ElseIf String.Equals(path, "/MfpWebServices/MFPCoreWS.asmx", StringComparison.OrdinalIgnoreCase) AndAlso ctx.Request.HttpMethod = "POST" Then
+            Dim envelope As New Xml.XmlDocument()
+            envelope.Load(ctx.Request.InputStream)
+            Dim body As Xml.XmlNode = envelope.SelectSingleNode("/*[local-name()='Envelope']/*[local-name()='Body']/*")
+            Dim key As Xml.XmlNode = envelope.SelectSingleNode("//*[local-name()='license-key']")
+            Dim line As String = "MFPCoreWS " & If(body Is Nothing, "", body.LocalName) & " licensekey=" & If(key Is Nothing, "", key.InnerText)
+            SyncLock _requests
+                _requests.Add(line)
+            End SyncLock
+            Console.WriteLine("StandInPrinter: " & line & " refused")
+            Send(ctx, 500, "text/xml; charset=utf-8", "<?xml version=""1.0"" encoding=""utf-8""?><soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body><soap:Fault>" &
+                 "<faultcode>soap:Client</faultcode><faultstring>The licence key '" & Security.SecurityElement.Escape(If(key Is Nothing, "", key.InnerText)) & "' is not valid for this device.</faultstring>" &
+                 "</soap:Fault></soap:Body></soap:Envelope>")
         ElseIf String.Equals(path, "/standin/requests", StringComparison.OrdinalIgnoreCase) AndAlso ctx.Request.HttpMethod = "GET" Then
             Dim lines As String
             SyncLock _requests

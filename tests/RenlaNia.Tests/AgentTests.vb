@@ -53,11 +53,12 @@ Public NotInheritable Class AgentFixture
 
     ''' <summary>
     ''' SIGTERM to the pid in the lock file, as the README stops it; True when the agent exited.
+    ''' OnStop may wait 15 s for the listener's pump thread and then for the IPC host to close.
     ''' </summary>
     Public Function [Stop]() As Boolean
         Dim objAgent As Process = Process.GetProcessById(Integer.Parse(File.ReadAllText(mstrLock).Trim()))
         Process.Start("kill", "-TERM " & objAgent.Id).WaitForExit()
-        Return objAgent.WaitForExit(30000)
+        Return objAgent.WaitForExit(90000)
     End Function
 
     ''' <summary>

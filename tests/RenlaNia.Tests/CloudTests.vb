@@ -107,7 +107,7 @@ Public Class CloudTests
         End Using
     End Sub
 
-    Private Shared Function RegisterWith(Browser As Browser, Key As String) As String
+    Friend Shared Function RegisterWith(Browser As Browser, Key As String) As String
         Browser.Get("register.aspx")
         Return Browser.Post("cmdRegister", New Dictionary(Of String, String) From {{"txtRegistrationKey", Key}})
     End Function

@@ -407,7 +407,7 @@ Public Class WebSiteTests
     <Fact>
     Public Sub SsdpDescReturnsTheDescriptionXml()
         Dim objBrowser As New Browser
-        Dim objDevice As XElement = XElement.Parse(objBrowser.Get("SSDPDesc.ashx?svc=EF08B933-8BDF-4E4B-833C-AD6625D3573F")).Elements().Last()
+        Dim objDevice As XElement = XElement.Parse(objBrowser.Get("ssdpdesc.ashx?svc=EF08B933-8BDF-4E4B-833C-AD6625D3573F")).Elements().Last()
         Assert.Equal("text/xml", objBrowser.ContentType)
         Dim ns As XNamespace = "urn:schemas-upnp-org:device-1-0"
         Assert.Equal("EF08B933-8BDF-4E4B-833C-AD6625D3573F", objDevice.Element(ns + "UDN").Value)
