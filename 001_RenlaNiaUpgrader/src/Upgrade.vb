@@ -19,7 +19,7 @@ Module Upgrade
     Private mintPort As Integer = -1
     Private mobjStatus As New StatusData
     Private mstrInstallerOutput As String
-    Private Const LOG_FILENAME As String = "UpgradeLog.txt"
+    Private Const LOG_FILENAME As String = "upgradelog.txt"
     Private Const PREINSTALLLOG_FILENAME As String = "PreInstallLog.txt"
     Private Const LOG_FOLDER = "Upgrade Logs"
     Private mobjIPCService As IPCService
@@ -416,9 +416,8 @@ Module Upgrade
 
                 ' Get configuration file specified in App.config
                 Dim objConfigMap As New ExeConfigurationFileMap
-                ' mstrPhysicalDir is already the parent of the exe folder, so this reads the agent
-                ' config two levels above the exe folder.
-                objConfigMap.ExeConfigFilename = Path.Combine(Path.GetDirectoryName(mstrPhysicalDir), "RenlaNia.MICASAgent.exe.config")
+                ' The agent's config is beside this exe, in the install root's bin folder.
+                objConfigMap.ExeConfigFilename = Path.Combine(My.Application.Info.DirectoryPath, "RenlaNia.MICASAgent.exe.config")
                 objConfig = ConfigurationManager.OpenMappedExeConfiguration(objConfigMap, ConfigurationUserLevel.None)
 
                 ' If the configuration file doesn't exist or the value is invalid,
@@ -443,7 +442,7 @@ Module Upgrade
     '* Starts the HTTP listener
     '*******************************************************************************************************
     Sub StartHttpListener()
-        mobjController = New HttpListenerController(New String() {"http://+:" & Port.ToString & "/"}, mstrVirtualdir, My.Application.Info.DirectoryPath)
+        mobjController = New HttpListenerController(New String() {"http://+:" & Port.ToString & "/"}, mstrVirtualdir, mstrPhysicalDir)
         mobjController.Start()
     End Sub
 

@@ -87,8 +87,14 @@ Public Class UpdateUtilities
         Return objProxy.ListAvailableInstallPackages(GetSettings().MFPHelperID, AgentVersion, Bitness, ListLocallyInstalledPlugins())
     End Function
 
+    ''' <summary>The lowest release key of each .NET Framework version, as Microsoft documents them.</summary>
+    Private Shared ReadOnly ReleaseKeys() As Integer = {533320, 528040, 461808, 461308, 460798, 394802, 394254, 393295, 379893, 378675, 378389}
+    Private Shared ReadOnly ReleaseVersions() As String = {"4.8.1", "4.8", "4.7.2", "4.7.1", "4.7", "4.6.2", "4.6.1", "4.6", "4.5.2", "4.5.1", "4.5"}
+
     ''' <summary>
-    ''' The .NET Framework 4.5+ release key, or Integer.MinValue where the machine records none.
+    ''' The .NET Framework 4.5+ release key, or Integer.MinValue where the machine records none. Mono
+    ''' keeps no such key: there it is the release of the newest framework profile (a "4.8-api" folder
+    ''' beside its runtime's) that the installation provides.
     ''' </summary>
     Public Function GetNetFrameworkReleaseKeyFromRegistry() As Integer
         Try
@@ -100,17 +106,18 @@ Public Class UpdateUtilities
         Catch ex As Exception
             LogException(ex)
         End Try
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then
+            Dim strMonoLib As String = Path.GetDirectoryName(Path.GetDirectoryName(GetType(Object).Assembly.Location))
+            For intIndex As Integer = 0 To ReleaseKeys.Length - 1
+                If Directory.Exists(Path.Combine(strMonoLib, ReleaseVersions(intIndex) & "-api")) Then Return ReleaseKeys(intIndex)
+            Next
+        End If
         Return Integer.MinValue
     End Function
 
-    ''' <summary>
-    ''' The lowest release key of each .NET Framework version, as Microsoft documents them.
-    ''' </summary>
     Public Function GetNetFrameworkVersionByReleaseKey(ReleaseKey As Integer) As String
-        Dim arrKeys() As Integer = {533320, 528040, 461808, 461308, 460798, 394802, 394254, 393295, 379893, 378675, 378389}
-        Dim arrVersions() As String = {"4.8.1", "4.8", "4.7.2", "4.7.1", "4.7", "4.6.2", "4.6.1", "4.6", "4.5.2", "4.5.1", "4.5"}
-        For intIndex As Integer = 0 To arrKeys.Length - 1
-            If ReleaseKey >= arrKeys(intIndex) Then Return arrVersions(intIndex)
+        For intIndex As Integer = 0 To ReleaseKeys.Length - 1
+            If ReleaseKey >= ReleaseKeys(intIndex) Then Return ReleaseVersions(intIndex)
         Next
         Return String.Empty
     End Function

@@ -15,7 +15,8 @@ Public NotInheritable Class AgentFixture
 
     Public Shared ReadOnly Root As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "deploy"))
     Public ReadOnly EventLogFolder As String = Path.Combine(Path.GetTempPath(), "micas-eventlog-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly mstrLock As String = Path.Combine(Path.GetTempPath(), "micas-" & Guid.NewGuid().ToString("N") & ".lock")
+    ' The README's lock file, where the upgrader's service-manager stand-in finds the agent.
+    Private ReadOnly mstrLock As String = Path.Combine(Root, "agent.lock")
     Private mobjProcess As Process
 
     Public Sub New()

@@ -91,4 +91,13 @@ Public Class LibRulesTests
         Return New JobCounter With {.JobColorTypeIndex = color, .JobCounterTypeIndex = type, .Count = count}
     End Function
 
+    <Fact>
+    Public Sub TheFrameworkReleaseKeyIsTheNewestProfileHereAndMapsToItsVersion()
+        Dim objUtilities As New UpdateUtilities(GetType(UpdateUtilities).Assembly.CodeBase)
+        ' Mono 6.8 provides profiles up to 4.8 (4.8-api beside its runtime), and keeps no registry key.
+        Assert.Equal(528040, objUtilities.GetNetFrameworkReleaseKeyFromRegistry())
+        Assert.Equal("4.8", objUtilities.GetNetFrameworkVersionByReleaseKey(528040))
+        Assert.Equal("4.7.1", objUtilities.GetNetFrameworkVersionByReleaseKey(461807))
+        Assert.Equal("", objUtilities.GetNetFrameworkVersionByReleaseKey(378388))
+    End Sub
 End Class

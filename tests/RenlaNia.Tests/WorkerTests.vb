@@ -11,7 +11,8 @@ Imports RenlaNia.MICASAgent.Lib.SNMP
 ''' <summary>
 ''' The agent's workers, started as the README has it: the agent is registered on register.aspx,
 ''' which restarts it with its workers. Around it: the stand-in printer (SNMP, mDNS, and its SOAP
-''' service and web API on port 80), the cloud stand-in with a firmware for the printer's model, a
+''' service and web API on port 80), the cloud stand-in with a firmware for the printer's model and an
+''' agent package newer than the agent, a
 ''' daily discovery range of 127.0.0.1-2, a subscriber that answers and one whose end point is
 ''' closed, and a detected device that a remote register command names. Once the printer is
 ''' registered, the remote commands of each type are queued for the first telemetry cycle.
@@ -52,9 +53,9 @@ Public NotInheritable Class WorkerFixture
         mobjSubscriber.BeginGetContext(AddressOf OnPost, Nothing)
 
         Printer = New StandInPrinterFixture("--webapi-port 80 --mdns")
-        Dim strFirmware As String = Path.Combine(Path.GetTempPath(), "micas-firmware.zip")
-        File.WriteAllBytes(strFirmware, New Byte() {80, 75, 5, 6, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0})
-        Cloud = New CloudStandInFixture("--firmware """ & strFirmware & ":MX-C4170N:9.9.9""")
+        ' The firmware, and an agent package newer than the agent, each a zip of one file.
+        Dim strFirmware As String = Zip("micas-firmware.zip", "MXC4170N.sfu", "firmware 9.9.9")
+        Cloud = New CloudStandInFixture("--firmware """ & strFirmware & ":MX-C4170N:9.9.9"" --package """ & Zip("micas-agent-99.zip", "bin/upgrade-test.txt", "upgraded") & ":MICASAgent:99.0.0""")
         Agent = New AgentFixture
         Dim objBrowser As New Browser
         CloudTests.RegisterWith(objBrowser, CloudStandInFixture.Key)
@@ -73,6 +74,14 @@ Public NotInheritable Class WorkerFixture
             Cloud.QueueCommand("{""CommandType"": " & strCommand & "}")
         Next
     End Sub
+
+    Private Shared Function Zip(Name As String, Entry As String, Content As String) As String
+        Dim strZip As String = Path.Combine(Path.GetTempPath(), Name)
+        Using objZip As New IO.Compression.ZipArchive(File.Create(strZip), IO.Compression.ZipArchiveMode.Create), objWriter As New StreamWriter(objZip.CreateEntry(Entry).Open())
+            objWriter.Write(Content)
+        End Using
+        Return strZip
+    End Function
 
     Private Sub OnPost(Result As IAsyncResult)
         Try

@@ -12,9 +12,14 @@ Namespace Data
             NotUpgrading = 0
             Upgrading = 1
             ''' <summary>
-            ''' Complete is 7, and 2 through 6 are undefined. Renaming members changes the
-            ''' serialized form.
+            ''' 2 through 6 are the upgrader's steps, which it reports while the agent is stopped.
+            ''' Renaming members changes the serialized form.
             ''' </summary>
+            StoppingMICASAgent = 2
+            UninstallAgentService = 3
+            CopyingFiles = 4
+            InstallAgentService = 5
+            StartingMICASAgent = 6
             Complete = 7
         End Enum
         <DataMember()> Public Property CurrentState As StatusStates = StatusStates.NotUpgrading
