@@ -61,6 +61,25 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
+    Public Sub APluginChosenOnTheUpgradePageIsInstalled()
+        Dim strCopied As String = Path.Combine(AgentFixture.Root, "bin", "sample-plugin.txt")
+        Try
+            Dim objBrowser As New Browser
+            objBrowser.Get("upgrade.aspx")
+            objBrowser.Post("cmdOpenBrowseNewPluginsDialog")
+            objBrowser.Post(objBrowser.LinkIn("SamplePlugin", "lnkInstallPlugin"))
+            Assert.Equal(Apps.AgentAppStatus.Enabled, New SqlCeProvider().GetAppByName("SamplePlugin").Status)
+            WorkerFixture.WaitUntil(Function()
+                                        Dim objHistory As AppUpdateHistory = New SqlCeProvider().GetLatestAppUpdateHistory()
+                                        Return objHistory.Name = "micas-plugin.zip" AndAlso objHistory.Status = AppUpdateHistory.AppUpdateHistoryStatus.Successful
+                                    End Function, 180)
+            Assert.Equal("plug-in", File.ReadAllText(strCopied))
+        Finally
+            File.Delete(strCopied)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AManualUploadThatIsNoPackageIsRefused()
         Dim objBrowser As New Browser
         objBrowser.Get("upgrade.aspx")

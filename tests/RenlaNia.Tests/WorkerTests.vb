@@ -12,7 +12,7 @@ Imports RenlaNia.MICASAgent.Lib.SNMP
 ''' The agent's workers, started as the README has it: the agent is registered on register.aspx,
 ''' which restarts it with its workers. Around it: the stand-in printer (SNMP, mDNS, and its SOAP
 ''' service and web API on port 80), the cloud stand-in with a firmware for the printer's model and an
-''' agent package newer than the agent, a
+''' agent package newer than the agent and a plug-in package, a
 ''' daily discovery range of 127.0.0.1-2, a subscriber that answers and one whose end point is
 ''' closed, and a detected device that a remote register command names. Once the printer is
 ''' registered, the remote commands of each type are queued for the first telemetry cycle.
@@ -55,7 +55,7 @@ Public NotInheritable Class WorkerFixture
         Printer = New StandInPrinterFixture("--webapi-port 80 --mdns")
         ' The firmware, and an agent package newer than the agent, each a zip of one file.
         Dim strFirmware As String = Zip("micas-firmware.zip", "MXC4170N.sfu", "firmware 9.9.9")
-        Cloud = New CloudStandInFixture("--firmware """ & strFirmware & ":MX-C4170N:9.9.9"" --package """ & Zip("micas-agent-99.zip", "bin/upgrade-test.txt", "upgraded") & ":MICASAgent:99.0.0""")
+        Cloud = New CloudStandInFixture("--firmware """ & strFirmware & ":MX-C4170N:9.9.9"" --package """ & Zip("micas-agent-99.zip", "bin/upgrade-test.txt", "upgraded") & ":MICASAgent:99.0.0"" --package """ & Zip("micas-plugin.zip", "bin/sample-plugin.txt", "plug-in") & ":SamplePlugin:1.2.0""")
         Agent = New AgentFixture
         Dim objBrowser As New Browser
         CloudTests.RegisterWith(objBrowser, CloudStandInFixture.Key)
