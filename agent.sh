@@ -22,6 +22,8 @@ case "${1:-}" in
       ip netns exec "$ns" ip link set micas1 up
     fi
     mkdir -p "$root/eventlog"
+    # mono-service won't start while the lock file is there, even when its process is gone.
+    if [ -f "$root/agent.lock" ] && ! kill -0 "$(cat "$root/agent.lock")" 2>/dev/null; then rm -f "$root/agent.lock"; fi
     MONO_EVENTLOG_TYPE="local:$root/eventlog" MONO_IOMAP=all \
       ip netns exec "$ns" mono-service -l:"$root/agent.lock" -d:"$root/bin" --no-daemon RenlaNia.MICASAgent.exe \
       >"$root/agent.out" 2>&1 &

@@ -82,7 +82,7 @@ Module Module1
                 ' checked for existence first; if one is missing, OpenRead throws and the
                 ' remaining steps are skipped. Relative paths resolve against the current
                 ' directory.
-                AddEntry(objZip, "RenlaNia.MICASAgent.exe.config", GetFile("bin\RenlaNia.MICASAgent.exe.config"))
+                AddEntry(objZip, "RenlaNia.MICASAgent.exe.config", GetFile(Path.Combine("bin", "RenlaNia.MICASAgent.exe.config")))
                 Console.WriteLine("Done")
                 If File.Exists("settings.config") Then
                     Console.Write("Getting settings.config ... ")
@@ -179,8 +179,15 @@ Module Module1
             For Each objIP As System.Net.NetworkInformation.UnicastIPAddressInformation In objProperties.UnicastAddresses
                 ' Addresses whose prefix origin is WellKnown are left out; the enum name is
                 ' compared in lower case.
-                If objIP.PrefixOrigin.ToString.ToLower <> "wellknown" Then
-                    objWriter.WriteLine(CSV.FormatCSV(objIP.Address.ToString) & "," & CSV.FormatCSV(objIP.PrefixOrigin.ToString))
+                Dim strOrigin As String
+                Try
+                    strOrigin = objIP.PrefixOrigin.ToString
+                Catch ex As NotImplementedException
+                    ' Mono on Linux doesn't tell an address's origin: it is left empty.
+                    strOrigin = ""
+                End Try
+                If strOrigin.ToLower <> "wellknown" Then
+                    objWriter.WriteLine(CSV.FormatCSV(objIP.Address.ToString) & "," & CSV.FormatCSV(strOrigin))
                 End If
             Next
             objProperties = Nothing
@@ -335,7 +342,7 @@ Module Module1
                     ' A Registered device with an empty registration Guid is reported as Not
                     ' Registered.
                     strStatus = IIf(mfpDevice.RenlaNiaRegistrationId <> Guid.Empty, "Registered", "Not Registered").ToString
-                Case Data.MfpDevice.RegistrationStates.Pending
+                Case Data.MfpDevice.RegistrationStates.Detected
                     strStatus = "Pending"
                 Case Data.MfpDevice.RegistrationStates.Disabled
                     strStatus = "Disabled"

@@ -1,7 +1,7 @@
 Public Module Globals
     Public Const SERVICENAME As String = "Contoso MICAS Agent Service"
     Public Const SERVICEDESCRIPTION As String = "Contoso OSA3/MICAS Agent Service"
-    Public Const EVENTLOG As String = "Contoso MICAS Agent Service"
+    Public Const EVENTLOG As String = "Sharp MICAS Agent Service"
     Public Const DEFAULT_PORT As Integer = 8080
 
     ''' <summary>

@@ -55,6 +55,8 @@ Namespace System.ServiceProcess
 
         Public Sub Start()
             If RunningPid() <> 0 Then Throw New InvalidOperationException("The agent is already running.")
+            ' mono-service won't start while the lock file is there, even when its process is gone.
+            File.Delete(LockFile)
             Dim objStart As New Diagnostics.ProcessStartInfo("mono-service", "-l:""" & LockFile & """ -d:""" & Path.Combine(mstrRoot, "bin") & """ " & AGENT_EXE) With {.UseShellExecute = False}
             Diagnostics.Process.Start(objStart).WaitForExit()
             mblnStarting = True

@@ -31,6 +31,8 @@ Public NotInheritable Class AgentFixture
     Public Sub Start()
         Dim objStart As New ProcessStartInfo("mono-service", "-l:""" & mstrLock & """ -d:""" & Path.Combine(Root, "bin") & """ --no-daemon RenlaNia.MICASAgent.exe") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         objStart.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & EventLogFolder
+        ' mono-service won't start while the lock file is there, even when no process holds it any more.
+        If File.Exists(mstrLock) AndAlso Not Directory.Exists("/proc/" & File.ReadAllText(mstrLock).Trim()) Then File.Delete(mstrLock)
         Dim intStarted As Integer = Logged("Listening on")
         mobjProcess = Process.Start(objStart)
         mobjProcess.BeginOutputReadLine()
@@ -72,7 +74,7 @@ Public NotInheritable Class AgentFixture
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If File.Exists(mstrLock) Then [Stop]()
+        If File.Exists(mstrLock) AndAlso Directory.Exists("/proc/" & File.ReadAllText(mstrLock).Trim()) Then [Stop]()
         File.Delete(Path.Combine(Root, "bin", "RenlaNia.Tests.SamplePlugin.dll"))
     End Sub
 End Class

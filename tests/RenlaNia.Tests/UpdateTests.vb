@@ -34,6 +34,17 @@ Public Class UpdateTests
         Return objFtp
     End Function
 
+    ''' <summary>The agent the upgrader started again serves its site (after it has recorded the update).</summary>
+    Private Shared Sub WaitForAgent()
+        WorkerFixture.WaitUntil(Function()
+                                    Try
+                                        Return AgentTests.Request("http://127.0.0.1:8080/status").StatusCode = HttpStatusCode.OK
+                                    Catch ex As WebException
+                                        Return False
+                                    End Try
+                                End Function, 120)
+    End Sub
+
     <Fact>
     Public Sub CheckUpgradeInstallsTheNewerPackageThroughTheUpgrader()
         Dim strCopied As String = Path.Combine(AgentFixture.Root, "bin", "upgrade-test.txt")
@@ -42,6 +53,7 @@ Public Class UpdateTests
             ' The upgrader stops the agent, copies the package's files over the install root and starts the agent again.
             WorkerFixture.WaitUntil(Function() File.Exists(strCopied), 120)
             Assert.Equal("upgraded", File.ReadAllText(strCopied))
+            ' While it copies, the upgrader answers /status itself; the agent started again reports the update complete.
             WorkerFixture.WaitUntil(Function()
                                         Try
                                             Return AgentTests.Text(AgentTests.Request("http://127.0.0.1:8080/status")) = "{""CurrentState"":7,""PercentComplete"":100}"
@@ -74,6 +86,7 @@ Public Class UpdateTests
                                         Return objHistory.Name = "micas-plugin.zip" AndAlso objHistory.Status = AppUpdateHistory.AppUpdateHistoryStatus.Successful
                                     End Function, 180)
             Assert.Equal("plug-in", File.ReadAllText(strCopied))
+            WaitForAgent()
         Finally
             File.Delete(strCopied)
         End Try
