@@ -127,6 +127,8 @@ Public NotInheritable Class WorkerFixture
             mobjSubscriber.Close()
             Cloud.Dispose()
             Printer.Dispose()
+            ' The registration and the devices stay behind: the next test class starts on a new database.
+            TestDatabase.Restart(True)
         End Try
     End Sub
 End Class
