@@ -34,11 +34,16 @@ Public NotInheritable Class AgentFixture
         ' mono-service won't start while the lock file is there, even when no process holds it any more.
         If File.Exists(mstrLock) AndAlso Not Directory.Exists("/proc/" & File.ReadAllText(mstrLock).Trim()) Then File.Delete(mstrLock)
         Dim intStarted As Integer = Logged("Listening on")
-        mobjProcess = Process.Start(objStart)
+        Dim objOutput As New Concurrent.ConcurrentQueue(Of String)
+        mobjProcess = New Process With {.StartInfo = objStart}
+        AddHandler mobjProcess.OutputDataReceived, Sub(sender, e) objOutput.Enqueue(e.Data)
+        AddHandler mobjProcess.ErrorDataReceived, Sub(sender, e) objOutput.Enqueue(e.Data)
+        mobjProcess.Start()
         mobjProcess.BeginOutputReadLine()
         mobjProcess.BeginErrorReadLine()
         Dim dtmUntil As Date = Now.AddSeconds(60)
         Do Until Logged("Listening on") > intStarted AndAlso File.Exists(mstrLock) OrElse Now > dtmUntil
+            If mobjProcess.HasExited Then Throw New InvalidOperationException("mono-service ended with " & mobjProcess.ExitCode & ": " & String.Join(vbLf, objOutput))
             Threading.Thread.Sleep(250)
         Loop
         ' The listener is logged before its host has started; the first answer tells it is up.
@@ -74,7 +79,11 @@ Public NotInheritable Class AgentFixture
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If File.Exists(mstrLock) AndAlso Directory.Exists("/proc/" & File.ReadAllText(mstrLock).Trim()) Then [Stop]()
+        If File.Exists(mstrLock) AndAlso Directory.Exists("/proc/" & File.ReadAllText(mstrLock).Trim()) Then
+            Dim strPid As String = File.ReadAllText(mstrLock).Trim()
+            ' An agent that doesn't end on SIGTERM would keep the next class's agent from starting.
+            If Not [Stop]() Then Process.Start("kill", "-KILL " & strPid).WaitForExit()
+        End If
         File.Delete(Path.Combine(Root, "bin", "RenlaNia.Tests.SamplePlugin.dll"))
     End Sub
 End Class
