@@ -31,8 +31,20 @@ Public NotInheritable Class AgentFixture
     Public Sub Start()
         Dim objStart As New ProcessStartInfo("mono-service", "-l:""" & mstrLock & """ -d:""" & Path.Combine(Root, "bin") & """ --no-daemon RenlaNia.MICASAgent.exe") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         objStart.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & EventLogFolder
-        ' mono-service won't start while the lock file is there, even when no process holds it any more.
-        If File.Exists(mstrLock) AndAlso Not Directory.Exists("/proc/" & File.ReadAllText(mstrLock).Trim()) Then File.Delete(mstrLock)
+        ' An agent left running from the install root (one that the upgrader or the diagnostics tool started
+        ' again after its class had ended) is stopped first; mono-service won't start while the lock file is there.
+        If File.Exists(mstrLock) Then
+            Dim strPid As String = File.ReadAllText(mstrLock).Trim()
+            If Directory.Exists("/proc/" & strPid) Then
+                Process.Start("kill", "-TERM " & strPid).WaitForExit()
+                Dim dtmKill As Date = Now.AddSeconds(30)
+                Do While Directory.Exists("/proc/" & strPid) AndAlso Now < dtmKill
+                    Threading.Thread.Sleep(250)
+                Loop
+                Process.Start("kill", "-KILL " & strPid).WaitForExit()
+            End If
+            File.Delete(mstrLock)
+        End If
         Dim intStarted As Integer = Logged("Listening on")
         Dim objOutput As New Concurrent.ConcurrentQueue(Of String)
         mobjProcess = New Process With {.StartInfo = objStart}
