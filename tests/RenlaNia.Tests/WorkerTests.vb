@@ -206,6 +206,29 @@ Public Class WorkerTests
     End Sub
 
     <Fact>
+    Public Sub ADeviceWhoseIdentityChangedLosesItsAddressToTheDeviceAnswering()
+        ' A registered row for another MX-C4170N at the printer's address, as if the printer there had been swapped.
+        Dim objProvider As New SqlCeProvider
+        Dim objOld As New MfpDevice("Sharp", "MX-C4170N", "11111111", "127.0.0.1", "", -1, False, MfpDevice.MfpConnectionTypes.Network, MfpDevice.DeviceTypes.Printer) With {.RenlaNiaRegistrationId = Guid.NewGuid()}
+        objProvider.SaveMfpDevice(objOld)
+        objOld.SetRegistrationStatus(MfpDevice.RegistrationStates.Registered)
+        ' Without the sweep that would disable the printer at the same address.
+        objProvider.UpdateMfpDeviceStateNoCheck(objOld)
+        Try
+            WorkerFixture.WaitUntil(Function() mobjFixture.Agent.Logged("Unexpected device MX-C4170N/" & WorkerFixture.Serial & " at 127.0.0.1. Expected MX-C4170N/11111111.") > 0, 90)
+            ' The stored address itself; a loaded row takes its host name's address again.
+            Using objConnection As New SqlCeConnection(DatabaseUtilities.GetConnectionString()), objCommand As New SqlCeCommand("SELECT NetworkAddress FROM Devices WHERE SerialNumber = '11111111'", objConnection)
+                objConnection.Open()
+                Assert.Equal("", objCommand.ExecuteScalar())
+            End Using
+            Assert.Equal(MfpDevice.RegistrationStates.Registered, WorkerFixture.Printed().RegistrationStatus)
+        Finally
+            objOld.SetRegistrationStatus(MfpDevice.RegistrationStates.Disabled)
+            objProvider.UpdateMfpDeviceStateNoCheck(objOld)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub StartDiscoveryRunsTheQueue()
         ' The remote scan command queued 127.0.0.1 with its SNMP v3 user, and discovery found the printer so.
         WorkerFixture.WaitUntil(Function() Queued("127.0.0.1") IsNot Nothing AndAlso Queued("127.0.0.1").State = DiscoveryQueueItem.Status.Found, 180)
