@@ -13,7 +13,6 @@
 '                    [--package FILE:NAME:VERSION[:BITNESS]]... [--firmware FILE:MODEL:VERSION]...
 '                    [--printjob SERIAL:FILE]... [--reporting-hours N] [--no-auto-registration]
 '                    [--no-dashboard-alerts] [--quiet]
-Imports System.Threading
 
 Public Module Program
     Public ReadOnly Store As New Store()
@@ -86,42 +85,22 @@ Public Module Program
             Return 2
         End Try
 
-        Dim listener As New HttpListener()
-        listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
-        Try
-            listener.Start()
-        Catch ex As Exception
-            Console.Error.WriteLine("CloudStandIn: cannot listen on 127.0.0.1:{0}: {1}", port, ex.Message)
-            Return 1
-        End Try
-        AddHandler Console.CancelKeyPress, Sub(sender, e)
-                                               e.Cancel = True
-                                               listener.Stop()
-                                           End Sub
-        Console.WriteLine("CloudStandIn: listening on http://127.0.0.1:{0}/ (agent services /api/v1/, portal, print queue)", port)
-        For Each c As CustomerRec In Store.Customers
-            Console.WriteLine("  customer {0} ({1}), key {2}, dealership {3} ({4})", c.Name, c.ID, c.RegistrationKey, c.Dealership.Name, c.Dealership.ID)
-        Next
-        For Each p As PackageRec In Store.Packages
-            Console.WriteLine("  package {0} {1} ({2}) {3}", p.Name, p.Version, p.ID, p.FilePath)
-        Next
-        For Each f As FirmwareRec In Store.Firmware
-            Console.WriteLine("  firmware {0} {1} ({2}) {3}", f.Model, f.Version, f.ID, f.FilePath)
-        Next
-        For Each m As PrintMessage In Store.PrintMessages
-            Console.WriteLine("  print job {0} for serial {1}", m.ID, m.SerialNumber)
-        Next
-        While listener.IsListening
-            Dim ctx As HttpListenerContext
-            Try
-                ctx = listener.GetContext()
-            Catch ex As Exception When TypeOf ex Is HttpListenerException OrElse TypeOf ex Is ObjectDisposedException OrElse TypeOf ex Is InvalidOperationException
-                Exit While
-            End Try
-            ThreadPool.QueueUserWorkItem(Sub(state) Serve(ctx))
-        End While
-        Console.WriteLine("CloudStandIn: stopped")
-        Return 0
+        Return StandInListener.Listen("CloudStandIn", port,
+            Sub()
+                Console.WriteLine("CloudStandIn: listening on http://127.0.0.1:{0}/ (agent services /api/v1/, portal, print queue)", port)
+                For Each c As CustomerRec In Store.Customers
+                    Console.WriteLine("  customer {0} ({1}), key {2}, dealership {3} ({4})", c.Name, c.ID, c.RegistrationKey, c.Dealership.Name, c.Dealership.ID)
+                Next
+                For Each p As PackageRec In Store.Packages
+                    Console.WriteLine("  package {0} {1} ({2}) {3}", p.Name, p.Version, p.ID, p.FilePath)
+                Next
+                For Each f As FirmwareRec In Store.Firmware
+                    Console.WriteLine("  firmware {0} {1} ({2}) {3}", f.Model, f.Version, f.ID, f.FilePath)
+                Next
+                For Each m As PrintMessage In Store.PrintMessages
+                    Console.WriteLine("  print job {0} for serial {1}", m.ID, m.SerialNumber)
+                Next
+            End Sub, AddressOf Serve)
     End Function
 
     Private Sub Serve(ctx As HttpListenerContext)

@@ -13,7 +13,6 @@
 '   DirectoryStandIn.exe --port N --api-key KEY [--user USERNAME:FIRSTNAME:LASTNAME:EMAIL[:ATTR=VALUE,ATTR=VALUE...]]...
 '                        [--quiet]
 Imports System.Text.RegularExpressions
-Imports System.Threading
 
 Public Module Program
     Private ReadOnly Users As New List(Of JObject)
@@ -52,33 +51,13 @@ Public Module Program
             Return 2
         End Try
 
-        Dim listener As New HttpListener()
-        listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
-        Try
-            listener.Start()
-        Catch ex As Exception
-            Console.Error.WriteLine("DirectoryStandIn: cannot listen on 127.0.0.1:{0}: {1}", port, ex.Message)
-            Return 1
-        End Try
-        AddHandler Console.CancelKeyPress, Sub(sender, e)
-                                               e.Cancel = True
-                                               listener.Stop()
-                                           End Sub
-        Console.WriteLine("DirectoryStandIn: listening on http://127.0.0.1:{0}/ (/api/systemusers, /api/search/systemusers)", port)
-        For Each u As JObject In Users
-            Console.WriteLine("  user {0}", u.ToString(Newtonsoft.Json.Formatting.None))
-        Next
-        While listener.IsListening
-            Dim ctx As HttpListenerContext
-            Try
-                ctx = listener.GetContext()
-            Catch ex As Exception When TypeOf ex Is HttpListenerException OrElse TypeOf ex Is ObjectDisposedException OrElse TypeOf ex Is InvalidOperationException
-                Exit While
-            End Try
-            ThreadPool.QueueUserWorkItem(Sub(state) Serve(ctx))
-        End While
-        Console.WriteLine("DirectoryStandIn: stopped")
-        Return 0
+        Return StandInListener.Listen("DirectoryStandIn", port,
+            Sub()
+                Console.WriteLine("DirectoryStandIn: listening on http://127.0.0.1:{0}/ (/api/systemusers, /api/search/systemusers)", port)
+                For Each u As JObject In Users
+                    Console.WriteLine("  user {0}", u.ToString(Newtonsoft.Json.Formatting.None))
+                Next
+            End Sub, AddressOf Serve)
     End Function
 
     ''' <summary>USERNAME:FIRSTNAME:LASTNAME:EMAIL[:ATTR=VALUE,ATTR=VALUE...]</summary>
