@@ -6,7 +6,7 @@
   <title>Localization Manager</title>
   <link href="css/site.css" rel="stylesheet" type="text/css" />
   <script type="text/javascript">
-    // Export has no server page yet: it asks LocalizationExport.ashx for the chosen language.
+    // Export asks LocalizationExport.ashx for the chosen language.
     function __Page_Export() {
       var lang = document.getElementById('lstLanguage').value;
       var missing = document.getElementById('chkMissingOnly').checked;

@@ -60,6 +60,7 @@ Friend NotInheritable Class Browser
     Public Html As String = ""
     Public Status As HttpStatusCode
     Public Location, ContentType As String
+    Public Bytes As Byte()
 
     Public Function [Get](Page As String, Optional Language As String = Nothing) As String
         Return Send(New Uri(Site, Page), Nothing, Nothing, Language)
@@ -110,7 +111,10 @@ Friend NotInheritable Class Browser
         Status = objResponse.StatusCode
         Location = objResponse.Headers("Location")
         ContentType = objResponse.ContentType
-        Dim strText As String = AgentTests.Text(objResponse)
+        Dim objBody As New MemoryStream
+        objResponse.GetResponseStream().CopyTo(objBody)
+        Bytes = objBody.ToArray()
+        Dim strText As String = New StreamReader(New MemoryStream(Bytes)).ReadToEnd()
         If Status = HttpStatusCode.OK Then Html = strText : mobjUrl = Url
         Return strText
     End Function
@@ -326,31 +330,93 @@ Public Class WebSiteTests
         End Using
     End Sub
 
+    ''' <summary>The localization manager's Export for a language, as its script asks for it: the zip's CSVs by name.</summary>
+    Private Shared Function Export(Browser As Browser, Language As String, MissingOnly As Boolean) As Dictionary(Of String, String)
+        Browser.Get("LocalizationExport.ashx?language=" & Language & "&missingonly=" & MissingOnly.ToString().ToLower())
+        Assert.Equal("application/zip", Browser.ContentType)
+        Using objZip As New IO.Compression.ZipArchive(New MemoryStream(Browser.Bytes))
+            Return objZip.Entries.ToDictionary(Function(e) e.Name, Function(e) New StreamReader(e.Open()).ReadToEnd())
+        End Using
+    End Function
+
+    Private Shared Sub DeleteTranslations(Language As String)
+        For Each strFile As String In Directory.GetFiles(Path.Combine(AgentFixture.Root, "App_LocalResources"), "*." & Language & ".resx")
+            File.Delete(strFile)
+        Next
+    End Sub
+
     <Fact>
-    Public Sub LocalizationManagerImportsACsvThePageThenUsesAndRefusesOtherFiles()
-        ' The import fills a page's resource file from its English one, which the test supplies.
-        Dim arrFiles() As String = {"en", "fr"}.Select(Function(l) Path.Combine(AgentFixture.Root, "App_LocalResources", "LocalizationManager.aspx." & l & ".resx")).ToArray()
-        Dim arrSaved()() As Byte = arrFiles.Select(Function(f) If(File.Exists(f), File.ReadAllBytes(f), Nothing)).ToArray()
-        Directory.CreateDirectory(Path.GetDirectoryName(arrFiles(0)))
-        If arrSaved(0) Is Nothing Then File.WriteAllText(arrFiles(0), "<root><data name=""lblLocalizationHeading.Text""><value>Localization Manager</value></data></root>")
+    Public Sub LocalizationManagerExportsTheTemplatesAndWhatIsTranslatedAndImportedShowsInThatLanguage()
+        Dim strAgent As String = "agent-" & mobjSite.Tag
+        mobjProvider.SaveComputer(New Computer("127.0.0.43") With {.Name = strAgent, .Description = "", .OperatingSystem = "", .IsAgent = True})
         Try
             Using New RequireAuthentication(True)
                 Dim objBrowser As Browser = SignIn(Admin)
+                Dim objExport As Dictionary(Of String, String) = Export(objBrowser, "fr", False)
+                Assert.Equal(Directory.GetFiles(Path.Combine(AgentFixture.Root, "App_LocalResources"), "*.en.resx").Select(Function(f) Path.GetFileName(f).Replace(".en.resx", ".fr.resx.csv")).OrderBy(Function(f) f),
+                             objExport.Keys.OrderBy(Function(f) f))
+                Dim strPage As String = objExport("Computers.aspx.fr.resx.csv")
+                Assert.StartsWith(String.Join(Environment.NewLine, "name,value", """lblComputersHeading.Text"",""Computers""", """repDevices.lnkSortByName.Text"",""Name"""), strPage)
+                strPage = strPage.Replace(",""Computers""", ",""Ordinateurs""").Replace(",""Name""", ",""Nom""")
+                Dim strGlobal As String = objExport("Global.fr.resx.csv").Replace(",""Yes""", ",""Oui""")
+                Dim ShownAs = Function(Language As String)
+                                  objBrowser.Get("Computers.aspx", Language)
+                                  Return {objBrowser.Text("lblComputersHeading"), objBrowser.Text("lnkSortByName"), objBrowser.Texts("lblAgent")(objBrowser.Texts("lblName").IndexOf(strAgent))}
+                              End Function
+
+                objBrowser.Get("LocalizationManager.aspx")
+                objBrowser.Post("lnkImport", Upload:=Tuple.Create("Computers.aspx.fr.resx.csv", Encoding.UTF8.GetBytes(strPage)))
+                Assert.Equal("Import Complete.", objBrowser.Text("lblUploadMessage"))
+                Assert.Equal({"Ordinateurs", "Nom", "Yes"}, ShownAs("fr-FR"))
+
+                ' The page's CSV again and the global one, as one zip.
+                Dim objZip As New MemoryStream
+                Using objArchive As New IO.Compression.ZipArchive(objZip, IO.Compression.ZipArchiveMode.Create, True)
+                    For Each objFile In {Tuple.Create("Computers.aspx.fr.resx.csv", strPage), Tuple.Create("Global.fr.resx.csv", strGlobal)}
+                        Using objWriter As New StreamWriter(objArchive.CreateEntry(objFile.Item1).Open())
+                            objWriter.Write(objFile.Item2)
+                        End Using
+                    Next
+                End Using
+                objBrowser.Get("LocalizationManager.aspx")
+                objBrowser.Post("lnkImport", Upload:=Tuple.Create("translations.zip", objZip.ToArray()))
+                Assert.Equal("Import Complete.", objBrowser.Text("lblUploadMessage"))
+                Assert.Equal({"Ordinateurs", "Nom", "Oui"}, ShownAs("fr-FR"))
+                Assert.Equal({"Computers", "Name", "Yes"}, ShownAs("en-US"))
+
                 objBrowser.Get("LocalizationManager.aspx")
                 objBrowser.Post("lnkImport", Upload:=Tuple.Create("notes.txt", Encoding.UTF8.GetBytes("name,value")))
                 Assert.Equal("Please select a file of type csv or zip (containing csv files).", objBrowser.Text("lblUploadMessage"))
-
-                Dim strCsv As String = "name,value" & vbCrLf & "lblLocalizationHeading.Text,""Gestion des traductions""" & vbCrLf
-                objBrowser.Post("lnkImport", Upload:=Tuple.Create("LocalizationManager.aspx.fr.resx.csv", Encoding.UTF8.GetBytes(strCsv)))
-                Assert.Equal("Import Complete.", objBrowser.Text("lblUploadMessage"))
-                objBrowser.Get("LocalizationManager.aspx", "fr-FR")
-                Assert.Equal("Gestion des traductions", objBrowser.Text("lblLocalizationHeading"))
+                objBrowser.Post("lnkImport")
+                Assert.Equal("Please select a file to upload.", objBrowser.Text("lblUploadMessage"))
             End Using
         Finally
-            For intFile As Integer = 0 To 1
-                If arrSaved(intFile) Is Nothing Then File.Delete(arrFiles(intFile)) Else File.WriteAllBytes(arrFiles(intFile), arrSaved(intFile))
-            Next
-            If Not Directory.EnumerateFileSystemEntries(Path.GetDirectoryName(arrFiles(0))).Any() Then Directory.Delete(Path.GetDirectoryName(arrFiles(0)))
+            DeleteTranslations("fr")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LocalizationExportOfMissingOnlyLeavesOutWhatTheLanguageTranslates()
+        Try
+            Using New RequireAuthentication(True)
+                Dim objBrowser As New Browser
+                objBrowser.Get("LocalizationExport.ashx?language=de&missingonly=true")
+                Assert.Contains("login.aspx?ReturnUrl=", objBrowser.Location)
+
+                objBrowser = SignIn(Admin)
+                objBrowser.Get("LocalizationManager.aspx")
+                objBrowser.Post("lnkImport", Upload:=Tuple.Create("Computers.aspx.de.resx.csv", Encoding.UTF8.GetBytes("lblComputersHeading.Text,Rechner")))
+                objBrowser.Post("lnkImport", Upload:=Tuple.Create("devicediscovery.aspx.de.resx.csv", Encoding.UTF8.GetBytes("Message.Progress,""{0} von {1} Adressen, {2} Drucker.""")))
+                Assert.Equal("Import Complete.", objBrowser.Text("lblUploadMessage"))
+
+                Dim objExport As Dictionary(Of String, String) = Export(objBrowser, "de", True)
+                Assert.DoesNotContain("devicediscovery.aspx.de.resx.csv", objExport.Keys)
+                Assert.DoesNotContain("lblComputersHeading.Text", objExport("Computers.aspx.de.resx.csv"))
+                Assert.Contains("""repDevices.lnkSortByName.Text"",""Name""", objExport("Computers.aspx.de.resx.csv"))
+                Assert.Contains("""Yes.Text"",""Yes""", objExport("Global.de.resx.csv"))
+            End Using
+        Finally
+            DeleteTranslations("de")
         End Try
     End Sub
 
