@@ -1594,6 +1594,12 @@ Public Class OsaEventManager
             objRequest = DirectCast(WebRequest.Create(GetConfigItem(ConfigItems.JUMPCLOUD_URL) & "/api/search/systemusers"), HttpWebRequest)
             objRequest.Method = "POST"
             objRequest.ContentType = "application/json"
+        End If
+
+        objRequest.Accept = "application/json"
+        objRequest.Headers.Add("x-api-key", GetConfigItem(ConfigItems.JUMPCLOUD_API_KEY))
+
+        If Query IsNot Nothing Then
             ' serialize request to send to webapi
             Using objStreamWriter = New StreamWriter(objRequest.GetRequestStream)
                 Dim serializer As New JsonSerializer
@@ -1601,9 +1607,6 @@ Public Class OsaEventManager
                 serializer = Nothing
             End Using
         End If
-
-        objRequest.Accept = "application/json"
-        objRequest.Headers.Add("x-api-key", GetConfigItem(ConfigItems.JUMPCLOUD_API_KEY))
 
         Dim objResult As JumpcloudResult
 

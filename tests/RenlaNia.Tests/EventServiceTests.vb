@@ -28,9 +28,7 @@ Public NotInheritable Class EventServiceFixture
     Public Sub New()
         Slapd("start")
         mstrSaved = If(File.Exists(mstrSettings), File.ReadAllText(mstrSettings), Nothing)
-        File.WriteAllText(mstrSettings, "<appSettings>" & String.Concat({"ldap-server", "127.0.0.1", "ldap-search-root", People, "ldap-binding-user", "cn=reader,dc=micas,dc=test",
-            "ldap-binding-password", "reader-pw", "attribute-accountname", "seeAlso", "attribute-limitgroup", "departmentNumber"}.
-            Select(Function(v, i) If(i Mod 2 = 0, "<add key=""" & v & """ value=""", v & """ />"))) & "</appSettings>")
+        WriteSettings()
         ' The agent first: its start brings the database to the scripts' version.
         Agent = New AgentFixture
         Using objProvider As New SqlCeProvider
@@ -42,6 +40,13 @@ Public NotInheritable Class EventServiceFixture
             objLimits.LimitList(Limit.CreateKey("COPY", "ColorMode", "Monochrome")).Value = 10
             objProvider.SaveLimitGroup(objLimits)
         End Using
+    End Sub
+
+    ''' <summary>deploy/settings.config: the directory on slapd, and the settings given as key, value, ...</summary>
+    Public Sub WriteSettings(ParamArray Settings() As String)
+        File.WriteAllText(mstrSettings, "<appSettings>" & String.Concat({"ldap-server", "127.0.0.1", "ldap-search-root", People, "ldap-binding-user", "cn=reader,dc=micas,dc=test",
+            "ldap-binding-password", "reader-pw", "attribute-accountname", "seeAlso", "attribute-limitgroup", "departmentNumber"}.Concat(Settings).
+            Select(Function(v, i) If(i Mod 2 = 0, "<add key=""" & v & """ value=""", v & """ />"))) & "</appSettings>")
     End Sub
 
     Private Sub Slapd(Command As String)
@@ -230,6 +235,73 @@ Public Class EventServiceTests
         Dim arrSet() As AUTH_EXTENSION_TYPE = Nothing
         Assert.Equal("undelivered", Value(mobjFixture.Device().ActAlive(mobjFixture.Info(), {New COMPLEX_DSC_TYPE With {.sysname = "JOBRESULTS", .property = {New PROPERTY_DSC_TYPE With {.sysname = "reqType"}}}},
             "1", "1.0", "2.1", arrSet).Single().property, "reqType"))
+    End Sub
+
+    ''' <summary>The cloud directory's stand-in on 127.0.0.1:8095, answering to Key; its log lines go to Log.</summary>
+    Private Shared Function StartDirectory(Key As String, Log As List(Of String)) As Process
+        Dim Listening = Function()
+                            SyncLock Log
+                                Return Log.Where(Function(l) l IsNot Nothing AndAlso l.Contains("listening on")).Count()
+                            End SyncLock
+                        End Function
+        Dim intStarted As Integer = Listening()
+        Dim objProcess As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "DirectoryStandIn", "bin", "Debug", "DirectoryStandIn.exe") &
+            """ --port 8095 --api-key " & Key & " --user """ & EventServiceFixture.Alice & ":Alice:Cloud:alice@cloud.test:AuthorityGroup=Cloud Staff,LimitGroup=Cloud Limits"" --user ""bob:Bob:Cloud:bob@cloud.test:cardid=CARD-7""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        AddHandler objProcess.OutputDataReceived, Sub(s, e)
+                                                      SyncLock Log
+                                                          Log.Add(e.Data)
+                                                      End SyncLock
+                                                  End Sub
+        objProcess.BeginOutputReadLine()
+        WorkerFixture.WaitUntil(Function() Listening() > intStarted, 30)
+        Return objProcess
+    End Function
+
+    <Fact>
+    Public Sub WithTheCloudDirectoryLoginsGetTheirGroupsAndCardsFromIt()
+        Using objProvider As New SqlCeProvider
+            If objProvider.GetAuthorityGroup("Cloud Staff", False) Is Nothing Then objProvider.SaveAuthorityGroup(New AuthorityGroup With {.Name = "Cloud Staff"})
+            Dim objLimits As LimitGroup = If(objProvider.GetLimitGroup("Cloud Limits", True), New LimitGroup With {.Name = "Cloud Limits"})
+            objLimits.LimitList(Limit.CreateKey("COPY", "ColorMode", "Monochrome")).Value = 4
+            objProvider.SaveLimitGroup(objLimits)
+        End Using
+        Dim objLog As New List(Of String)
+        Dim objDirectory As Process = StartDirectory("directory-key", objLog)
+        ' The site reads its settings when it starts.
+        mobjFixture.WriteSettings("use-jumpcloud", "True", "jumpcloud-url", "http://127.0.0.1:8095", "jumpcloud-api-key", "directory-key")
+        Assert.True(mobjFixture.Agent.Stop())
+        mobjFixture.Agent.Start()
+        Try
+            Hello()
+            ' Walk-up and remote: the directory on slapd checks alice and the cloud directory names her groups.
+            For Each objLogin In {Authenticate("walk_up", Prop("LoginName", EventServiceFixture.Alice), Prop("Password", "alice-pw")), Authenticate("remote", Prop("LoginName", EventServiceFixture.Alice))}
+                Assert.True(objLogin.Item1)
+                Assert.Equal("4", CopyLimit(objLogin.Item4))
+                Dim objUser As Models.User = New SqlCeProvider().GetUser(Integer.Parse(objLogin.Item2.accountId))
+                Assert.Equal({"Cloud Staff", "Cloud Limits"}, {objUser.AuthorityGroup, objUser.LimitGroup})
+            Next
+            ' The stand-in logs a request once it has answered it.
+            Dim Logged = Function(Request As String)
+                             SyncLock objLog
+                                 Return objLog.Where(Function(l) l IsNot Nothing AndAlso l.EndsWith(Request)).Count()
+                             End SyncLock
+                         End Function
+            WorkerFixture.WaitUntil(Function() Logged("POST /api/search/systemusers -> 200") = 2, 10)
+            ' A card: the cloud directory's user with that card.
+            Assert.Equal("Bob Cloud", Value(Authenticate("card_hid", Prop("CardValue", Convert.ToBase64String(Encoding.UTF8.GetBytes("CARD-7")))).Item2.metadata, "DisplayName"))
+
+            ' The directory refuses another key, and the card with it.
+            objDirectory.Kill()
+            objDirectory.WaitForExit()
+            objDirectory = StartDirectory("other-key", objLog)
+            Assert.False(Authenticate("card_hid", Prop("CardValue", Convert.ToBase64String(Encoding.UTF8.GetBytes("CARD-7")))).Item1)
+            WorkerFixture.WaitUntil(Function() Logged("GET /api/systemusers -> 401") = 1, 10)
+        Finally
+            mobjFixture.WriteSettings()
+            objDirectory.Kill()
+            mobjFixture.Agent.Stop()
+            mobjFixture.Agent.Start()
+        End Try
     End Sub
 
     <Fact>

@@ -14,7 +14,7 @@ Imports Torvalix.WebServices.MFPService
 
 ''' <summary>
 ''' Runs 006's example as its README starts it (example/run.sh: xsp4 on 127.0.0.1:8093, the app at
-''' /osa) with an FTP server from Debian (python3-pyftpdlib) on 127.0.0.1:2121, whose user "scanner"
+''' /osa) with an FTP server from Debian (python3-pyftpdlib) on 127.0.0.1:21, whose user "scanner"
 ''' has the example's scan folder /tmp/torvalix-ftp as its root.
 ''' </summary>
 Public NotInheritable Class TorvalixExampleFixture
@@ -31,14 +31,14 @@ Public NotInheritable Class TorvalixExampleFixture
         ServicePointManager.DefaultConnectionLimit = 100
         If Directory.Exists(Path.Combine(Example, "App_Data")) Then Directory.Delete(Path.Combine(Example, "App_Data"), True)
         Directory.CreateDirectory(FtpRoot)
-        mobjFtp = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p 2121 -w -d " & FtpRoot & " -u scanner -P scan") With {.UseShellExecute = False, .RedirectStandardError = True})
+        mobjFtp = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p 21 -w -d " & FtpRoot & " -u scanner -P scan") With {.UseShellExecute = False, .RedirectStandardError = True})
         mobjFtp.BeginErrorReadLine()
         mobjXsp = Process.Start(New ProcessStartInfo("sh", """" & Path.Combine(Example, "run.sh") & """ 8093") With {.UseShellExecute = False, .RedirectStandardOutput = True})
         mobjXsp.BeginOutputReadLine()
         Dim dtmUntil As Date = Now.AddSeconds(120)
         Do
             Try
-                Using objClient As New TcpClient("127.0.0.1", 2121)
+                Using objClient As New TcpClient("127.0.0.1", 21)
                 End Using
                 If TorvalixExampleTests.Request(Url & "expired.htm").StatusCode = HttpStatusCode.OK Then Exit Do
             Catch ex As Exception When Now < dtmUntil
@@ -219,6 +219,8 @@ Public Class TorvalixExampleTests
         Assert.Equal({"OsaJobStartEventArgs", "OsaJobEventArgs", "OsaJobCompleteEventArgs", "OsaJobEventArgs", "OsaLogoutEventArgs"}, mobjExample.Logged(" for account alice").Select(Function(l) l.Split(" "c).Reverse().Skip(3).First()))
         ' The example closes a session when its user logs out.
         Assert.Single(mobjExample.Logged("Closing Torvalix.BusinessObjects.OsaSessionState (ui-session-id=ui-ev"))
+        ' A scan that completes for a job the app doesn't hold is answered as any event is.
+        Assert.Equal(HttpStatusCode.OK, EventOf("dev-ev", "DETAILS_ON_SCAN_COMPLETED_TYPE", strJob.Replace("scan-ev", "scan-unknown") & "<page-number>1</page-number>").Item1)
     End Sub
 
     <Fact>
@@ -235,7 +237,8 @@ Public Class TorvalixExampleTests
         Dim objResponse As HttpWebResponse = Request(TorvalixExampleFixture.Url & "scan.ashx?DeviceId=dev-1&UISessionId=ui-1", Headers:=New NameValueCollection From {{"Cookie", "OsaStamp=1"}})
         Assert.Equal(HttpStatusCode.Redirect, objResponse.StatusCode)
         Assert.Equal("Session Expired", objResponse.StatusDescription)
-        Assert.Equal("http://127.0.0.1/osa/expired.htm?expirepage=1", objResponse.Headers("Location"))
+        Assert.Equal(TorvalixExampleFixture.Url & "expired.htm?expirepage=1", objResponse.Headers("Location"))
+        Assert.Equal(HttpStatusCode.OK, Request(objResponse.Headers("Location")).StatusCode)
     End Sub
 
     <Fact>
@@ -257,7 +260,7 @@ Public Class TorvalixExampleTests
         ' The scan job made for the session delivers by FTP to the configured service's folder.
         Assert.Equal("session ui-scan on device dev-scan" & vbLf & "scans go by FtpScan to " & TorvalixExampleFixture.FtpRoot & vbLf, Text(ScanPage("dev-scan", "ui-scan")))
         ' What the device sends to that FTP server lands in that folder.
-        Dim objUpload As FtpWebRequest = CType(WebRequest.Create("ftp://127.0.0.1:2121/scan-1.pdf"), FtpWebRequest)
+        Dim objUpload As FtpWebRequest = CType(WebRequest.Create("ftp://127.0.0.1/scan-1.pdf"), FtpWebRequest)
         objUpload.Method = WebRequestMethods.Ftp.UploadFile
         objUpload.Credentials = New NetworkCredential("scanner", "scan")
         Using objStream As Stream = objUpload.GetRequestStream()

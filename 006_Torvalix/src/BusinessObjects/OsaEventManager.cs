@@ -157,35 +157,35 @@ namespace Torvalix.BusinessObjects
                     if (null != job)
                     {
                         job.OnScanCompleted(scancompleteinfo);
-                    }
 
-                    //is customized scan sequence?
-                    string promptUrl = null;
-                    if (((ScanJobPromptEnum)job.CustomScan & ScanJobPromptEnum.Multipage) != 0 || job.CurrentPage > 2)
-                    {
-                        promptUrl = job.Device.ConfigSettings.MultiPageScanPromptPage;
-                        if (String.IsNullOrEmpty(promptUrl))
+                        //is customized scan sequence?
+                        string promptUrl = null;
+                        if (((ScanJobPromptEnum)job.CustomScan & ScanJobPromptEnum.Multipage) != 0 || job.CurrentPage > 2)
                         {
-                            throw new OsaJobException(job, Resource.ResourceManager["Exception.MissingMultiPagePromptUrl"]);
+                            promptUrl = job.Device.ConfigSettings.MultiPageScanPromptPage;
+                            if (String.IsNullOrEmpty(promptUrl))
+                            {
+                                throw new OsaJobException(job, Resource.ResourceManager["Exception.MissingMultiPagePromptUrl"]);
+                            }
                         }
-                    }
-                    else if (((ScanJobPromptEnum)job.CustomScan & ScanJobPromptEnum.FrontBack) != 0 && job.CurrentPage == 1)
-                    {
-                        promptUrl = job.Device.ConfigSettings.FrontBackScanPromptPage;
-                        if (String.IsNullOrEmpty(promptUrl))
+                        else if (((ScanJobPromptEnum)job.CustomScan & ScanJobPromptEnum.FrontBack) != 0 && job.CurrentPage == 1)
                         {
-                            throw new OsaJobException(job, Resource.ResourceManager["Exception.MissingFrontBackPromptUrl"]);
+                            promptUrl = job.Device.ConfigSettings.FrontBackScanPromptPage;
+                            if (String.IsNullOrEmpty(promptUrl))
+                            {
+                                throw new OsaJobException(job, Resource.ResourceManager["Exception.MissingFrontBackPromptUrl"]);
+                            }
                         }
-                    }
 
-                    if (((ScanJobPromptEnum)job.CustomScan & ScanJobPromptEnum.FrontBack) != 0 && job.CurrentPage == 2)
-                    {
-                        job.NotifyEnd();
-                    }
-                    else
-                    {
-                        string statusScreenUrl = string.Format("{0}?jobid={1}", promptUrl, scancompleteinfo.JobInfo.JobId);
-                        job.Device.ShowStatusScreen(statusScreenUrl, scancompleteinfo.DeviceInfo.OsaSession.UISessionId);
+                        if (((ScanJobPromptEnum)job.CustomScan & ScanJobPromptEnum.FrontBack) != 0 && job.CurrentPage == 2)
+                        {
+                            job.NotifyEnd();
+                        }
+                        else
+                        {
+                            string statusScreenUrl = string.Format("{0}?jobid={1}", promptUrl, scancompleteinfo.JobInfo.JobId);
+                            job.Device.ShowStatusScreen(statusScreenUrl, scancompleteinfo.DeviceInfo.OsaSession.UISessionId);
+                        }
                     }
                 }
                 else if (eventdata.details is DETAILS_ON_JOB_COMPLETED_TYPE)

@@ -472,7 +472,7 @@ namespace Torvalix.BusinessObjects.Modules
 					Uri uri = context.Request.Url ;  
 					String appPath = context.Request.ApplicationPath;
 
-					string redirect = "http://" + uri.DnsSafeHost + appPath+"/"+_expirePageUrl+ExpireFlag ;
+					string redirect = "http://" + uri.Authority + appPath+"/"+_expirePageUrl+ExpireFlag ;
 
 					context.Response.RedirectLocation = redirect;
 					//Expire the previous cookie 
@@ -598,7 +598,7 @@ namespace Torvalix.BusinessObjects.Modules
 					Uri uri = context.Request.Url;
 					String appPath = context.Request.ApplicationPath;
 
-					string redirect = "http://" + uri.DnsSafeHost + appPath + "/" + _expirePageUrl + ExpireFlag;
+					string redirect = "http://" + uri.Authority + appPath + "/" + _expirePageUrl + ExpireFlag;
 
 					context.Response.RedirectLocation = redirect;
 				}
