@@ -310,7 +310,8 @@ public class OsaScanJob : OsaJob
     /// <summary>
     /// Returns the folder part of a file path, resolving a relative path against the application's
     /// physical folder; for example "Scans\doc.pdf" gives the application folder followed by
-    /// "Scans". Returns an empty string when there is no backslash or the path is malformed.
+    /// "Scans", and a relative name with no backslash gives the application folder. Otherwise
+    /// returns an empty string when there is no backslash or the path is malformed.
     /// </summary>
     private static string GetTargetDirectory(string FileNamePath)
     {
@@ -331,6 +332,10 @@ public class OsaScanJob : OsaJob
                 {
                     directory = FileNamePath.Substring(0, index);
                 }
+            }
+            else if (string.IsNullOrEmpty(path))
+            {
+                directory = HostingEnvironment.ApplicationPhysicalPath;
             }
         }
         catch(ArgumentOutOfRangeException){ }
