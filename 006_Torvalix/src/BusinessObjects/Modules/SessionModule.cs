@@ -141,9 +141,9 @@ namespace Torvalix.BusinessObjects.Modules
 				string eTo = oeCfg.EmailConfig.EmailTo;
 				string eSubject = oeCfg.EmailConfig.EmailSubject;
 
+				smtp = new SmtpClient();
 				if (smtpHost != null && smtpHost.Length > 0)
 				{
-                    smtp = new SmtpClient();
                     smtp.Host = smtpHost;
 				}
 
@@ -568,6 +568,9 @@ namespace Torvalix.BusinessObjects.Modules
 						catch (NotSupportedException)
 						{
 						}
+						catch (ArgumentException)
+						{
+						}
 					}
 	
 					if (ee != null)
@@ -945,7 +948,8 @@ namespace Torvalix.BusinessObjects.Modules
 			{
 				//add the session state to the cache and to the session
 				context.Session["timedout"] = sessionStateEnum;
-				HttpRuntime.Cache.Insert(sessionId, sessionStateEnum, null, System.Web.Caching.Cache.NoAbsoluteExpiration, new TimeSpan(0,context.Session.Timeout,0), CacheItemPriority.NotRemovable, null);
+				CacheItemRemovedCallback onRemove = new CacheItemRemovedCallback(this.CacheRemoveCallback);
+				HttpRuntime.Cache.Insert(sessionId, sessionStateEnum, null, System.Web.Caching.Cache.NoAbsoluteExpiration, new TimeSpan(0,context.Session.Timeout,0), CacheItemPriority.NotRemovable, onRemove);
 			}
 			catch(ArgumentNullException ae)
 			{
