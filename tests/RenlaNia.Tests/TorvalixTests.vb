@@ -230,6 +230,9 @@ Public Class TorvalixExampleTests
         ' A new UI session id is a new user at the device.
         Assert.StartsWith("session ui-bind2 on device dev-bind" & vbLf, Text(ScanPage("dev-bind", "ui-bind2")))
         Assert.Single(mobjExample.Logged("New UISessionID=ui-bind2 received is different from the current session (UISessionID=ui-bind)"))
+        ' A browser's charsets with quality values don't keep the request from its session.
+        Dim objCharsets As New NameValueCollection From {{"Accept-Charset", "utf-8;q=0.7, *;q=0.3"}}
+        Assert.StartsWith("session ui-bind3 on device dev-bind" & vbLf, Text(Request(TorvalixExampleFixture.Url & "scan.ashx?DeviceId=dev-bind&UISessionId=ui-bind3&AccountId=alice", Headers:=objCharsets)))
     End Sub
 
     <Fact>
