@@ -117,15 +117,15 @@ Public Class DatabaseUtilities
         Dim con As New SqlCeConnection(ConnectionString)
 
         'get name of copied db file
-        Dim copiedConnection As String = Path.Combine(Path.GetDirectoryName(con.Database), Path.GetFileNameWithoutExtension(con.Database) & "_" & ToLongString(Version) & Path.GetExtension(con.Database))
+        Dim strCopiedDatabaseFile As String = Path.Combine(Path.GetDirectoryName(con.Database), Path.GetFileNameWithoutExtension(con.Database) & "_" & ToLongString(Version) & Path.GetExtension(con.Database))
 
         'reference the db file in the connection string
-        Dim strConnectionString As String = ConnectionString.Replace(Path.GetFileName(con.Database), Path.GetFileName(copiedConnection))
+        Dim strConnectionString As String = ConnectionString.Replace(Path.GetFileName(con.Database), Path.GetFileName(strCopiedDatabaseFile))
 
         'delete the target if it exists, copy the current database
-        If File.Exists(copiedConnection) Then File.Delete(copiedConnection)
+        If File.Exists(strCopiedDatabaseFile) Then File.Delete(strCopiedDatabaseFile)
         ' File.Copy does not overwrite, so an existing copy is deleted first.
-        File.Copy(con.Database, copiedConnection)
+        File.Copy(con.Database, strCopiedDatabaseFile)
 
         'release the objects
         con = Nothing
@@ -207,7 +207,7 @@ Public Class DatabaseUtilities
     Private Shared Sub CheckAppSchemas()
         Dim AppSchemaName As String
         Dim ScriptDirectory As String
-        Dim LastestScriptVersion As Version
+        Dim LatestScriptVersion As Version
         Dim AppSchemaVersion As Version
         Dim ConnectionString As String = GetConnectionString()
         Dim ScriptDirectoryRootPath As String = GetScriptDirectory()
@@ -218,11 +218,11 @@ Public Class DatabaseUtilities
                     AppSchemaName = ScriptSubDirectory.Name
 
                     ScriptDirectory = GetScriptDirectory(AppSchemaName)
-                    LastestScriptVersion = GetLatestScriptVersion(AppSchemaName)
+                    LatestScriptVersion = GetLatestScriptVersion(AppSchemaName)
                     AppSchemaVersion = GetAppSchemaVersion(ConnectionString, AppSchemaName)
 
-                    If LastestScriptVersion > AppSchemaVersion Then
-                        RunDatabaseScriptsByAppSchema(ConnectionString, LastestScriptVersion, AppSchemaName)
+                    If LatestScriptVersion > AppSchemaVersion Then
+                        RunDatabaseScriptsByAppSchema(ConnectionString, LatestScriptVersion, AppSchemaName)
                     End If
                 Next
             End With
@@ -273,14 +273,14 @@ Public Class DatabaseUtilities
         Dim con As New SqlCeConnection(ConnectionString)
 
         'get name of copied db file
-        Dim copiedConnection As String = Path.Combine(Path.GetDirectoryName(con.Database), Path.GetFileNameWithoutExtension(con.Database) & IIf(AppSchema <> String.Empty, "_" & AppSchema, "").ToString() & "_" & ToLongString(Version) & Path.GetExtension(con.Database))
+        Dim strCopiedDatabaseFile As String = Path.Combine(Path.GetDirectoryName(con.Database), Path.GetFileNameWithoutExtension(con.Database) & IIf(AppSchema <> String.Empty, "_" & AppSchema, "").ToString() & "_" & ToLongString(Version) & Path.GetExtension(con.Database))
 
         'reference the db file in the connection string
-        Dim strConnectionString As String = ConnectionString.Replace(Path.GetFileName(con.Database), Path.GetFileName(copiedConnection))
+        Dim strConnectionString As String = ConnectionString.Replace(Path.GetFileName(con.Database), Path.GetFileName(strCopiedDatabaseFile))
 
         'delete the target if it exists, copy the current database
-        If File.Exists(copiedConnection) Then File.Delete(copiedConnection)
-        File.Copy(con.Database, copiedConnection)
+        If File.Exists(strCopiedDatabaseFile) Then File.Delete(strCopiedDatabaseFile)
+        File.Copy(con.Database, strCopiedDatabaseFile)
 
         'release the objects
         con = Nothing

@@ -137,7 +137,7 @@ Public Module Globals
     Public Function ToShortString(ByVal Version As Version) As String
 
         ' Build -1 is written as "00": New Version(4, 5) gives "04.05.00".
-        Return Version.Major.ToString("00") & "." & Version.Minor.ToString("00") & "." & If(Version.Build = -1, "00", Version.Build.ToString("00")).ToString
+        Return Version.Major.ToString("00") & "." & Version.Minor.ToString("00") & "." & If(Version.Build = -1, "00", Version.Build.ToString("00"))
 
     End Function
 

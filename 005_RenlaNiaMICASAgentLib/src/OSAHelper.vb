@@ -104,8 +104,8 @@ Public Class OSAHelper
         End If
 
 
-        Dim strClientUnique = objContext.Request.ServerVariables("HTTP_USER_AGENT")
-        Dim result = Not (strClientUnique.IndexOf("MFP") < 0 AndAlso
+        Dim strUserAgent = objContext.Request.ServerVariables("HTTP_USER_AGENT")
+        Dim result = Not (strUserAgent.IndexOf("MFP") < 0 AndAlso
                      ((objContext.Request.QueryString("UISessionId") = String.Empty AndAlso
                       objContext.Request.Headers("X-UISessionID") = String.Empty) _
                      OrElse

@@ -337,7 +337,7 @@ Public Class OsaController
   Public Function PrintPDFByFTP(Url As String, filename As String, objDevice As MfpDevice) As Boolean
     Dim buffer As Byte() = New Byte(1024) {}
     Dim ftpStream As Stream
-    Dim cl As Integer
+    Dim intBytesRead As Integer
     Dim fileSize As Integer = 0
     Dim objResponse As Net.WebResponse = Nothing
     Try
@@ -355,13 +355,13 @@ Public Class OsaController
       End If
       If theRequest.ContentLength > 0 Then
         Dim outStream As Stream = theRequest.GetRequestStream()
-        cl = -1
-        While (cl <> 0)
-          cl = ftpStream.Read(buffer, 0, 1024)
-          If cl > 0 Then
-            outStream.Write(buffer, 0, cl)
+        intBytesRead = -1
+        While (intBytesRead <> 0)
+          intBytesRead = ftpStream.Read(buffer, 0, 1024)
+          If intBytesRead > 0 Then
+            outStream.Write(buffer, 0, intBytesRead)
           End If
-          fileSize = fileSize + cl
+          fileSize = fileSize + intBytesRead
         End While
         ftpStream.Close()
         outStream.Close()
@@ -412,8 +412,8 @@ Public Class OsaController
 
       If HttpContext.Current.Request("trackingid") <> String.Empty AndAlso HttpContext.Current.Request("trackingtype") <> String.Empty Then
         If HttpContext.Current.Request("trackingtype") = "MobilePrintQueue" Then
-          Dim intPrintQueueID As New Guid(HttpContext.Current.Request("trackingid").ToString)
-          PrintQueueController.UpdatePrintStatus(intPrintQueueID, PrintQueueController.PrintStatus.Printed)
+          Dim guPrintQueueID As New Guid(HttpContext.Current.Request("trackingid").ToString)
+          PrintQueueController.UpdatePrintStatus(guPrintQueueID, PrintQueueController.PrintStatus.Printed)
         End If
       End If
       Return printJobId

@@ -74,7 +74,7 @@ Public Class PrintQueueController
     End Enum
 
     Public Sub CheckJobsInPrintQueue(objDevice As [Lib].Data.MfpDevice)
-        Dim strScannedDocumentUrl As String = ""
+        Dim strAttachmentUrl As String = ""
         Dim lstEmailPrintStatus As New List(Of EmailToPrintMessage)
         Dim objPrintQueue As RenlaNia.MICASAgent.Lib.Proxy.RenlaNia.EmailToPrint.PrintQueueServices
         Dim objOsaController As [Lib].OsaController
@@ -85,12 +85,12 @@ Public Class PrintQueueController
 
             For Each objAttachment As [Lib].Proxy.RenlaNia.EmailToPrint.EmailToPrintAttachment In objEmailToPrintMessage.Attachments
                 If IsAcceptedContentType(objAttachment.ContentType) Then
-                    strScannedDocumentUrl = [Lib].Globals.GetRenlaNiaServerUrlSetting() & "/DesktopModules/Evritia%20-%20RenlaNia%20-%20EmailToPrint/Modules/MFP%20Print%20Queue/MFPPrintQueue.PrintAttachment.ashx?id=" & objAttachment.ID.ToString()
+                    strAttachmentUrl = [Lib].Globals.GetRenlaNiaServerUrlSetting() & "/DesktopModules/Evritia%20-%20RenlaNia%20-%20EmailToPrint/Modules/MFP%20Print%20Queue/MFPPrintQueue.PrintAttachment.ashx?id=" & objAttachment.ID.ToString()
 
                     objPrintQueue.UpdatePrintStatus(objAttachment.ID, PrintStatus.Printing)
 
                     objOsaController = New OsaController()
-                    If objOsaController.PrintPDFByFTP(strScannedDocumentUrl, objAttachment.FileName, objDevice) Then
+                    If objOsaController.PrintPDFByFTP(strAttachmentUrl, objAttachment.FileName, objDevice) Then
                         objEmailToPrintMessage.Status = PrintQueueController.EmailPrintStatus.EmailProcessedPrinted
                         UpdatePrintStatus(objAttachment.ID, PrintStatus.Printed)
                     Else

@@ -109,7 +109,7 @@ Public Class RequestSigningHelper
                               strResourcePath & vbLf &
                               strCanonicalCustomHeader
 
-        Return RequestSigningHelper.SHA256Hash(strCanonicalMessage, strSecret)
+        Return RequestSigningHelper.HmacSha256Hash(strCanonicalMessage, strSecret)
     End Function
 
     ''' <summary>
@@ -138,7 +138,7 @@ Public Class RequestSigningHelper
     ''' <param name="strSecret">A secret value shared between the requesting party and validating party.</param>
     ''' <returns>A signed value.</returns>
     Public Shared Function GenerateSignature(ByVal objRequest As System.Net.WebRequest, ByVal strSecret As String) As String
-        Dim strCanonicalRequest As String
+        Dim strResourcePath As String
         Dim strHeaderNames() As String
         Dim strCanonicalCustomHeader As String = ""
         Dim strCanonicalMessage As String
@@ -184,15 +184,15 @@ Public Class RequestSigningHelper
         Next
 
         ' get the path from the request URI 
-        strCanonicalRequest = objRequest.RequestUri.LocalPath
+        strResourcePath = objRequest.RequestUri.LocalPath
 
         ' build the canonical message
         strCanonicalMessage = objRequest.Method & vbLf &
                               objRequest.RequestUri.Host.ToLower() & vbLf &
-                              strCanonicalRequest & vbLf &
+                              strResourcePath & vbLf &
                               strCanonicalCustomHeader
 
-        Return RequestSigningHelper.SHA256Hash(strCanonicalMessage, strSecret)
+        Return RequestSigningHelper.HmacSha256Hash(strCanonicalMessage, strSecret)
     End Function
 
     ''' <summary>
@@ -231,9 +231,9 @@ Public Class RequestSigningHelper
     End Function
 
     ''' <summary>
-    ''' Pass in 'canonical message' (request &amp; values to sign), secret, return a base64 encoded HAMACSHA hash.
+    ''' Pass in 'canonical message' (request &amp; values to sign), secret, return a base64 encoded HMACSHA256 hash.
     ''' </summary>
-    Private Shared Function SHA256Hash(ByVal Value As String, ByVal Secret As String) As String
+    Private Shared Function HmacSha256Hash(ByVal Value As String, ByVal Secret As String) As String
         Dim binBody() As Byte = Encoding.UTF8.GetBytes(Value)
         Dim hmac As New HMACSHA256(Encoding.ASCII.GetBytes(Secret))
 

@@ -30,7 +30,7 @@ Public Class SkywellUtilities
 		Dim readingHistoryList As New List(Of SkywellReadingHistory)
 		Dim eventList As New List(Of SkywellEvent)
 		Dim currentStatus As SkywellPreviousResults
-		Dim readingDateToInclude As Integer
+		Dim intRecentFiles As Integer
 		Dim objSqlProvider As New SqlCeProvider
 
 		mfpHelperSetting = objSqlProvider.GetMfpHelperSettings()
@@ -69,9 +69,9 @@ Public Class SkywellUtilities
 
 				' An unset processing date marks the device's first full-log pass.
 				If objSkywellSettings.FullLogLastProcessingDate = Nothing Then
-					For Each strKey As Date In objPreviousFiles.Keys
-						If strKey > DateTime.Now.AddDays(-7) Then
-							readingDateToInclude += 1
+					For Each dtmFileDate As Date In objPreviousFiles.Keys
+						If dtmFileDate > DateTime.Now.AddDays(-7) Then
+							intRecentFiles += 1
 						End If
 					Next
 					' If any log is from the last 7 days, the cutoff is midnight 7 days ago.
@@ -79,7 +79,7 @@ Public Class SkywellUtilities
 					' 9 are summarized. Otherwise, with more than 10 logs, the cutoff is the
 					' tenth-newest key, so only the nine newest are summarized. With 10 or
 					' fewer, the date is left unset.
-					If readingDateToInclude > 0 Then
+					If intRecentFiles > 0 Then
 						objSkywellSettings.FullLogLastProcessingDate = DateTime.Now.AddDays(-7).Date
 					Else
 						If objPreviousFiles.Count > 10 Then
@@ -367,7 +367,7 @@ Public Class SkywellUtilities
 	Private Sub ProcessFullLog(ByVal Response As FtpWebResponse, ByVal SkywellUpdate As TelemetryUpdate, ByVal PreviousStatus As Dictionary(Of SkywellEvent.SkywellEventTypes, Boolean), ByVal ReadingHistoryList As List(Of SkywellReadingHistory), ByVal EventList As List(Of SkywellEvent))
 		Dim historyUpdate As New TelemetryUpdate(MfpDevice.DeviceTypes.Skywell)
 		Dim readingDictionary As New Dictionary(Of Tuple(Of DateTime, SkywellReading.SkywellReadingTypes), Double)
-		Dim eventDictionary As New List(Of SkywellEvent)
+		Dim lstNewEvents As New List(Of SkywellEvent)
 		Dim readingDate As DateTime
 		Dim objDataReader As New DelimitedDataReader(Response.GetResponseStream)
 
@@ -391,7 +391,7 @@ Public Class SkywellUtilities
 						' CheckEvent must run before UpdateStatus. It compares this row with
 						' the status left by the previous row, and if the two were swapped no
 						' event would ever fire.
-						CheckEvent(readingDate, objEnum, objDataReader, PreviousStatus, eventDictionary)
+						CheckEvent(readingDate, objEnum, objDataReader, PreviousStatus, lstNewEvents)
 						' PreviousStatus is the cached status and carries across files and
 						' polls. A fault that was on at the end of one log and is still on at
 						' the start of the next is not reported again.
@@ -404,7 +404,7 @@ Public Class SkywellUtilities
 			Response.Close()
 			objDataReader.Close()
 			ReadingHistoryList.AddRange(SummarizeReadings(readingDictionary))
-			EventList.AddRange(eventDictionary)
+			EventList.AddRange(lstNewEvents)
 		End If
 	End Sub
 

@@ -254,8 +254,8 @@ Public Class ACLList
         _acl.MFPSetting = Setting
         ' -1 is used for the parts that do not apply to a setting entry. The sub-feature factories
         ' do the reverse and put -1 in MFPSetting.
-        _acl.SubFeature = -1
-        _acl.Detail = -1
+        _acl.SubFeature = ACL.NULL_VALUE
+        _acl.Detail = ACL.NULL_VALUE
         Return _acl
     End Function
 
@@ -267,9 +267,9 @@ Public Class ACLList
     Public Function CreateCommonACL(ByVal SubFeature As ACL.MFPSubFeatures_Common) As ACL
         Dim _acl As New ACL
         _acl.MFPFeature = ACL.MFPFeatures.COMMON
-        _acl.MFPSetting = -1
+        _acl.MFPSetting = ACL.NULL_VALUE
         _acl.SubFeature = SubFeature
-        _acl.Detail = -1
+        _acl.Detail = ACL.NULL_VALUE
         Return _acl
     End Function
 
@@ -293,8 +293,8 @@ Public Class ACLList
                 Throw New ArgumentException("Setting")
         End Select
         _acl.MFPSetting = Setting
-        _acl.SubFeature = -1
-        _acl.Detail = -1
+        _acl.SubFeature = ACL.NULL_VALUE
+        _acl.Detail = ACL.NULL_VALUE
         Return _acl
     End Function
 
@@ -304,9 +304,9 @@ Public Class ACLList
     Public Function CreatePrintACL(ByVal SubFeature As ACL.MFPSubFeatures_Print) As ACL
         Dim _acl As New ACL
         _acl.MFPFeature = ACL.MFPFeatures.PRINT
-        _acl.MFPSetting = -1
+        _acl.MFPSetting = ACL.NULL_VALUE
         _acl.SubFeature = SubFeature
-        _acl.Detail = -1
+        _acl.Detail = ACL.NULL_VALUE
         Return _acl
     End Function
 
@@ -328,17 +328,17 @@ Public Class ACLList
                 Throw New ArgumentException("Setting")
         End Select
         _acl.MFPSetting = Setting
-        _acl.SubFeature = -1
-        _acl.Detail = -1
+        _acl.SubFeature = ACL.NULL_VALUE
+        _acl.Detail = ACL.NULL_VALUE
         Return _acl
     End Function
 
     Public Function CreateCopyACL(ByVal SubFeature As ACL.MFPSubFeatures_Copy) As ACL
         Dim _acl As New ACL
         _acl.MFPFeature = ACL.MFPFeatures.COPY
-        _acl.MFPSetting = -1
+        _acl.MFPSetting = ACL.NULL_VALUE
         _acl.SubFeature = SubFeature
-        _acl.Detail = -1
+        _acl.Detail = ACL.NULL_VALUE
         Return _acl
     End Function
 
@@ -358,17 +358,17 @@ Public Class ACLList
                 Throw New ArgumentException("Setting")
         End Select
         _acl.MFPSetting = Setting
-        _acl.SubFeature = -1
-        _acl.Detail = -1
+        _acl.SubFeature = ACL.NULL_VALUE
+        _acl.Detail = ACL.NULL_VALUE
         Return _acl
     End Function
 
     Public Function CreateImageSendACL(ByVal SubFeature As ACL.MFPSubFeatures_ImageSend) As ACL
         Dim _acl As New ACL
         _acl.MFPFeature = ACL.MFPFeatures.IMAGE_SEND
-        _acl.MFPSetting = -1
+        _acl.MFPSetting = ACL.NULL_VALUE
         _acl.SubFeature = SubFeature
-        _acl.Detail = -1
+        _acl.Detail = ACL.NULL_VALUE
         Return _acl
     End Function
 
@@ -382,9 +382,9 @@ Public Class ACLList
     Public Function CreateImageSendACL(ByVal Detail As ACL.MFPDetail_ImageSend_DirectAddressEntry) As ACL
         Dim _acl As New ACL
         _acl.MFPFeature = ACL.MFPFeatures.IMAGE_SEND
-        _acl.MFPSetting = -1
+        _acl.MFPSetting = ACL.NULL_VALUE
         _acl.MFPProperty = ACL.MFPProperties.None
-        _acl.SubFeature = 400
+        _acl.SubFeature = ACL.MFPSubFeatures_ImageSend.DirectAddressEntry
         _acl.Detail = Detail
         Return _acl
     End Function
@@ -393,8 +393,8 @@ Public Class ACLList
         Dim _acl As New ACL
         _acl.MFPFeature = ACL.MFPFeatures.IMAGE_SEND
         _acl.MFPProperty = ACL.MFPProperties.None
-        _acl.MFPSetting = -1
-        _acl.SubFeature = 401
+        _acl.MFPSetting = ACL.NULL_VALUE
+        _acl.SubFeature = ACL.MFPSubFeatures_ImageSend.LocalAddressBook
         _acl.Detail = Detail
         Return _acl
     End Function
@@ -403,8 +403,8 @@ Public Class ACLList
         Dim _acl As New ACL
         _acl.MFPFeature = ACL.MFPFeatures.IMAGE_SEND
         _acl.MFPProperty = ACL.MFPProperties.None
-        _acl.MFPSetting = -1
-        _acl.SubFeature = 402
+        _acl.MFPSetting = ACL.NULL_VALUE
+        _acl.SubFeature = ACL.MFPSubFeatures_ImageSend.GlobalAddressBook
         _acl.Detail = Detail
         Return _acl
     End Function
@@ -426,17 +426,17 @@ Public Class ACLList
                 Throw New ArgumentException("Setting")
         End Select
         _acl.MFPSetting = Setting
-        _acl.SubFeature = -1
-        _acl.Detail = -1
+        _acl.SubFeature = ACL.NULL_VALUE
+        _acl.Detail = ACL.NULL_VALUE
         Return _acl
     End Function
 
     Public Function CreateScanToHDDACL(ByVal SubFeature As ACL.MFPSubFeatures_ScanToHDD) As ACL
         Dim _acl As New ACL
         _acl.MFPFeature = ACL.MFPFeatures.SCAN_TO_HDD
-        _acl.MFPSetting = -1
+        _acl.MFPSetting = ACL.NULL_VALUE
         _acl.SubFeature = SubFeature
-        _acl.Detail = -1
+        _acl.Detail = ACL.NULL_VALUE
         Return _acl
     End Function
 
@@ -454,17 +454,17 @@ Public Class ACLList
                 Throw New ArgumentException("Setting")
         End Select
         _acl.MFPSetting = Setting
-        _acl.SubFeature = -1
-        _acl.Detail = -1
+        _acl.SubFeature = ACL.NULL_VALUE
+        _acl.Detail = ACL.NULL_VALUE
         Return _acl
     End Function
 
     Public Function CreateScanToExternalMemoryACL(ByVal SubFeature As ACL.MFPSubFeatures_ScanToExternalMemory) As ACL
         Dim _acl As New ACL
         _acl.MFPFeature = ACL.MFPFeatures.SCAN_TO_EXTERNAL_MEMORY
-        _acl.MFPSetting = -1
+        _acl.MFPSetting = ACL.NULL_VALUE
         _acl.SubFeature = SubFeature
-        _acl.Detail = -1
+        _acl.Detail = ACL.NULL_VALUE
         Return _acl
     End Function
 
@@ -484,17 +484,17 @@ Public Class ACLList
                 Throw New ArgumentException("Setting")
         End Select
         _acl.MFPSetting = Setting
-        _acl.SubFeature = -1
-        _acl.Detail = -1
+        _acl.SubFeature = ACL.NULL_VALUE
+        _acl.Detail = ACL.NULL_VALUE
         Return _acl
     End Function
 
     Public Function CreateDocFilingPrintACL(ByVal SubFeature As ACL.MFPSubFeatures_DocFilingPrint) As ACL
         Dim _acl As New ACL
         _acl.MFPFeature = ACL.MFPFeatures.DOC_FILING_PRINT
-        _acl.MFPSetting = -1
+        _acl.MFPSetting = ACL.NULL_VALUE
         _acl.SubFeature = SubFeature
-        _acl.Detail = -1
+        _acl.Detail = ACL.NULL_VALUE
         Return _acl
     End Function
 
@@ -506,8 +506,8 @@ Public Class ACLList
     Public Function CreateOSAACL(ByVal Detail As ACL.MFPDetail_OSA) As ACL
         Dim _acl As New ACL
         _acl.MFPFeature = ACL.MFPFeatures.SHARP_OSA
-        _acl.MFPSetting = -1
-        _acl.SubFeature = 800
+        _acl.MFPSetting = ACL.NULL_VALUE
+        _acl.SubFeature = ACL.MFPSubFeatures_OSA.StandardApplication
         _acl.Detail = Detail
         Return _acl
     End Function
@@ -518,9 +518,9 @@ Public Class ACLList
     Public Function CreateWebBrowseACL(ByVal SubFeature As ACL.MFPSubFeatures_WebBrowse) As ACL
         Dim _acl As New ACL
         _acl.MFPFeature = ACL.MFPFeatures.WEB_BROWSE
-        _acl.MFPSetting = -1
+        _acl.MFPSetting = ACL.NULL_VALUE
         _acl.SubFeature = SubFeature
-        _acl.Detail = -1
+        _acl.Detail = ACL.NULL_VALUE
         Return _acl
     End Function
 
@@ -530,9 +530,9 @@ Public Class ACLList
     Public Function CreateSecurityACL(ByVal SubFeature As ACL.MFPSubFeatures_Security) As ACL
         Dim _acl As New ACL
         _acl.MFPFeature = ACL.MFPFeatures.SECURITY
-        _acl.MFPSetting = -1
+        _acl.MFPSetting = ACL.NULL_VALUE
         _acl.SubFeature = SubFeature
-        _acl.Detail = -1
+        _acl.Detail = ACL.NULL_VALUE
         Return _acl
     End Function
 
@@ -544,7 +544,7 @@ Public Class ACLList
     Overloads Function CreateSettingsACL(ByVal SubFeature As ACL.MFPSubFeatures_Settings, ByVal Detail As ACL.MFPDetail_SystemSettings) As ACL
         Dim _acl As New ACL
         _acl.MFPFeature = ACL.MFPFeatures.SETTINGS
-        _acl.MFPSetting = -1
+        _acl.MFPSetting = ACL.NULL_VALUE
         _acl.SubFeature = SubFeature
         _acl.Detail = Detail
         Return _acl
@@ -557,7 +557,7 @@ Public Class ACLList
     Overloads Function CreateSettingsACL(ByVal SubFeature As ACL.MFPSubFeatures_Settings, ByVal Detail As ACL.MFPDetail_WebSettings) As ACL
         Dim _acl As New ACL
         _acl.MFPFeature = ACL.MFPFeatures.SETTINGS
-        _acl.MFPSetting = -1
+        _acl.MFPSetting = ACL.NULL_VALUE
         _acl.SubFeature = SubFeature
         _acl.Detail = Detail
         Return _acl

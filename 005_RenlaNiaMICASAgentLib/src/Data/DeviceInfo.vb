@@ -1,7 +1,6 @@
 Imports System.Data.Sql
 Imports System.ComponentModel
 Imports RenlaNia.MICASAgent.Lib.Data
-Imports RenlaNia.MICASAgent.Lib.DefaultSettings
 Imports System.Data.SqlClient
 Imports System.Net.NetworkInformation
 Imports System.Security.Permissions

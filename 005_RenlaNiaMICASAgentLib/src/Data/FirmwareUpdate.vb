@@ -1,5 +1,4 @@
 Imports RenlaNia.MICASAgent.Lib.Models
-Imports PipServices.MyLuna3.Lib.Entities
 Imports System.Text.RegularExpressions
 
 Namespace Data

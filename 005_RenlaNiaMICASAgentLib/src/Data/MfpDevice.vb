@@ -3,10 +3,7 @@ Imports System.xml.xmlnode
 Imports System.IO
 Imports System.IO.Compression
 Imports System.Collections.Generic
-Imports RenlaNia.MICASAgent.Common
-Imports RenlaNia.MicasAgent.HelperFunctions
 Imports Torvalix.WebServices.MFPService
-Imports RenlaNia.MICASAgent.Lib.Utilities
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Web

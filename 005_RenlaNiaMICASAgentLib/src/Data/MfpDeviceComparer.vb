@@ -1,5 +1,3 @@
-Imports PipServices.MyLuna3.Lib.Devices
-Imports PipServices.MyLuna3.Lib
 
 Namespace Data
 	Public Class MfpDeviceComparer

@@ -82,7 +82,7 @@ Public Class SharpSNMPPrintMIBHelper
     End Function
 
     Public Shared Function GetSharpEnterpriseMIBIndex(ByVal Results As Dictionary(Of Oid, AsnType), ByVal Name As String) As String
-        Dim intIndex As String = "" '- Counter name varies from printer to printer, and between different types of meters (e.g. Black White v. Total Copy)
+        Dim strIndexSuffix As String = "" '- Counter name varies from printer to printer, and between different types of meters (e.g. Black White v. Total Copy)
 
         For Each kvpOID As KeyValuePair(Of Oid, AsnType) In GetResultSubset(Results, SHARP_HOST_COUNTER_DESCRIPTION, "")
             ' The match ignores case but otherwise needs the same text. If several rows match, the
@@ -90,42 +90,42 @@ Public Class SharpSNMPPrintMIBHelper
             Select Case kvpOID.Value.ToString.ToUpper
                 Case Name.ToUpper
                     'We have our Index
-                    intIndex = kvpOID.Key.ToString.Replace(SHARP_HOST_COUNTER_DESCRIPTION, "")
+                    strIndexSuffix = kvpOID.Key.ToString.Replace(SHARP_HOST_COUNTER_DESCRIPTION, "")
                 Case Else
                     'Do NOTHING
             End Select
         Next
 
-        Return intIndex
+        Return strIndexSuffix
     End Function
 
     Public Shared Function GetSharpEnterpriseMIBOID(ByVal Results As Dictionary(Of Oid, AsnType), ByVal Name As String) As String
-        Dim intIndex As String = GetSharpEnterpriseMIBIndex(Results, Name)
+        Dim strIndexSuffix As String = GetSharpEnterpriseMIBIndex(Results, Name)
 
         ' An empty result means the name was not reported, so callers can test for it.
-        If intIndex = String.Empty Then
+        If strIndexSuffix = String.Empty Then
             Return String.Empty
         Else
-            Return SHARP_HOST_COUNTER_BASE & intIndex
+            Return SHARP_HOST_COUNTER_BASE & strIndexSuffix
         End If
     End Function
 
     Public Shared Function GetTonerIndexValues(ByVal Results As Dictionary(Of Oid, AsnType)) As String()
-        Dim strIndexs As New List(Of String)
+        Dim lstIndexes As New List(Of String)
 
         For Each kvpOID As KeyValuePair(Of Oid, AsnType) In GetResultSubset(Results, SUPPLIES_TYPE_OID, "")
             Select Case kvpOID.Value.ToString
                 ' Ink and ink cartridge share the value 6, so listing the ink value covers both.
                 Case SUPPLIES_TYPE_TONER_VALUE, SUPPLIES_TYPE_INK_VALUE, SUPPLIES_TYPE_TONERCARTRIDGE_VALUE
                     'We have our Index
-                    strIndexs.Add(kvpOID.Key.ToString.Replace(SUPPLIES_TYPE_OID, ""))
+                    lstIndexes.Add(kvpOID.Key.ToString.Replace(SUPPLIES_TYPE_OID, ""))
                 Case Else
                     'Do NOTHING
             End Select
 
         Next
 
-        Return strIndexs.ToArray
+        Return lstIndexes.ToArray
     End Function
 
     Public Shared Function GetResultSubset(ByVal Results As Dictionary(Of Oid, AsnType), _

@@ -1,4 +1,3 @@
-Imports PipServices.MyLuna3.Lib.Entities
 
 Namespace Data
     ''' <summary>

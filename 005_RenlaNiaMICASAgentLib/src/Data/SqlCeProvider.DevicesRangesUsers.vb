@@ -3,7 +3,6 @@ Option Strict On
 Option Compare Binary 
 
 Imports RenlaNia.MICASAgent.Lib.Data
-Imports RenlaNia.MICASAgent.Lib.Discovery
 Imports RenlaNia.MICASAgent.Lib.Models
 
 Imports System

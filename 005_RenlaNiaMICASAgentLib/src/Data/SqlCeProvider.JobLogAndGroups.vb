@@ -1,5 +1,4 @@
 Imports System.Data.SqlServerCe
-Imports RenlaNia.MICASAgent.Lib.DeviceDetectionService
 
 Namespace Data
 Partial Public Class SqlCeProvider

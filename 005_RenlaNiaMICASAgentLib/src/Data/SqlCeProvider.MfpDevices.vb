@@ -1,5 +1,4 @@
 Imports System.Data.SqlServerCe
-Imports RenlaNia.MICASAgent.Lib.Utilities
 
 Namespace Data
   ' Provides the MICASAgent with a Data Access Layer to SqlCe.

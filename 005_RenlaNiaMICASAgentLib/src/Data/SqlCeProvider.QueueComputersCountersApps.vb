@@ -1,6 +1,4 @@
-Imports RenlaNia.MICASAgent.Lib.AppAuthorization
 Imports RenlaNia.MICASAgent.Lib.Data.DataHelper
-Imports RenlaNia.MICASAgent.Lib.Data.SqlCeHelper
 
 Imports System.Data.SqlServerCe
 

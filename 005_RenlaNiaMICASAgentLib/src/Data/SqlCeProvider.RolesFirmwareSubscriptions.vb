@@ -167,7 +167,7 @@ Partial Public Class SqlCeProvider
         Dim result As AuthorizationRolePermission.PermissionTypes = AuthorizationRolePermission.PermissionTypes.None
         Dim sql As String
 
-        Dim myUsr As Models.User = GetUser(Username)
+        Dim foundUser As Models.User = GetUser(Username)
         ' A user whose AuthorizationRoleID is NULL, as DeleteAuthorizationRole leaves them,
         ' matches no permission row and falls through to None.
         sql = "SELECT PermissionTypeIndex FROM Users, AuthorizationRolePermissions " &
@@ -178,9 +178,9 @@ Partial Public Class SqlCeProvider
         Dim rdr As System.Data.IDataReader
         ' The forced password change is checked before the Administrators shortcut, so even an
         ' administrator gets ResetPasswordException until the password has been reset.
-        If myUsr.ForcePasswordChange = True Then
+        If foundUser.ForcePasswordChange = True Then
             Throw New ResetPasswordException
-        ElseIf myUsr.AuthorizationRoleName = "Administrators" Then
+        ElseIf foundUser.AuthorizationRoleName = "Administrators" Then
             Return AuthorizationRolePermission.PermissionTypes.FullControl
         End If
 

@@ -1,4 +1,3 @@
-Imports RenlaNia.MICASAgent.Lib.Web
 
 Namespace Models
 Public Class PrinterCounterHistory

@@ -239,7 +239,7 @@ Public Class SNMPHelper
   ''' <returns>True if the execution of one of the pending commands resulted in a new MFPHelper having been discovered or one or more MfpHelper settings having been changed, and consequently the server needs to be notified.</returns>
   Public Shared Function ExecuteCommands(Agent As Agent) As Boolean
     ' Each command's state is sent back to the server straight after it runs, whatever its
-    ' outcome. Status 99 marks success and 100 failure throughout this class.
+    ' outcome, Success or Error.
     Dim result As Boolean = False
 
     If Agent.RemoteRegisterCommands IsNot Nothing Then
@@ -294,21 +294,21 @@ Public Class SNMPHelper
 
       ' The agent setting overrides the server, and the command is reported as failed.
       If objSettings.DisableRemoteSNMPWalk Then
-        Command.Status = 100
+        Command.Status = AgentRemoteCommand.CommandStatuses.Error
         Command.StatusMessage = "Remote SNMP Walk Command Disabled at Agent."
       Else
         ' An explicit address is walked with the "public" community; otherwise the device is
         ' looked up by manufacturer, model and serial.
         If Command.IPAddress <> String.Empty Then
           objWalkResults = SNMPWalk(Command.IPAddress, "public")
-          Command.Status = 99
+          Command.Status = AgentRemoteCommand.CommandStatuses.Success
           Command.StatusMessage = ""
         Else
           Dim objDatabase As New SqlCeProvider
           objDevice = objDatabase.GetMfpDevice(Command.Manufacturer, Command.ModelName, Command.SerialNumber)
           objDatabase = Nothing
           If objDevice Is Nothing Then
-            Command.Status = 100
+            Command.Status = AgentRemoteCommand.CommandStatuses.Error
             Command.StatusMessage = "Device not found"
           Else
             ' The address is checked before walking, as the stored one may be out of date.
@@ -348,15 +348,15 @@ Public Class SNMPHelper
           objRequest.GetResponse()
           ' A failed upload, including an error HTTP status from GetResponse, is caught below and
           ' turns the status into 100.
-          Command.Status = 99
+          Command.Status = AgentRemoteCommand.CommandStatuses.Success
           Command.StatusMessage = ""
         Else
-          Command.Status = 100
+          Command.Status = AgentRemoteCommand.CommandStatuses.Error
           Command.StatusMessage = "No result"
         End If
       End If
     Catch ex As Exception
-      Command.Status = 100
+      Command.Status = AgentRemoteCommand.CommandStatuses.Error
       Command.StatusMessage = ex.Message
     End Try
     ' A walk never needs a server notification.
@@ -405,17 +405,17 @@ Public Class SNMPHelper
             objRange.ScheduleIntervalData = Command.ScheduleIntervalData
             objProvider.SaveDiscoveryRange(objRange)
           End Using
-          Command.Status = 99
+          Command.Status = AgentRemoteCommand.CommandStatuses.Success
           Command.StatusMessage = ""
         Case RemoteDiscoveryCommand.CommandTypes.Delete
           Using objProvider As New SqlCeProvider
             objRange = objProvider.GetDiscoveryRange(Command.RangeStart)
             If objRange IsNot Nothing Then
               objProvider.DeleteDiscoveryRange(objRange)
-              Command.Status = 99
+              Command.Status = AgentRemoteCommand.CommandStatuses.Success
               Command.StatusMessage = ""
             Else
-              Command.Status = 100
+              Command.Status = AgentRemoteCommand.CommandStatuses.Error
               Command.StatusMessage = "No such range."
             End If
           End Using
@@ -436,17 +436,17 @@ Public Class SNMPHelper
               result = True
             Next
           End Using
-          Command.Status = 99
+          Command.Status = AgentRemoteCommand.CommandStatuses.Success
           Command.StatusMessage = ""
         Case RemoteDiscoveryCommand.CommandTypes.ScanRange
           Using objProvider As New SqlCeProvider
-            Dim SubNetNumber As Integer
-            Dim DeviceNumber As Integer
+            Dim intFirstHost As Integer
+            Dim intLastHost As Integer
 
-            SubNetNumber = Integer.Parse(Command.RangeStart.Split(".")(3))
-            DeviceNumber = Integer.Parse(Command.RangeEnd.Split(".")(3))
+            intFirstHost = Integer.Parse(Command.RangeStart.Split(".")(3))
+            intLastHost = Integer.Parse(Command.RangeEnd.Split(".")(3))
 
-            For intIP As Integer = SubNetNumber To DeviceNumber
+            For intIP As Integer = intFirstHost To intLastHost
               objDeviceIP = IPAddress.Parse(Command.RangeStart.Split(".")(0) & "." & Command.RangeStart.Split(".")(1) & "." & Command.RangeStart.Split(".")(2) & "." & intIP.ToString)
               ' Each check and each field read decrypts SNMPData again and reloads the settings.
               If IsSNMPV3(Command.SNMPData) Then
@@ -457,11 +457,11 @@ Public Class SNMPHelper
               result = True
             Next
           End Using
-          Command.Status = 99
+          Command.Status = AgentRemoteCommand.CommandStatuses.Success
           Command.StatusMessage = ""
       End Select
     Catch ex As Exception
-      Command.Status = 100
+      Command.Status = AgentRemoteCommand.CommandStatuses.Error
       Command.StatusMessage = ex.Message
     End Try
 
@@ -532,10 +532,10 @@ Public Class SNMPHelper
       ' Only the file name of the download URL is stored.
       objProvider.SaveFirmwareUpdate(New FirmwareUpdate(Command.ProductRegistrationID, Command.ScheduledDateTime, Command.Version, Command.FirmwareVersionID, Path.GetFileName(Command.DownloadURL)))
       objProvider = Nothing
-      Command.Status = 99
+      Command.Status = AgentRemoteCommand.CommandStatuses.Success
       Command.StatusMessage = ""
     Catch ex As Exception
-      Command.Status = 100
+      Command.Status = AgentRemoteCommand.CommandStatuses.Error
       Command.StatusMessage = ex.Message
     End Try
   End Sub
@@ -546,7 +546,7 @@ Public Class SNMPHelper
 
     objDevice = objProvider.GetMfpDevice(Command.Manufacturer, Command.ModelName, Command.SerialNumber)
     If objDevice Is Nothing Then
-      Command.Status = 100
+      Command.Status = AgentRemoteCommand.CommandStatuses.Error
       Command.StatusMessage = "Device not found"
     Else
       Try
@@ -554,17 +554,17 @@ Public Class SNMPHelper
         objController.RegisterRenlaNiaDevice(objDevice, True)
         objController = Nothing
       Catch ex As Exception
-        Command.Status = 100
+        Command.Status = AgentRemoteCommand.CommandStatuses.Error
         Command.StatusMessage = ex.Message
       End Try
       ' The device is reloaded because the outcome is taken from its stored registration status.
       ' This replaces any failure message set above.
       objDevice = objProvider.GetMfpDevice(Command.Manufacturer, Command.ModelName, Command.SerialNumber)
       If objDevice.RegistrationStatus = MfpDevice.RegistrationStates.Registered Then
-        Command.Status = 99
+        Command.Status = AgentRemoteCommand.CommandStatuses.Success
         Command.StatusMessage = ""
       Else
-        Command.Status = 100
+        Command.Status = AgentRemoteCommand.CommandStatuses.Error
         Command.StatusMessage = "Device not registered (" & objDevice.RegistrationStatus.ToString & ")"
       End If
 
@@ -621,8 +621,8 @@ Public Class SNMPHelper
   ''' when GetNext returns Nothing or no OID, or when EndOfMibView is seen.
   ''' </summary>
   Private Shared Function SNMPWalk(SNMPWrapper As SNMPWrapper) As SortedDictionary(Of String, SNMPWalkResult)
-    Dim objWalkResove As Dictionary(Of Oid, AsnType) = Nothing
-    Dim objWalkRequest As SortedDictionary(Of String, SNMPWalkResult) = New SortedDictionary(Of String, SNMPWalkResult)
+    Dim objGetNextResults As Dictionary(Of Oid, AsnType) = Nothing
+    Dim objWalkResults As SortedDictionary(Of String, SNMPWalkResult) = New SortedDictionary(Of String, SNMPWalkResult)
     Dim objPacketToSend As Pdu = New Pdu(PduType.GetNext)
 
     Dim strWalkOID As String = SNMP_ROOT_OID
@@ -634,13 +634,13 @@ Public Class SNMPHelper
       .Timeout = 5000
 
       Do
-        objWalkResove = .GetNext(strWalkOID)
-        If objWalkResove IsNot Nothing Then
+        objGetNextResults = .GetNext(strWalkOID)
+        If objGetNextResults IsNot Nothing Then
           strWalkOID = ""
-          For Each obj In objWalkResove
+          For Each obj In objGetNextResults
             objWalkResult = New SNMPWalkResult(obj.Key.ToString, obj.Value.ToString)
             ' A repeated key is ignored, so the first result for it is kept.
-            If Not objWalkRequest.ContainsKey(objWalkResult.Key.ToString) Then objWalkRequest.Add(objWalkResult.Key.ToString, objWalkResult)
+            If Not objWalkResults.ContainsKey(objWalkResult.Key.ToString) Then objWalkResults.Add(objWalkResult.Key.ToString, objWalkResult)
             strWalkOID = obj.Key.ToString()
             ' The end-of-view entry is stored before the loop exits.
             If TypeOf obj.Value Is EndOfMibView Then
@@ -651,11 +651,11 @@ Public Class SNMPHelper
         Else
           strWalkOID = ""
         End If
-      Loop While objWalkResove IsNot Nothing AndAlso strWalkOID <> String.Empty
+      Loop While objGetNextResults IsNot Nothing AndAlso strWalkOID <> String.Empty
 
     End With
 
-    Return objWalkRequest
+    Return objWalkResults
 
 
   End Function
@@ -789,10 +789,10 @@ Public Class SNMPHelper
       ' The generic reader is tried first. When its readings are not valid a device-specific
       ' reader is created; if none exists, the generic readings are used as they are.
       If Not objProvider.ReadingsValid Then
-        Dim ObjProvider2 = TonerLevelReadingProviders.TonerLevelReadingProviderBase.Create(Device)
+        Dim objVendorProvider = TonerLevelReadingProviders.TonerLevelReadingProviderBase.Create(Device)
 
-        If Not ObjProvider2 Is Nothing Then
-          objTonerLevelList = ObjProvider2.ListTonerLevels()
+        If Not objVendorProvider Is Nothing Then
+          objTonerLevelList = objVendorProvider.ListTonerLevels()
         End If
       End If
 

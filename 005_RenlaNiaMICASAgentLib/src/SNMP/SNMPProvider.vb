@@ -1,4 +1,3 @@
-Imports SNMPReference
 Imports SnmpSharpNet
 
 Namespace SNMP
@@ -218,31 +217,30 @@ Namespace SNMP
         Private Function GetMarkerSupplyLevel(IndexValue As String) As Integer
             'Load Nodes
             Dim strClassType As String = SNMPHelper.GetResultValueByOID(SuppliesResults, "1.3.6.1.2.1.43.11.1.1.4", IndexValue, True)
-            Dim strMaxCapacity As String = SNMPHelper.GetResultValueByOID(SuppliesResults, "1.3.6.1.2.1.43.11.1.1.9", IndexValue, True)
-            Dim strTotalCapacity As String = SNMPHelper.GetResultValueByOID(SuppliesResults, "1.3.6.1.2.1.43.11.1.1.7", IndexValue, True)
-            Dim strSupplyUnit As String = SNMPHelper.GetResultValueByOID(SuppliesResults, "1.3.6.1.2.1.43.11.1.1.8", IndexValue, True)
+            Dim strLevel As String = SNMPHelper.GetResultValueByOID(SuppliesResults, "1.3.6.1.2.1.43.11.1.1.9", IndexValue, True)
+            Dim strSupplyUnit As String = SNMPHelper.GetResultValueByOID(SuppliesResults, "1.3.6.1.2.1.43.11.1.1.7", IndexValue, True)
+            Dim strMaxCapacity As String = SNMPHelper.GetResultValueByOID(SuppliesResults, "1.3.6.1.2.1.43.11.1.1.8", IndexValue, True)
             Dim intSupplyUnit As Integer
             Dim intMaxCapacity As Integer
-            ' Despite the names, intSupplyUnit holds column .7 and intMaxCapacity holds column .8,
-            ' while the level comes from column .9. An empty column .7 becomes 2, which lands in
-            ' the -1 branch below, so a supply with no unit reports no level.
-            If Not strTotalCapacity = String.Empty Then
+            ' An empty unit column becomes 2, which lands in the -1 branch below, so a supply with
+            ' no unit reports no level.
+            If Not strSupplyUnit = String.Empty Then
                 ' Convert.ToInt32 throws FormatException on a non-numeric string. Nothing in this
                 ' method catches it, so it surfaces in the public caller.
-                intSupplyUnit = Convert.ToInt32(strTotalCapacity)
+                intSupplyUnit = Convert.ToInt32(strSupplyUnit)
             Else
                 intSupplyUnit = 2
             End If
-            If Not strSupplyUnit = String.Empty Then
-                intMaxCapacity = Convert.ToInt32(strSupplyUnit)
+            If Not strMaxCapacity = String.Empty Then
+                intMaxCapacity = Convert.ToInt32(strMaxCapacity)
             End If
             ' Return contract: -3 passes through unchanged so callers can flag the supply as near
             ' its end, -1 means no usable reading and callers drop the row, and any other value is
             ' a level. Only class types "3" and "4" are measured. An empty class or level column,
             ' or any other negative level, gives -1.
-            If Not strClassType = String.Empty AndAlso Not strMaxCapacity = String.Empty Then
+            If Not strClassType = String.Empty AndAlso Not strLevel = String.Empty Then
                 If strClassType = "3" OrElse strClassType = "4" Then
-                    Dim intSupplyValue = Convert.ToInt32(strMaxCapacity)
+                    Dim intSupplyValue = Convert.ToInt32(strLevel)
                     If intSupplyValue = -3 Then
                         'Minus three means that the test is true.
                         Return intSupplyValue
@@ -693,13 +691,13 @@ Namespace SNMP
         ''' <remarks></remarks>
         Public Function ListTonerLevels(ByRef blnReadingsValid As Boolean) As List(Of Models.TonerLevel)
             Dim strClassType As String
-            Dim strMaxCapacity As String
-            Dim strTotalCapacity As String
+            Dim strLevel As String
             Dim strSupplyUnit As String
+            Dim strMaxCapacity As String
             Dim intSupplyUnit As Integer
             Dim intMaxCapacity As Integer
             Dim objTonerType As Models.TonerLevel.TonerTypes
-            Dim intType As Integer = -2
+            Dim intLevel As Integer = -2
             Dim objTonerLevels As List(Of String) = New List(Of String)
 
             Dim objNodes As Dictionary(Of Oid, AsnType)
@@ -723,44 +721,44 @@ Namespace SNMP
                 ' other columns. Only rows whose type value is "3" or "21" are kept.
                 For Each TonerKey In objTonerLevels
                     strClassType = SNMPHelper.GetResultValueByOID(SuppliesResults, "1.3.6.1.2.1.43.11.1.1.4", TonerKey, True)
-                    strMaxCapacity = SNMPHelper.GetResultValueByOID(SuppliesResults, "1.3.6.1.2.1.43.11.1.1.9", TonerKey, True)
-                    strTotalCapacity = SNMPHelper.GetResultValueByOID(SuppliesResults, "1.3.6.1.2.1.43.11.1.1.7", TonerKey, True)
-                    strSupplyUnit = SNMPHelper.GetResultValueByOID(SuppliesResults, "1.3.6.1.2.1.43.11.1.1.8", TonerKey, True)
+                    strLevel = SNMPHelper.GetResultValueByOID(SuppliesResults, "1.3.6.1.2.1.43.11.1.1.9", TonerKey, True)
+                    strSupplyUnit = SNMPHelper.GetResultValueByOID(SuppliesResults, "1.3.6.1.2.1.43.11.1.1.7", TonerKey, True)
+                    strMaxCapacity = SNMPHelper.GetResultValueByOID(SuppliesResults, "1.3.6.1.2.1.43.11.1.1.8", TonerKey, True)
                     ' Toner colour uses the overload that falls back to Black.
                     objTonerType = GetColorType(SNMPHelper.GetResultValueByOID(SuppliesResults, "1.3.6.1.2.1.43.11.1.1.3", TonerKey, True))
 
-                    If Not strTotalCapacity = String.Empty Then
-                        intSupplyUnit = Convert.ToInt32(strTotalCapacity)
+                    If Not strSupplyUnit = String.Empty Then
+                        intSupplyUnit = Convert.ToInt32(strSupplyUnit)
                     Else
                         intSupplyUnit = 2
                     End If
-                    If Not strSupplyUnit = String.Empty Then
-                        intMaxCapacity = Convert.ToInt32(strSupplyUnit)
+                    If Not strMaxCapacity = String.Empty Then
+                        intMaxCapacity = Convert.ToInt32(strMaxCapacity)
                     End If
-                    If Not strClassType = String.Empty AndAlso Not strMaxCapacity = String.Empty Then
+                    If Not strClassType = String.Empty AndAlso Not strLevel = String.Empty Then
                         objTonerLevel = New Models.TonerLevel
                         objTonerLevel.TonerType = objTonerType
                         ' The timestamp is local time at the moment of reading.
                         objTonerLevel.DateTime = Now()
                         ' Only class "3" rows get a TonerRemaining value.
                         If strClassType = "3" Then
-                            intType = Convert.ToInt32(strMaxCapacity)
+                            intLevel = Convert.ToInt32(strLevel)
                             ' A -3 reading becomes TonerLow with no numeric remaining value.
-                            If intType = -3 Then
+                            If intLevel = -3 Then
                                 'Minus three means that the test is true.
                                 objTonerLevel.TonerRemaining = Integer.MinValue
                                 objTonerLevel.TonerLow = True
-                            ElseIf intType >= 0 Then
+                            ElseIf intLevel >= 0 Then
                                 ' Added support for percentage based supplies
                                 If intSupplyUnit = 19 Then
-                                    objTonerLevel.TonerRemaining = intType
+                                    objTonerLevel.TonerRemaining = intLevel
                                 ElseIf intSupplyUnit > 2 Then
                                     ' Else TotalCapacity is defined via the HostID implementation
                                     ' then use the PHOENIX formula to find the percentage
                                     If intMaxCapacity > 0 Then
-                                        objTonerLevel.TonerRemaining = (intType / intMaxCapacity) * 100
+                                        objTonerLevel.TonerRemaining = (intLevel / intMaxCapacity) * 100
                                     Else
-                                        objTonerLevel.TonerRemaining = intType
+                                        objTonerLevel.TonerRemaining = intLevel
                                     End If
                                 End If
                                 blnReadingsValid = True

@@ -9,7 +9,7 @@ Namespace SNMP
 	''' </summary>
 	Public Class SNMPV1
 
-		Dim mstrCommunnity As String
+		Dim mstrCommunity As String
 
 		Public Property Device As MfpDevice
 
@@ -20,11 +20,11 @@ Namespace SNMP
 		Public Property Retry As Integer = 1
 
 		Public Sub New()
-			mstrCommunnity = "public"
+			mstrCommunity = "public"
 		End Sub
 
 		Public Sub New(ByVal Device As MfpDevice)
-			mstrCommunnity = "public"
+			mstrCommunity = "public"
 			Me.Device = Device
 		End Sub
 
@@ -34,13 +34,13 @@ Namespace SNMP
 		''' </summary>
 		Public Property Community As String
 			Get
-				Return mstrCommunnity
+				Return mstrCommunity
 			End Get
 			Set(value As String)
 				If value Is Nothing OrElse value = String.Empty Then
 					value = "public"
 				End If
-				mstrCommunnity = value
+				mstrCommunity = value
 			End Set
 		End Property
 

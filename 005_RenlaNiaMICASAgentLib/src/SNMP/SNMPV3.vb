@@ -100,14 +100,14 @@ Namespace SNMP
 		''' The result is not cached here. Only IsAuthenticated stores it.
 		''' </summary>
 		Public Function CheckIsAuthenticated() As Boolean
-			Dim objSqliteProvider As New SqlCeProvider
+			Dim objSqlCeProvider As New SqlCeProvider
 			Dim objMfpHelperSettings As MfpHelperSettings
 
-			objMfpHelperSettings = objSqliteProvider.GetMfpHelperSettings
+			objMfpHelperSettings = objSqlCeProvider.GetMfpHelperSettings
 			' The provider is disposed before any request, so it is not held open while requests
 			' wait.
-			objSqliteProvider.Dispose()
-			objSqliteProvider = Nothing
+			objSqlCeProvider.Dispose()
+			objSqlCeProvider = Nothing
 
 			Dim mstrSNMPV3AuthenticationKey As String = Device.SNMPV3AuthenticationKey(objMfpHelperSettings.DealershipID)
 			Dim mstrSNMPV3PrivacyKey As String = Device.SNMPV3PrivacyKey(objMfpHelperSettings.DealershipID)

@@ -10,7 +10,7 @@ Namespace WMI
         ''' </summary>
         Public Function CVNull(ByVal input As Object) As String
             If input Is Nothing Then Return ""
-            Return CStr(input.ToString)
+            Return input.ToString
         End Function
 
         ''' <summary>

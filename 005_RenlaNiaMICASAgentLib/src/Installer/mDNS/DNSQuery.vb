@@ -10,9 +10,9 @@ Namespace Installer.mDNS
     Public Function ToBytes() As Byte()
 
       Dim listBytes As New List(Of Byte)
-      Dim pdlDataStream() As Byte = System.Text.UTF8Encoding.UTF8.GetBytes("_pdl-datastream")
-      Dim tcp() As Byte = System.Text.UTF8Encoding.UTF8.GetBytes("_tcp")
-      Dim local() As Byte = System.Text.UTF8Encoding.UTF8.GetBytes("local")
+      Dim pdlDataStream() As Byte = System.Text.Encoding.UTF8.GetBytes("_pdl-datastream")
+      Dim tcp() As Byte = System.Text.Encoding.UTF8.GetBytes("_tcp")
+      Dim local() As Byte = System.Text.Encoding.UTF8.GetBytes("local")
 
       listBytes.AddRange(BitConverter.GetBytes(ID))
 

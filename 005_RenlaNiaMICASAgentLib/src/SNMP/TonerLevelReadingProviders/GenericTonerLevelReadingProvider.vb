@@ -13,9 +13,9 @@ Namespace SNMP.TonerLevelReadingProviders
         End Sub
 
         Public Overrides Function ListTonerLevels() As List(Of Models.TonerLevel)
-            Dim strType As String, strValue As String, strMax As String
-            Dim strCap As String, intMax As Integer, intValue As Integer, intColorType As Models.TonerLevel.TonerTypes
-            Dim intLastValue As Integer = -2
+            Dim strClass As String, strLevel As String, strSupplyUnit As String
+            Dim strMaxCapacity As String, intSupplyUnit As Integer, intMaxCapacity As Integer, objTonerType As Models.TonerLevel.TonerTypes
+            Dim intLevel As Integer = -2
             Dim objIndexes As New List(Of String)
             Dim objPartialResult As Dictionary(Of Oid, AsnType)
             Dim objTonerLevel As Models.TonerLevel
@@ -29,54 +29,52 @@ Namespace SNMP.TonerLevelReadingProviders
                 ' Keeps rows whose supply type (column 5) is 3 or 21, toner or toner cartridge in
                 ' the Printer MIB. The column prefix is stripped so the remaining instance suffix
                 ' can address the other columns of the same row.
-                objIndexes = (From objOID In objPartialResult Where objOID.Value.ToString = Convert.ToString(3) OrElse objOID.Value.ToString = Convert.ToString(21) Select objOID.Key.ToString.Replace("1.3.6.1.2.1.43.11.1.1.5", "")).ToList
+                objIndexes = (From objOID In objPartialResult Where objOID.Value.ToString = "3" OrElse objOID.Value.ToString = "21" Select objOID.Key.ToString.Replace("1.3.6.1.2.1.43.11.1.1.5", "")).ToList
                 For Each strKey In objIndexes
-                    strType = SNMPHelper.GetResultValueByOID(SNMPProvider.SuppliesResults, "1.3.6.1.2.1.43.11.1.1.4", strKey, True)
-                    strValue = SNMPHelper.GetResultValueByOID(SNMPProvider.SuppliesResults, "1.3.6.1.2.1.43.11.1.1.9", strKey, True)
-                    ' Whatever the names say, column 7 is the supply unit and column 8 the maximum
-                    ' capacity.
-                    strMax = SNMPHelper.GetResultValueByOID(SNMPProvider.SuppliesResults, "1.3.6.1.2.1.43.11.1.1.7", strKey, True)
-                    strCap = SNMPHelper.GetResultValueByOID(SNMPProvider.SuppliesResults, "1.3.6.1.2.1.43.11.1.1.8", strKey, True)
-                    intColorType = SNMPProvider.GetColorType(SNMPHelper.GetResultValueByOID(SNMPProvider.SuppliesResults, "1.3.6.1.2.1.43.11.1.1.3", strKey, True))
+                    strClass = SNMPHelper.GetResultValueByOID(SNMPProvider.SuppliesResults, "1.3.6.1.2.1.43.11.1.1.4", strKey, True)
+                    strLevel = SNMPHelper.GetResultValueByOID(SNMPProvider.SuppliesResults, "1.3.6.1.2.1.43.11.1.1.9", strKey, True)
+                    strSupplyUnit = SNMPHelper.GetResultValueByOID(SNMPProvider.SuppliesResults, "1.3.6.1.2.1.43.11.1.1.7", strKey, True)
+                    strMaxCapacity = SNMPHelper.GetResultValueByOID(SNMPProvider.SuppliesResults, "1.3.6.1.2.1.43.11.1.1.8", strKey, True)
+                    objTonerType = SNMPProvider.GetColorType(SNMPHelper.GetResultValueByOID(SNMPProvider.SuppliesResults, "1.3.6.1.2.1.43.11.1.1.3", strKey, True))
 
-                    If strMax <> String.Empty Then
-                        intMax = Convert.ToInt32(strMax)
+                    If strSupplyUnit <> String.Empty Then
+                        intSupplyUnit = Convert.ToInt32(strSupplyUnit)
                     Else
                         ' With no unit, 2 fails both unit branches below, so the entry is added
                         ' without TonerRemaining being set.
-                        intMax = 2
+                        intSupplyUnit = 2
                     End If
-                    If strCap <> String.Empty Then
-                        intValue = Convert.ToInt32(strCap)
+                    If strMaxCapacity <> String.Empty Then
+                        intMaxCapacity = Convert.ToInt32(strMaxCapacity)
                     End If
 
-                    If strType <> String.Empty AndAlso strValue <> String.Empty Then
+                    If strClass <> String.Empty AndAlso strLevel <> String.Empty Then
                         objTonerLevel = New Models.TonerLevel
-                        objTonerLevel.TonerType = intColorType
+                        objTonerLevel.TonerType = objTonerType
                         objTonerLevel.DateTime = Now
 
                         ' Class 3 is a consumed supply. Rows of any other class are still added,
                         ' carrying only type and time.
-                        If strType = "3" Then
-                            intLastValue = Convert.ToInt32(strValue)
+                        If strClass = "3" Then
+                            intLevel = Convert.ToInt32(strLevel)
                             ' A level of -3 means some supply remains but the amount is unknown.
                             ' It is stored as Integer.MinValue and flagged low. Any other negative
                             ' level drops the row.
-                            If intLastValue = -3 Then
+                            If intLevel = -3 Then
                                 objTonerLevel.TonerRemaining = Integer.MinValue
                                 objTonerLevel.TonerLow = True
-                            ElseIf intLastValue >= 0 Then
+                            ElseIf intLevel >= 0 Then
                                 ' Unit 19 is percent, so the level is used as is.
-                                If intMax = 19 Then
-                                    objTonerLevel.TonerRemaining = intLastValue
-                                ElseIf intMax > 2 Then
-                                    If intValue > 0 Then
+                                If intSupplyUnit = 19 Then
+                                    objTonerLevel.TonerRemaining = intLevel
+                                ElseIf intSupplyUnit > 2 Then
+                                    If intMaxCapacity > 0 Then
                                         ' Other units are scaled by capacity, so level 1500 of
                                         ' 6000 gives 25. A capacity of zero or less keeps the raw
                                         ' level.
-                                        objTonerLevel.TonerRemaining = Convert.ToInt32(Math.Round(intLastValue / intValue * 100))
+                                        objTonerLevel.TonerRemaining = Convert.ToInt32(Math.Round(intLevel / intMaxCapacity * 100))
                                     Else
-                                        objTonerLevel.TonerRemaining = intLastValue
+                                        objTonerLevel.TonerRemaining = intLevel
                                     End If
                                 End If
                                 ReadingsValid = True

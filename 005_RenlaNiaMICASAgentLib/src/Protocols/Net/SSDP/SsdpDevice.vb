@@ -1,6 +1,5 @@
 Imports System.Net
 Imports System.Net.Sockets
-Imports RenlaNia.MICASAgent.Lib.HostInfo
 
 
 Imports System.Net.NetworkInformation

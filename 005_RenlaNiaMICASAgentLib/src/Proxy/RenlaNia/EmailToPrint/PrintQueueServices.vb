@@ -69,7 +69,7 @@ Namespace Proxy.RenlaNia.EmailToPrint
             arrPath = Split(strTest, "/")
 
             For intCounter = 2 To arrPath.GetUpperBound(0)
-                Select Case CType(arrPath(intCounter), String).ToLower
+                Select Case arrPath(intCounter).ToLower
                     Case "admin", "controls", "desktopmodules", "mobilemodules", "premiummodules", "providers"
                         Return objPath.ToString
                 End Select
