@@ -266,7 +266,7 @@ Module Module1
             lngTotalMemory = CLng(Long.Parse(objResult.Item("TotalPhysicalMemory").ToString) / 1000)
         Next
 
-        Dim strVersion As String
+        Dim strLastBootupTime As String
         strQuery = "SELECT Caption, CSDVersion, Version, NumberOfProcesses, LastBootupTime, FreePhysicalMemory FROM Win32_OperatingSystem"
         objResults = New ManagementObjectSearcher(GetMgmtScope, New ObjectQuery(strQuery))
         objResults.Options.Timeout = New TimeSpan(0, 0, 10)
@@ -274,11 +274,11 @@ Module Module1
         Dim lngAvailableMemory As Long
         For Each objResult In objResults.Get
             WriteState(objWriter, "SystemProcesses", Integer.Parse(objResult.Item("NumberOfProcesses").ToString).ToString)
-            strVersion = objResult.Item("LastBootupTime").ToString
-            If strVersion <> String.Empty Then
+            strLastBootupTime = objResult.Item("LastBootupTime").ToString
+            If strLastBootupTime <> String.Empty Then
                 ' LastBootupTime is a DMTF string of 14 digits, a dot, microseconds and a UTC
                 ' offset. Only the 14 digits are parsed, as local time, and the offset is dropped.
-                datBoot = DateTime.ParseExact(strVersion.Split("."c)(0), "yyyyMMddHHmmss", System.Globalization.CultureInfo.InvariantCulture)
+                datBoot = DateTime.ParseExact(strLastBootupTime.Split("."c)(0), "yyyyMMddHHmmss", System.Globalization.CultureInfo.InvariantCulture)
                 Dim objUptime As TimeSpan = Now.Subtract(datBoot)
                 WriteState(objWriter, "Time Online", objUptime.Days & " days, " & objUptime.Hours & " hours, " & objUptime.Minutes & " minutes, " & objUptime.Seconds & " seconds.")
             End If

@@ -109,25 +109,25 @@ Public Class DeviceQueryEngine
 
             Dim objExecuteQueryFlags As RenlaNia.MICASAgent.Lib.SNMP.SNMPHelper.ExecuteQueryFlags
 
-            ' -1 marks a complete cycle. SendResults and the checks below compare it literally,
-            ' and 1 selects the short query. Example: tick 1 gives -1 and index 0, ticks 2 to 61
-            ' give 1 and indexes 1 to 60, and tick 62 gives -1 again.
+            ' All marks a complete cycle and SNMPAlerts selects the short query. Example: tick 1
+            ' gives All and index 0, ticks 2 to 61 give SNMPAlerts and indexes 1 to 60, and tick 62
+            ' gives All again.
             If mintTimerIndex = -1 Then
                 'On the first time through, do the entire query
-                objExecuteQueryFlags = -1
+                objExecuteQueryFlags = RenlaNia.MICASAgent.Lib.SNMP.SNMPHelper.ExecuteQueryFlags.All
                 mintTimerIndex = 0
             Else
                 If mintTimerIndex = MAX_TIMER_ELAPSED_INDEX Then
-                    objExecuteQueryFlags = -1
+                    objExecuteQueryFlags = RenlaNia.MICASAgent.Lib.SNMP.SNMPHelper.ExecuteQueryFlags.All
                     mintTimerIndex = 0
                 Else
-                    objExecuteQueryFlags = 1
+                    objExecuteQueryFlags = RenlaNia.MICASAgent.Lib.SNMP.SNMPHelper.ExecuteQueryFlags.SNMPAlerts
                     mintTimerIndex += 1
                 End If
             End If
 
             ' dnsapi.dll exists only on Windows; elsewhere the resolver keeps no cache to flush.
-            If objExecuteQueryFlags = -1 AndAlso Environment.OSVersion.Platform = PlatformID.Win32NT Then
+            If objExecuteQueryFlags = RenlaNia.MICASAgent.Lib.SNMP.SNMPHelper.ExecuteQueryFlags.All AndAlso Environment.OSVersion.Platform = PlatformID.Win32NT Then
                 DnsFlushResolverCache()
             End If
 
@@ -166,7 +166,7 @@ Public Class DeviceQueryEngine
                                 ' Scanner-printers are queried only on complete cycles, and only
                                 ' for device info. Their flag is not -1, so they never trigger
                                 ' discovery in SendResults.
-                                If objExecuteQueryFlags = -1 Then
+                                If objExecuteQueryFlags = RenlaNia.MICASAgent.Lib.SNMP.SNMPHelper.ExecuteQueryFlags.All Then
                                     objThread = New ExecuteQueryThread(objHelperSettings.MFPHelperID, objMfpDevice, False, RenlaNia.MICASAgent.Lib.SNMP.SNMPHelper.ExecuteQueryFlags.AquosSettings)
                                     listQueryThreads.Add(objThread)
                                     objAction = AddressOf objThread.Start
@@ -176,7 +176,7 @@ Public Class DeviceQueryEngine
                         Else
                             If objMfpDevice.ConnectionType = MfpDevice.MfpConnectionTypes.USB Then
                                 Try
-                                    If objExecuteQueryFlags = -1 Then
+                                    If objExecuteQueryFlags = RenlaNia.MICASAgent.Lib.SNMP.SNMPHelper.ExecuteQueryFlags.All Then
                                         'Only report USB counters during a complete cycle.
                                         ReportUSBDeviceCounters(objHelperSettings.MFPHelperID, objMfpDevice)
                                     End If
@@ -221,7 +221,7 @@ Public Class DeviceQueryEngine
         For Each objItem As ExecuteQueryThread In Items
             ' Any complete-cycle item requests discovery, even when every query failed and
             ' listUpdates is empty.
-            If objItem.ExecuteQueryFlags = -1 Then
+            If objItem.ExecuteQueryFlags = RenlaNia.MICASAgent.Lib.SNMP.SNMPHelper.ExecuteQueryFlags.All Then
                 blnStartDiscovery = True
             End If
             If objItem.Result IsNot Nothing Then
@@ -238,8 +238,8 @@ Public Class DeviceQueryEngine
             ' Discovery runs only when the telemetry update parses as successful and the remote
             ' commands report success, in that order.
             If RenlaNia.MICASAgent.Lib.SNMP.SNMPHelper.ParseUpdateResults(objServices.UpdateTelemetry(objHelperSettings.MFPHelperID, listUpdates)) Then
-                Dim listRemoteCommands As RenlaNia.MICASAgent.Lib.Models.Agent = objServices.GetAgentRemoteCommands(objHelperSettings.MFPHelperID)
-                If RenlaNia.MICASAgent.Lib.SNMP.SNMPHelper.ExecuteCommands(listRemoteCommands) Then
+                Dim objAgent As RenlaNia.MICASAgent.Lib.Models.Agent = objServices.GetAgentRemoteCommands(objHelperSettings.MFPHelperID)
+                If RenlaNia.MICASAgent.Lib.SNMP.SNMPHelper.ExecuteCommands(objAgent) Then
                     StartDiscovery()
                 End If
             End If
@@ -428,13 +428,10 @@ Public Class DeviceQueryEngine
             If objMfp IsNot Nothing Then
                 If Not Device.IsThirdParty Then
 
-                    '----- SNMP CHANGES ----- V35-573 ------ 2021-02-01
-                    '----- Don't want to get the device options right away ----- Here it seems we are getting many fields right away.  
-                    '----- Want to reserver the SNMPs that need to get executed right away for a more principal location than this
+                    ' The DX-B351PL and DX-B352P don't have their device settings read at registration.
                     If Not RenlaNia.MICASAgent.Lib.Globals.ValueIsAnyOf(objMfp.ModelName, New String() {"DX-B351PL", "DX-B352P"}) Then
                         objOsaController.GetDeviceSettings(objMfp, True)
                     End If
-                    '----- SNMP CHANGES ----- V35-573 ------ ****** END ******
 
                 End If
             End If

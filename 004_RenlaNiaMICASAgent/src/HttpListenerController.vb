@@ -3,7 +3,6 @@ Imports System.Web.Hosting
 Imports System.Threading
 Imports System.Configuration
 Imports System.Net
-Imports RenlaNia.MICASAgent.Lib.Soap
 
 <Serializable()> 
 Public Class HttpListenerController
@@ -113,7 +112,7 @@ Public Class HttpListenerController
         End Select
     End Sub
 
-    '3. Create the AppHost in a remote AppDomain
+    ' Create the AppHost in a remote AppDomain
 
     Private Sub SetupHost()
         'Creates the AppHost in a remote AppDomain, using the configured VirtualPath and PhysicalPath.
@@ -131,7 +130,7 @@ Public Class HttpListenerController
         Me.mobjListener.Start()
     End Sub
 
-    '4. Pump
+    ' Pump
     Private Sub Pump()
         Try
             Thread.CurrentThread.Name = "HttListener: Pump"

@@ -15,11 +15,11 @@ Public Class HttpListenerWrapper
 
     Public Shared Function AuthenticationSchemeSelectorDelegate(ByVal Request As HttpListenerRequest) As AuthenticationSchemes
         If Request.Url.LocalPath = "/windowslogin.aspx" Then
-            Dim p As New Data.SqlCeProvider
-            Dim s As Data.MfpHelperSettings = p.GetMfpHelperSettings
-            p = Nothing
-            If s IsNot Nothing Then
-                If s.UseWindowsAuthentication Then
+            Dim objProvider As New Data.SqlCeProvider
+            Dim objSettings As Data.MfpHelperSettings = objProvider.GetMfpHelperSettings
+            objProvider = Nothing
+            If objSettings IsNot Nothing Then
+                If objSettings.UseWindowsAuthentication Then
                     Return AuthenticationSchemes.IntegratedWindowsAuthentication
                 End If
             End If
@@ -116,34 +116,34 @@ Public Class HttpListenerWrapper
                 t = Nothing
             ElseIf Ctx.Request.Url.LocalPath.ToLower = "/windowslogin.aspx" Then
                 If (Not Ctx.User Is Nothing) AndAlso (Not Ctx.User.Identity Is Nothing) AndAlso Ctx.User.Identity.IsAuthenticated Then
-                    Dim p As New Data.SqlCeProvider
-                    Dim s As Data.MfpHelperSettings = p.GetMfpHelperSettings
-                    p = Nothing
-                    If s IsNot Nothing Then
-                        If s.UseWindowsAuthentication AndAlso s.RequireAuthentication Then
-                            Dim Ck As New Cookie
+                    Dim objProvider As New Data.SqlCeProvider
+                    Dim objSettings As Data.MfpHelperSettings = objProvider.GetMfpHelperSettings
+                    objProvider = Nothing
+                    If objSettings IsNot Nothing Then
+                        If objSettings.UseWindowsAuthentication AndAlso objSettings.RequireAuthentication Then
+                            Dim objCookie As New Cookie
                             If TypeOf Ctx.User.Identity Is WindowsIdentity Then
                                 If IsWindowsAdministrator(CType(Ctx.User.Identity, WindowsIdentity)) Then
-                                    Dim p1 As New Data.SqlCeProvider
-                                    p1.AddWindowsUser(Ctx.User.Identity.Name, True)
-                                    p1 = Nothing
+                                    Dim objUserProvider As New Data.SqlCeProvider
+                                    objUserProvider.AddWindowsUser(Ctx.User.Identity.Name, True)
+                                    objUserProvider = Nothing
                                 Else
-                                    Dim p1 As New Data.SqlCeProvider
-                                    p1.AddWindowsUser(Ctx.User.Identity.Name, False)
-                                    p1 = Nothing
+                                    Dim objUserProvider As New Data.SqlCeProvider
+                                    objUserProvider.AddWindowsUser(Ctx.User.Identity.Name, False)
+                                    objUserProvider = Nothing
                                 End If
 
-                                Dim Ck1 As HttpCookie = FormsAuthentication.GetAuthCookie(Ctx.User.Identity.Name, False)
-                                Ck.Expires = Ck1.Expires
-                                Ck.Domain = Ck1.Domain
-                                Ck.HttpOnly = Ck1.HttpOnly
-                                Ck.Name = Ck1.Name
-                                Ck.Path = Ck1.Path
-                                Ck.Secure = Ck1.Secure
-                                Ck.Value = Ck1.Value
-                                Ck1 = Nothing
+                                Dim objAuthCookie As HttpCookie = FormsAuthentication.GetAuthCookie(Ctx.User.Identity.Name, False)
+                                objCookie.Expires = objAuthCookie.Expires
+                                objCookie.Domain = objAuthCookie.Domain
+                                objCookie.HttpOnly = objAuthCookie.HttpOnly
+                                objCookie.Name = objAuthCookie.Name
+                                objCookie.Path = objAuthCookie.Path
+                                objCookie.Secure = objAuthCookie.Secure
+                                objCookie.Value = objAuthCookie.Value
+                                objAuthCookie = Nothing
 
-                                Ctx.Response.Cookies.Add(Ck)
+                                Ctx.Response.Cookies.Add(objCookie)
                             End If
                         End If
                     End If
@@ -251,9 +251,9 @@ Public Class HttpListenerWrapper
 
         If Not mblnHasUpdated Then
             Try
-                Dim js As New OsaController
-                js.UpdateMFPHelper(ctx.Request.Url.Host, ctx.Request.Url.Port)
-                js = Nothing
+                Dim objOsaController As New OsaController
+                objOsaController.UpdateMFPHelper(ctx.Request.Url.Host, ctx.Request.Url.Port)
+                objOsaController = Nothing
                 mblnHasUpdated = True
             Catch ex As Exception
                 LogException(ex)

@@ -244,7 +244,7 @@ Public Class ServiceInstaller
     Private Sub ConfigureService()
 
         'Allow "everyone" access to the HTTP listener.
-        Dim Args As String = String.Format("http add urlacl url={0} user=""{1}"" listen=yes", "http://+:8080/", "Everyone")
+        Dim Args As String = String.Format("http add urlacl url={0} user=""{1}"" listen=yes", "http://+:" & DEFAULT_PORT & "/", "Everyone")
         Dim si As New ProcessStartInfo("netsh", Args)
         si.Verb = "runas"
         si.CreateNoWindow = True
@@ -274,14 +274,14 @@ Public Class ServiceInstaller
         If FirewallManager.LocalPolicy.CurrentProfile.FirewallEnabled = False Then
             Console.WriteLine("Your Windows Firewall is disabled.  No firewall settings will be added automatically.")
         Else
-            CreateOpenPort(FirewallManager, "Sharp OSA3/MICAS Agent Service (HTTP-In)", 8080, True, False, FWProfiles.Current)
+            CreateOpenPort(FirewallManager, "Sharp OSA3/MICAS Agent Service (HTTP-In)", DEFAULT_PORT, True, False, FWProfiles.Current)
             CreateOpenPort(FirewallManager, "Sharp OSA3/MICAS Agent Service (mDNS)", 5353, False, True, FWProfiles.Current)
             CreateOpenPort(FirewallManager, "Sharp OSA3/MICAS Agent Service (SNMP)", 161, False, True, FWProfiles.Current)
             CreateOpenPort(FirewallManager, "Sharp OSA3/MICAS Agent Service (SNMP Trap)", 162, False, True, FWProfiles.Current)
 
             ' When the current profile is the domain profile, these calls find the rules added
             ' above by name and only re-enable them.
-            CreateOpenPort(FirewallManager, "Sharp OSA3/MICAS Agent Service (HTTP-In)", 8080, True, False, FWProfiles.Domain)
+            CreateOpenPort(FirewallManager, "Sharp OSA3/MICAS Agent Service (HTTP-In)", DEFAULT_PORT, True, False, FWProfiles.Domain)
             CreateOpenPort(FirewallManager, "Sharp OSA3/MICAS Agent Service (mDNS)", 5353, False, True, FWProfiles.Domain)
             CreateOpenPort(FirewallManager, "Sharp OSA3/MICAS Agent Service (SNMP)", 161, False, True, FWProfiles.Domain)
             CreateOpenPort(FirewallManager, "Sharp OSA3/MICAS Agent Service (SNMP Trap)", 162, False, True, FWProfiles.Domain)
@@ -307,11 +307,11 @@ Public Class ServiceInstaller
             FWProfile = FirewallManager.LocalPolicy.GetProfileByType(NetFwTypeLib.NET_FW_PROFILE_TYPE_.NET_FW_PROFILE_DOMAIN)
         End If
 
-        For Each tpm As NetFwTypeLib.INetFwOpenPort In FWProfile.GloballyOpenPorts
+        For Each objOpenPort As NetFwTypeLib.INetFwOpenPort In FWProfile.GloballyOpenPorts
             ' Names match without regard to case. An existing rule is enabled but its port and
             ' protocol are left unchanged.
-            If tpm.Name.ToLower = Name.ToLower Then
-                tpm.Enabled = True
+            If objOpenPort.Name.ToLower = Name.ToLower Then
+                objOpenPort.Enabled = True
                 exists = True
             End If
         Next

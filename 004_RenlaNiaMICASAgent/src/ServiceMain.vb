@@ -47,8 +47,8 @@ Public Class ServiceMain
                     mintPort = Integer.Parse(ConfigurationManager.AppSettings("port"))
                 Else
                     Globals.LogInformation("Missing or invalid port specified in bin/RenlaNia.MICASAgent.exe.config, using default port " & _
-                        8080 & ".")
-                    mintPort = 8080
+                        DEFAULT_PORT & ".")
+                    mintPort = DEFAULT_PORT
                 End If
             End If
             Return mintPort

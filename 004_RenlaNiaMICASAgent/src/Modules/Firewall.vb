@@ -8,20 +8,20 @@ Public Module Firewall
         Dim fwMgr As NetFwTypeLib.INetFwMgr = Activator.CreateInstance(firewall)
 
         Dim firewallPolicy As NetFwTypeLib.INetFwPolicy = fwMgr.LocalPolicy()
-        Dim notePort As NetFwTypeLib.INetFwOpenPort
+        Dim openPort As NetFwTypeLib.INetFwOpenPort
 
-        notePort = Activator.CreateInstance(Type.GetTypeFromProgID("HNetCfg.FWOpenPort"))
-        notePort.Name = ruleName
+        openPort = Activator.CreateInstance(Type.GetTypeFromProgID("HNetCfg.FWOpenPort"))
+        openPort.Name = ruleName
         If protocol = "tcp" Then
-            notePort.Protocol = NetFwTypeLib.NET_FW_IP_PROTOCOL_.NET_FW_IP_PROTOCOL_TCP
+            openPort.Protocol = NetFwTypeLib.NET_FW_IP_PROTOCOL_.NET_FW_IP_PROTOCOL_TCP
         Else
-            notePort.Protocol = NetFwTypeLib.NET_FW_IP_PROTOCOL_.NET_FW_IP_PROTOCOL_UDP
+            openPort.Protocol = NetFwTypeLib.NET_FW_IP_PROTOCOL_.NET_FW_IP_PROTOCOL_UDP
         End If
-        notePort.Port = port
-        notePort.Scope = NetFwTypeLib.NET_FW_SCOPE_.NET_FW_SCOPE_ALL
-        notePort.Enabled = True
+        openPort.Port = port
+        openPort.Scope = NetFwTypeLib.NET_FW_SCOPE_.NET_FW_SCOPE_ALL
+        openPort.Enabled = True
 
-        firewallPolicy.CurrentProfile.GloballyOpenPorts.Add(notePort)
+        firewallPolicy.CurrentProfile.GloballyOpenPorts.Add(openPort)
     End Sub
     Public Sub CloseFirewallPort(ByVal ruleName As String)
         Try

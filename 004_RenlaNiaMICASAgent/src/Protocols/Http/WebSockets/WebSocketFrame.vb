@@ -46,11 +46,11 @@ Public Class WebSocketFrame
         objPayload = Encoding.UTF8.GetBytes(Payload)
 
         If objPayload.Length() <= 125 Then
-            ReDim objOutput((objPayload.Length() - 1) + 2 + 1)
+            ReDim objOutput((objPayload.Length() - 1) + FrameHeaderLength.PAYLOAD_125 + 1)
         ElseIf objPayload.Length() < 65536 Then
-            ReDim objOutput((objPayload.Length() - 1) + 4 + 1)
+            ReDim objOutput((objPayload.Length() - 1) + FrameHeaderLength.PAYLOAD_64K + 1)
         Else
-            ReDim objOutput((objPayload.Length() - 1) + 10 + 1)
+            ReDim objOutput((objPayload.Length() - 1) + FrameHeaderLength.PAYLOAD_LONG + 1)
         End If
 
         If IsFinalFrame Then
@@ -86,7 +86,7 @@ Public Class WebSocketFrame
         Return objOutput
     End Function
 
-    Public Function Deserialize(ByVal objInput() As Byte, ByVal StartPostition As Integer, ByVal Length As Integer) As Integer
+    Public Function Deserialize(ByVal objInput() As Byte, ByVal StartPosition As Integer, ByVal Length As Integer) As Integer
         Dim intLoop As Integer
 
         Dim intPayloadLength As Integer
@@ -96,9 +96,9 @@ Public Class WebSocketFrame
 
         Dim intPointer As Integer
 
-        intPointer = StartPostition
+        intPointer = StartPosition
 
-        If objInput Is Nothing OrElse StartPostition < 0 OrElse Length > objInput.Length() OrElse intPointer + 2 > Length Then
+        If objInput Is Nothing OrElse StartPosition < 0 OrElse Length > objInput.Length() OrElse intPointer + 2 > Length Then
             Return -1
         End If
 
@@ -163,14 +163,14 @@ Public Class WebSocketFrame
                 If (intPointer + intPayloadLength) > Length Then
                     Return -1
                 Else
-                    Return intPointer + intPayloadLength - StartPostition
+                    Return intPointer + intPayloadLength - StartPosition
                 End If
 
             Case Else
 
         End Select
 
-        Return intPointer - StartPostition
+        Return intPointer - StartPosition
     End Function
 
 End Class
