@@ -109,9 +109,9 @@ Public Class AuthorityGroups
     Public Sub lnkEditGroup_Click(sender As Object, e As EventArgs)
         Dim objGroup As MICASAgent.Lib.Data.AuthorityGroup
         ' CommandArgument holds the group ID set in repGroup_ItemDataBound.
-        Dim guGUID As New Guid(DirectCast(sender, LinkButton).CommandArgument)
+        Dim guGroupID As New Guid(DirectCast(sender, LinkButton).CommandArgument)
         Dim objProvider As New MICASAgent.Lib.Data.SqlCeProvider
-        objGroup = objProvider.GetAuthorityGroup(guGUID, True)
+        objGroup = objProvider.GetAuthorityGroup(guGroupID, True)
         objProvider = Nothing
 
         pnlAuthorityGroupPanel.Visible = True
@@ -125,9 +125,9 @@ Public Class AuthorityGroups
 
     'delete group button clicked
     Public Sub lnkDeleteGroup_Click(sender As Object, e As EventArgs)
-        Dim guGUID As New Guid(DirectCast(sender, LinkButton).CommandArgument)
+        Dim guGroupID As New Guid(DirectCast(sender, LinkButton).CommandArgument)
         Dim objProvider As New MICASAgent.Lib.Data.SqlCeProvider
-        objProvider.DeleteAuthorityGroup(guGUID)
+        objProvider.DeleteAuthorityGroup(guGroupID)
         objProvider = Nothing
         LoadData()
     End Sub

@@ -61,21 +61,21 @@ Public Class Computers
         Select Case e.Item.ItemType
             ' Header, footer and separator rows have no DataItem, so only data rows are filled.
             Case ListItemType.Item, ListItemType.AlternatingItem, ListItemType.SelectedItem, ListItemType.EditItem
-                Dim device As MICASAgent.Lib.Data.Computer = DirectCast(e.Item.DataItem, MICASAgent.Lib.Data.Computer)
+                Dim objComputer As MICASAgent.Lib.Data.Computer = DirectCast(e.Item.DataItem, MICASAgent.Lib.Data.Computer)
                 Dim lblName As System.Web.UI.WebControls.Label = DirectCast(e.Item.FindControl("lblName"), Label)
                 Dim lblAddress As System.Web.UI.WebControls.Label = DirectCast(e.Item.FindControl("lblAddress"), Label)
                 Dim lblOperatingSystem As System.Web.UI.WebControls.Label = DirectCast(e.Item.FindControl("lblOperatingSystem"), Label)
                 Dim lblAgent As System.Web.UI.WebControls.Label = DirectCast(e.Item.FindControl("lblAgent"), Label)
                 Dim lblCentro As System.Web.UI.WebControls.Label = DirectCast(e.Item.FindControl("lblCentro"), Label)
-                lblName.Text = device.Name
-                lblAddress.Text = device.NetworkAddress
-                lblOperatingSystem.Text = device.OperatingSystem
+                lblName.Text = objComputer.Name
+                lblAddress.Text = objComputer.NetworkAddress
+                lblOperatingSystem.Text = objComputer.OperatingSystem
                 ' Computers without the agent show a blank cell rather than a "No".
-                lblAgent.Text = IIf(device.IsAgent, LocalizeGlobal("Yes", "Yes"), "").ToString
+                lblAgent.Text = IIf(objComputer.IsAgent, LocalizeGlobal("Yes", "Yes"), "").ToString
                 ' Shows Online while CentroSSDPTimeout is still at or after the server's current
                 ' time, and Offline once it has passed. Non-Centro computers get an empty cell.
                 ' IIf evaluates every argument, so both status strings are looked up for each row.
-                lblCentro.Text = IIf(device.IsCentro, LocalizeGlobal("Yes", "Yes") & " (" & IIf(device.CentroSSDPTimeout < Now, LocalizeGlobal("Offline", "Offline"), LocalizeGlobal("Online", "Online")).ToString & ")", "").ToString
+                lblCentro.Text = IIf(objComputer.IsCentro, LocalizeGlobal("Yes", "Yes") & " (" & IIf(objComputer.CentroSSDPTimeout < Now, LocalizeGlobal("Offline", "Offline"), LocalizeGlobal("Online", "Online")).ToString & ")", "").ToString
         End Select
     End Sub
 End Class

@@ -153,14 +153,14 @@ Public Class OsaEventManager
         Dim aclStream As Stream = IO.File.Create(Path.Combine(strFolder, Device.ID & " ACL.xml"))
         Dim lclStream As Stream = IO.File.Create(Path.Combine(strFolder, Device.ID & " LCL.xml"))
 
-        Dim ser1 As XmlSerializer = New XmlSerializer(GetType(ACL_TYPE))
-        ser1.Serialize(aclStream, acl)
-        ser1 = Nothing
+        Dim aclSerializer As XmlSerializer = New XmlSerializer(GetType(ACL_TYPE))
+        aclSerializer.Serialize(aclStream, acl)
+        aclSerializer = Nothing
         aclStream.Close()
 
-        Dim ser2 As XmlSerializer = New XmlSerializer(GetType(LCL_TYPE))
-        ser2.Serialize(lclStream, lcl)
-        ser2 = Nothing
+        Dim lclSerializer As XmlSerializer = New XmlSerializer(GetType(LCL_TYPE))
+        lclSerializer.Serialize(lclStream, lcl)
+        lclSerializer = Nothing
         lclStream.Close()
 
     End Sub
@@ -414,7 +414,7 @@ Public Class OsaEventManager
 
     End Sub
 
-    Private Sub GetPageCounts(ByVal JobLog As Data.JobLogItem, ByVal jobresults As JOB_RESULTS_ABSTRACT_COMPLETED_TYPE)
+    Private Sub SetPageCounts(ByVal JobLog As Data.JobLogItem, ByVal jobresults As JOB_RESULTS_ABSTRACT_COMPLETED_TYPE)
 
         Dim jobColorType As Models.JobCounter.JobColorTypes = -1
         Dim strColorMode As String = ""
@@ -1223,10 +1223,10 @@ Public Class OsaEventManager
         Dim objLCL As LCL_TYPE
         Dim objDb As New SqlCeProvider()
 
-        Dim ojbLimitGroup As LimitGroup = objDb.GetLimitGroup(Group, True)
+        Dim objLimitGroup As LimitGroup = objDb.GetLimitGroup(Group, True)
         objDb = Nothing
 
-        If ojbLimitGroup Is Nothing Then
+        If objLimitGroup Is Nothing Then
             Return GetDefaultLCL(Device)
         End If
 
@@ -1257,8 +1257,8 @@ Public Class OsaEventManager
                             If objProperty.limit IsNot Nothing Then
                                 For Each objLimit In objProperty.limit
                                     strKey = Data.Limit.CreateKey(objLimits.sysname, objProperty.sysname, objLimit.sysname)
-                                    If ojbLimitGroup.LimitList.ContainsKey(strKey) Then
-                                        objLimit.Value = IIf(ojbLimitGroup.LimitList(strKey).Value < 0, 0, ojbLimitGroup.LimitList(strKey).Value.ToString()).ToString()
+                                    If objLimitGroup.LimitList.ContainsKey(strKey) Then
+                                        objLimit.Value = IIf(objLimitGroup.LimitList(strKey).Value < 0, 0, objLimitGroup.LimitList(strKey).Value.ToString()).ToString()
                                     Else
                                         objLimit.Value = "99999999"
                                     End If
@@ -1449,7 +1449,7 @@ Public Class OsaEventManager
             Next
 
             ' Get page count from the result
-            GetPageCounts(objJobLogItem, jobinfo)
+            SetPageCounts(objJobLogItem, jobinfo)
 
             If GetPropertyValue(objJobResult.userInfo.metadata, "ErrorCause") = String.Empty Then
                 objJobLogItem.ErrorCode = 0
@@ -1529,7 +1529,7 @@ Public Class OsaEventManager
                 "JOB_MODE_SCAN_TO_HDD"
                 Return Data.JobLogItem.JobTypes.Scan
             Case Else
-                Return 255
+                Return Data.JobLogItem.JobTypes.Other
         End Select
     End Function
 

@@ -37,10 +37,10 @@ Public Class LimitGroups
 #Region "Load Data"
     Sub LoadData()
 
-        Dim sql As New SqlCeProvider
-        repGroup.DataSource = sql.ListLimitGroups(False)
+        Dim objProvider As New SqlCeProvider
+        repGroup.DataSource = objProvider.ListLimitGroups(False)
         repGroup.DataBind()
-        sql = Nothing
+        objProvider = Nothing
 
     End Sub
 #End Region
@@ -92,9 +92,9 @@ Public Class LimitGroups
         ' CommandArgument holds the group ID set in repGroup_ItemDataBound. New Guid throws if it
         ' is not a GUID.
         Dim oldGroupId As Guid = New Guid(CType(sender, LinkButton).CommandArgument)
-        Dim sql As New SqlCeProvider
-        Dim objLimitGroup As LimitGroup = sql.GetLimitGroup(oldGroupId, True)
-        sql = Nothing
+        Dim objProvider As New SqlCeProvider
+        Dim objLimitGroup As LimitGroup = objProvider.GetLimitGroup(oldGroupId, True)
+        objProvider = Nothing
         pnlLimitGroupPanel.Visible = True
         pnlList.Visible = False
         txtName.Text = objLimitGroup.Name
@@ -107,9 +107,9 @@ Public Class LimitGroups
 #Region "Delete"
     Sub lnkDeleteGroup_Click(ByVal sender As Object, ByVal e As EventArgs)
         Dim idGroup As Guid = New Guid(CType(sender, LinkButton).CommandArgument)
-        Dim sql As New SqlCeProvider
-        sql.DeleteLimitGroup(idGroup)
-        sql = Nothing
+        Dim objProvider As New SqlCeProvider
+        objProvider.DeleteLimitGroup(idGroup)
+        objProvider = Nothing
         LoadData()
     End Sub
 #End Region
@@ -124,9 +124,9 @@ Public Class LimitGroups
             objLimitGroup = New LimitGroup
             objLimitGroup.LimitList = New LimitList(True)
         Else
-            Dim sql As New SqlCeProvider
-            objLimitGroup = sql.GetLimitGroup(New Guid(ctlID.Value), True)
-            sql = Nothing
+            Dim objProvider As New SqlCeProvider
+            objLimitGroup = objProvider.GetLimitGroup(New Guid(ctlID.Value), True)
+            objProvider = Nothing
         End If
 
         objLimitGroup.Name = txtName.Text
@@ -144,9 +144,9 @@ Public Class LimitGroups
             End Select
         Next
 
-        Dim sql2 As New SqlCeProvider
-        sql2.SaveLimitGroup(objLimitGroup)
-        sql2 = Nothing
+        Dim objSaveProvider As New SqlCeProvider
+        objSaveProvider.SaveLimitGroup(objLimitGroup)
+        objSaveProvider = Nothing
 
         pnlLimitGroupPanel.Visible = False
         pnlList.Visible = True

@@ -136,7 +136,7 @@ Public Class LocalizationManager
     Public Sub Import(FullPath As String)
         'Import csv to modify translation databases.
 
-        Dim LCID As String
+        Dim TemplateFile As String
         Dim ResourceName As String = IO.Path.GetFileName(FullPath).Replace(".csv", "")
         Dim ResourceParts As String() = ResourceName.Split(".")
         Dim Extension As String = IO.Path.GetExtension(FullPath).ToLower
@@ -150,7 +150,7 @@ Public Class LocalizationManager
         Dim done As Boolean = False
         Dim MultiLine As Boolean
 
-        Dim ImportFile As String = IO.Path.Combine(HttpContext.Current.Server.MapPath("~\App_LocalResources"), ResourceName)
+        Dim TargetFile As String = IO.Path.Combine(HttpContext.Current.Server.MapPath("~\App_LocalResources"), ResourceName)
         Dim Parser As FileIO.TextFieldParser = New FileIO.TextFieldParser(FullPath)
         Parser.TextFieldType = FileIO.FieldType.Delimited
         Parser.SetDelimiters(",")
@@ -160,32 +160,32 @@ Public Class LocalizationManager
         ' the language and is swapped for "en" to find the English template, e.g.
         ' "Default.aspx.fr.resx" becomes "Default.aspx.en.resx".
         If ResourceParts.Length = 3 Then
-            LCID = ResourceParts(0) + ".en." + ResourceParts(2)
+            TemplateFile = ResourceParts(0) + ".en." + ResourceParts(2)
         ElseIf ResourceParts.Length = 4 Then
-            LCID = ResourceParts(0) + "." + ResourceParts(1) + ".en." + ResourceParts(3)
+            TemplateFile = ResourceParts(0) + "." + ResourceParts(1) + ".en." + ResourceParts(3)
         ElseIf ResourceParts.Length = 5 Then
-            LCID = ResourceParts(0) + "." + ResourceParts(1) + "." + ResourceParts(2) + ".en." + ResourceParts(4)
+            TemplateFile = ResourceParts(0) + "." + ResourceParts(1) + "." + ResourceParts(2) + ".en." + ResourceParts(4)
         Else
             lblImport.Text = "Unrecognized resource: " + ResourceName
             Exit Sub
         End If
 
-        LCID = System.IO.Path.Combine(HttpContext.Current.Server.MapPath("~\App_LocalResources"), LCID)
+        TemplateFile = System.IO.Path.Combine(HttpContext.Current.Server.MapPath("~\App_LocalResources"), TemplateFile)
 
         ' Only files whose English template exists are imported. Others are reported and skipped.
-        If IO.File.Exists(LCID) Then
+        If IO.File.Exists(TemplateFile) Then
 
             If Not Parser Is Nothing Then
 
                 Dim xml As XmlDocument = New XmlDocument
                 ' An existing target file is merged into, so rows in the CSV replace matching
                 ' entries and other entries are kept.
-                If IO.File.Exists(ImportFile) Then
-                    xml.Load(ImportFile)
+                If IO.File.Exists(TargetFile) Then
+                    xml.Load(TargetFile)
                 Else
                     ' A new file copies the English template with all data entries removed,
                     ' keeping its header entries.
-                    xml.Load(LCID)
+                    xml.Load(TemplateFile)
                     For Each Node As XmlElement In xml.SelectNodes("//data")
                         xml.SelectSingleNode("//root").RemoveChild(Node)
                     Next
@@ -221,16 +221,16 @@ Public Class LocalizationManager
                         xml.SelectSingleNode("//root").AppendChild(Node)
                     End If
 
-                    Dim Text As XmlElement = Node.SelectSingleNode("value")
-                    If Text Is Nothing Then
-                        Text = xml.CreateElement("value")
-                        Node.AppendChild(Text)
+                    Dim ValueElement As XmlElement = Node.SelectSingleNode("value")
+                    If ValueElement Is Nothing Then
+                        ValueElement = xml.CreateElement("value")
+                        Node.AppendChild(ValueElement)
                     End If
 
-                    Text.InnerText = Value
+                    ValueElement.InnerText = Value
                 Loop
 
-                xml.Save(ImportFile)
+                xml.Save(TargetFile)
 
                 Parser.Close()
 

@@ -350,12 +350,12 @@ Partial Public Class Upgrade
     End Sub
 
     Private Function FormatDate(Value As Date, IncludeTime As Boolean) As String
-        Dim formatString As String = Value.ToShortDateString()
+        Dim strDate As String = Value.ToShortDateString()
 
         If IncludeTime = True Then
-            formatString &= " " & Value.ToShortTimeString()
+            strDate &= " " & Value.ToShortTimeString()
         End If
-        Return formatString
+        Return strDate
     End Function
 
     Public Function MessageUpgradeComplete() As String
@@ -506,9 +506,9 @@ Partial Public Class Upgrade
     Public Sub lnkUpdate_Click(sender As Object, e As EventArgs)
 
         ' get the location of the upgrade file
-        Dim c As String() = DirectCast(sender, LinkButton).CommandArgument.Split(","c)
-        Dim strDestPath As String = IO.Path.Combine(MapPath("upgrade"), c(1))
-        Dim UpgradeClient As Data.AppUpdateHistory.AppUpdateHistoryMethods = Data.AppUpdateHistory.AppUpdateHistoryMethods.Automatic
+        Dim arrCommandArgs As String() = DirectCast(sender, LinkButton).CommandArgument.Split(","c)
+        Dim strDestPath As String = IO.Path.Combine(MapPath("upgrade"), arrCommandArgs(1))
+        Dim UpdateMethod As Data.AppUpdateHistory.AppUpdateHistoryMethods = Data.AppUpdateHistory.AppUpdateHistoryMethods.Automatic
         Dim strZipFolder As String = MapPath("upgrade")
         Dim objIPCServiceClient As MICASAgent.Lib.IPCServiceProxy
 
@@ -520,10 +520,10 @@ Partial Public Class Upgrade
         'download the file that needs to be updated
         Try
             Dim objUpdateUtilities As New MICASAgent.Lib.UpdateUtilities(Assembly.GetExecutingAssembly().CodeBase)
-            objUpdateUtilities.DownloadAndInstallPackage(c(0), strZipFolder, strDestPath, UpgradeClient)
+            objUpdateUtilities.DownloadAndInstallPackage(arrCommandArgs(0), strZipFolder, strDestPath, UpdateMethod)
             objUpdateUtilities = Nothing
         Catch ex As Exception
-            lblUpgradeMessage.Text = String.Format(Localize("Error.DownloadFail", "Unable to download {0} - {1}"), c(1), ex.ToString())
+            lblUpgradeMessage.Text = String.Format(Localize("Error.DownloadFail", "Unable to download {0} - {1}"), arrCommandArgs(1), ex.ToString())
             lnkReleaseNotes2.Text = ""
             lblUpgradeMessage2.Text = ""
         End Try
@@ -555,10 +555,10 @@ Partial Public Class Upgrade
     Protected Sub lnkInstallPlugin_Click(sender As Object, e As EventArgs)
 
         ' get the location of the upgrade file
-        Dim c As String() = DirectCast(sender, LinkButton).CommandArgument.Split(","c)
-        Dim strDestPath As String = IO.Path.Combine(MapPath("upgrade"), c(1))
+        Dim arrCommandArgs As String() = DirectCast(sender, LinkButton).CommandArgument.Split(","c)
+        Dim strDestPath As String = IO.Path.Combine(MapPath("upgrade"), arrCommandArgs(1))
         Dim strZipFolder As String = MapPath("upgrade")
-        Dim UpgradeClient As Data.AppUpdateHistory.AppUpdateHistoryMethods = Data.AppUpdateHistory.AppUpdateHistoryMethods.Automatic
+        Dim UpdateMethod As Data.AppUpdateHistory.AppUpdateHistoryMethods = Data.AppUpdateHistory.AppUpdateHistoryMethods.Automatic
         Dim objIPCServiceClient As MICASAgent.Lib.IPCServiceProxy
 
         'download the file that needs to be updated
@@ -569,14 +569,14 @@ Partial Public Class Upgrade
             ctlUploadDialogHeading.Text = Localize("ctlUploadDialogHeading.Installing", "Installing Plug-in")
 
             Dim objUpdateUtilities As New MICASAgent.Lib.UpdateUtilities(Assembly.GetExecutingAssembly().CodeBase)
-            objUpdateUtilities.DownloadAndInstallPackage(c(0), strZipFolder, strDestPath, UpgradeClient)
+            objUpdateUtilities.DownloadAndInstallPackage(arrCommandArgs(0), strZipFolder, strDestPath, UpdateMethod)
             objUpdateUtilities = Nothing
 
             'make sure that we reload the upgrade page automatically with the status communicated to the user.
             Page.ClientScript.RegisterStartupScript(GetType(Upgrade), "installplugins", ClientID & "_InstallPlugins('" & Localize("Status.InstallPlugins", "Installing Plug-ins") & "');", True)
         Catch ex As Exception
-            If c(1) <> String.Empty Then
-                lblUpgradeMessage.Text = String.Format(Localize("Error.DownloadFail", "Unable to download {0} - {1}"), c(1), ex.ToString())
+            If arrCommandArgs(1) <> String.Empty Then
+                lblUpgradeMessage.Text = String.Format(Localize("Error.DownloadFail", "Unable to download {0} - {1}"), arrCommandArgs(1), ex.ToString())
             Else
                 lblUpgradeMessage.Text = String.Format(Localize("Error.ServerConnect", "Connect to server error: {0}"), ex.ToString())
             End If
@@ -602,7 +602,7 @@ Partial Public Class Upgrade
         Dim strZipFolder As String = MapPath("upgrade")
         Dim strInstallDLLPath As String = MapPath("Utilities")
         Dim strFileName As String = ctlFile.PostedFile.FileName
-        Dim UpgradeClient As Data.AppUpdateHistory.AppUpdateHistoryMethods
+        Dim UpdateMethod As Data.AppUpdateHistory.AppUpdateHistoryMethods
         Dim bIsTestMode As Boolean = False
         Dim objIPCServiceClient As MICASAgent.Lib.IPCServiceProxy
 
@@ -619,9 +619,9 @@ Partial Public Class Upgrade
 
             objWebClient = Nothing
 
-            UpgradeClient = Data.AppUpdateHistory.AppUpdateHistoryMethods.Automatic
+            UpdateMethod = Data.AppUpdateHistory.AppUpdateHistoryMethods.Automatic
         Else
-            UpgradeClient = Data.AppUpdateHistory.AppUpdateHistoryMethods.ManualFileUpload
+            UpdateMethod = Data.AppUpdateHistory.AppUpdateHistoryMethods.ManualFileUpload
             If (strFileName <> String.Empty) Then
                 If (System.IO.Path.GetExtension(strFileName).ToLower() = ".zip") Then
                     ctlFile.PostedFile.SaveAs(strDestPath)
@@ -650,7 +650,7 @@ Partial Public Class Upgrade
         'send update status
         Try
             Dim objUpdateUtilities As New MICASAgent.Lib.UpdateUtilities(Assembly.GetExecutingAssembly().CodeBase)
-            objUpdateUtilities.InstallPackage(strZipFolder, strDestPath, UpgradeClient, IO.Path.GetFileName(strFileName))
+            objUpdateUtilities.InstallPackage(strZipFolder, strDestPath, UpdateMethod, IO.Path.GetFileName(strFileName))
             objUpdateUtilities = Nothing
 
             pnlProgressBar.Visible = True

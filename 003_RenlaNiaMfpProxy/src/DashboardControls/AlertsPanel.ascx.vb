@@ -71,14 +71,14 @@ Public Class AlertsPanel
   Private Sub LoadData(ByVal Reset As Boolean)
     Dim Alerts As List(Of MICASAgent.Lib.Models.DeviceAlert)
     Dim Settings As MICASAgent.Lib.Data.MfpHelperSettings
-    Dim ctlLocal As New MICASAgent.Lib.Data.SqlCeProvider
-    Settings = ctlLocal.GetMfpHelperSettings()
-    ctlLocal = Nothing
+    Dim objProvider As New MICASAgent.Lib.Data.SqlCeProvider
+    Settings = objProvider.GetMfpHelperSettings()
+    objProvider = Nothing
     ' Reset must happen before the fetch so the request asks for the first page.
     If Reset Then ctlPager.CurrentPage = 0
-    Dim ctlProxy As New MICASAgent.Lib.Proxy.AgentServices
-    Alerts = ctlProxy.GetDashboardAlerts(Settings.MFPHelperID, ctlPager.CurrentPage, ctlPager.PageSize, SortOrder, Descending)
-    ctlProxy = Nothing
+    Dim objProxy As New MICASAgent.Lib.Proxy.AgentServices
+    Alerts = objProxy.GetDashboardAlerts(Settings.MFPHelperID, ctlPager.CurrentPage, ctlPager.PageSize, SortOrder, Descending)
+    objProxy = Nothing
     ' The total is set only when the result carries one; otherwise the pager keeps its previous
     ' row count.
     If TypeOf Alerts Is MICASAgent.Lib.OData.ICountable Then ctlPager.RowCount = CType(Alerts, MICASAgent.Lib.OData.ICountable).TotalCount
@@ -106,30 +106,30 @@ Public Class AlertsPanel
     DeviceRegistrationID = ID
     If Reset Then ctlHistoryPager.CurrentPage = 0
     Dim Settings As MICASAgent.Lib.Data.MfpHelperSettings
-    Dim ctlLocal As New MICASAgent.Lib.Data.SqlCeProvider
-    Settings = ctlLocal.GetMfpHelperSettings()
-    ctlLocal = Nothing
-    Dim ctlProxy As New MICASAgent.Lib.Proxy.AgentServices
-    Dim Alerts As List(Of MICASAgent.Lib.Models.DeviceSNMPAlert) = ctlProxy.GetDeviceAlerts(Settings.MFPHelperID, ID, ctlHistoryPager.CurrentPage, ctlHistoryPager.PageSize)
-    ctlProxy = Nothing
+    Dim objProvider As New MICASAgent.Lib.Data.SqlCeProvider
+    Settings = objProvider.GetMfpHelperSettings()
+    objProvider = Nothing
+    Dim objProxy As New MICASAgent.Lib.Proxy.AgentServices
+    Dim Alerts As List(Of MICASAgent.Lib.Models.DeviceSNMPAlert) = objProxy.GetDeviceAlerts(Settings.MFPHelperID, ID, ctlHistoryPager.CurrentPage, ctlHistoryPager.PageSize)
+    objProxy = Nothing
     If TypeOf Alerts Is MICASAgent.Lib.OData.ICountable Then ctlHistoryPager.RowCount = CType(Alerts, MICASAgent.Lib.OData.ICountable).TotalCount
     grdSNMPAlertsHistory.DataSource = Alerts
     grdSNMPAlertsHistory.DataBind()
     pnlHistory.Update()
   End Sub
 
-  Private Sub grdSNMPAlerts_RowDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewRowEventArgs) Handles grdSNMPAlertsHistory.RowDataBound
+  Private Sub grdSNMPAlertsHistory_RowDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewRowEventArgs) Handles grdSNMPAlertsHistory.RowDataBound
     ' The icon is created for every row but added only to data rows.
     Dim ctlIcon As New HtmlControls.HtmlGenericControl("div")
     Select Case e.Row.RowType
       Case DataControlRowType.DataRow
         Dim Alert As MICASAgent.Lib.Models.DeviceSNMPAlert = CType(e.Row.DataItem, MICASAgent.Lib.Models.DeviceSNMPAlert)
-        Dim xLiteral As Literal = CType(e.Row.FindControl("litDescription"), Literal)
+        Dim xDescription As Literal = CType(e.Row.FindControl("litDescription"), Literal)
         Dim xSubUnitType As Literal = CType(e.Row.FindControl("litSubUnitType"), Literal)
         Dim xAlertCode As Literal = CType(e.Row.FindControl("litAlertCode"), Literal)
         Dim xSubUnitName As Literal = CType(e.Row.FindControl("litSubUnitName"), Literal)
         Dim ctlSeverityIcon As PlaceHolder = CType(e.Row.FindControl("ctlSeverityIcon"), PlaceHolder)
-        xLiteral.Text = Server.HtmlEncode(Alert.Description)
+        xDescription.Text = Server.HtmlEncode(Alert.Description)
         xSubUnitType.Text = GetSubUnitType(Alert.SubUnitType)
         ' Shows name and number, e.g. "Jam (8)". An unlisted code shows only " (29)".
         xAlertCode.Text = GetAlertCode(Convert.ToInt32(Alert.AlertCode).ToString) & " (" & Convert.ToInt32(Alert.AlertCode) & ")"
@@ -173,7 +173,7 @@ Public Class AlertsPanel
         Dim xLocation As Literal = CType(e.Item.FindControl("lblLocation"), Literal)
         Dim ctlAlerts As Repeater = CType(e.Item.FindControl("repAlerts"), Repeater)
         Dim ctlLinkUpdate As LinkButton = CType(e.Item.FindControl("lnkUpdateFirmware"), LinkButton)
-        Dim ctlLinkMessage As Label = CType(e.Item.FindControl("lblFirmwareMessage"), Label)
+        Dim ctlFirmwareMessage As Label = CType(e.Item.FindControl("lblFirmwareMessage"), Label)
         Dim ctlLinkHistory As HyperLink = CType(e.Item.FindControl("lnkViewHistory"), HyperLink)
         xManufacturer.Text = Server.HtmlEncode(Status.Manufacturer)
         If Status.Model Is Nothing OrElse Status.Model.Name = String.Empty Then
@@ -194,14 +194,14 @@ Public Class AlertsPanel
         If Status.LatestAvailableFirmwareVersion IsNot Nothing AndAlso Status.CurrentFirmwareVersion IsNot Nothing Then
           If Status.LatestAvailableFirmwareVersion.Version <> String.Empty AndAlso Status.CurrentFirmwareVersion.Version <> String.Empty Then
             If MICASAgent.Lib.Data.FirmwareUpdate.CompareFirmwareVersions(Status.CurrentFirmwareVersion.Version, Status.LatestAvailableFirmwareVersion.Version) < 0 Then
-              If CheckUpdateQueue(Status.ID, ctlLinkMessage) Then
+              If CheckUpdateQueue(Status.ID, ctlFirmwareMessage) Then
                 ctlLinkUpdate.CommandArgument = Status.ID.ToString
                 ctlLinkUpdate.OnClientClick = ClientID & "_OpenUpdateFirmwareDialog();"
                 ctlLinkUpdate.Visible = True
               Else
                 ctlLinkUpdate.Visible = False
               End If
-              ctlLinkMessage.Visible = (ctlLinkMessage.Text <> String.Empty)
+              ctlFirmwareMessage.Visible = (ctlFirmwareMessage.Text <> String.Empty)
             End If
           End If
         End If
@@ -239,12 +239,12 @@ Public Class AlertsPanel
     Dim ProductRegistrationID As Guid = Guid.Parse(CType(sender, LinkButton).CommandArgument)
     Dim Product As MICASAgent.Lib.Models.Device
     Dim Settings As MICASAgent.Lib.Data.MfpHelperSettings
-    Dim ctlLocal As New MICASAgent.Lib.Data.SqlCeProvider
-    Settings = ctlLocal.GetMfpHelperSettings()
-    ctlLocal = Nothing
-    Dim ctlProxy As New MICASAgent.Lib.Proxy.AgentServices
-    Product = ctlProxy.GetDevice(Settings.MFPHelperID, ProductRegistrationID, False)
-    ctlProxy = Nothing
+    Dim objProvider As New MICASAgent.Lib.Data.SqlCeProvider
+    Settings = objProvider.GetMfpHelperSettings()
+    objProvider = Nothing
+    Dim objProxy As New MICASAgent.Lib.Proxy.AgentServices
+    Product = objProxy.GetDevice(Settings.MFPHelperID, ProductRegistrationID, False)
+    objProxy = Nothing
     pnlFirmwareDetails.Visible = True
     pnlUpdateResult.Visible = False
     lnkStartFirmwareUpdate.Visible = True
@@ -424,9 +424,9 @@ Public Class AlertsPanel
   ''' </summary>
   Function CheckUpdateQueue(ByVal ProductRegistrationID As Guid, ByVal lblMessage As Label) As Boolean
     lblMessage.Text = ""
-    Dim ctlLocal As New MICASAgent.Lib.Data.SqlCeProvider
-    Dim Firmware As MICASAgent.Lib.Data.FirmwareUpdate = ctlLocal.GetFirmwareUpdate(ProductRegistrationID)
-    ctlLocal = Nothing
+    Dim objProvider As New MICASAgent.Lib.Data.SqlCeProvider
+    Dim Firmware As MICASAgent.Lib.Data.FirmwareUpdate = objProvider.GetFirmwareUpdate(ProductRegistrationID)
+    objProvider = Nothing
     If Firmware Is Nothing Then Return True
     Select Case Firmware.Status
       Case MICASAgent.Lib.Data.FirmwareUpdate.FirmwareUpdateStatus.Scheduled
@@ -520,7 +520,7 @@ Public Class AlertsPanel
     End With
   End Sub
 
-  Private Sub pnlUpdateOverview_Load(ByVal sender As Object, ByVal e As EventArgs) Handles pnlAlerts.Load
+  Private Sub pnlAlerts_Load(ByVal sender As Object, ByVal e As EventArgs) Handles pnlAlerts.Load
     ' Request looks up keys without regard to case, so this matches the __EVENTTARGET field. A
     ' postback aimed at this panel, by its client ID or the fixed name, reloads from page one.
     If Request("__EventTarget") = pnlAlerts.ClientID OrElse Request("__EventTarget") = "ctlAlertsPanel_pnlUpdateOverview" Then
@@ -547,10 +547,10 @@ Public Class AlertsPanel
     Dim ProductRegistrationID As Guid = Guid.Parse(ctlFirmwareRegistrationID.Value)
     Dim ScheduledDateTime As DateTime
     Dim IsPast As Boolean = False
-    Dim ctlLocal As New MICASAgent.Lib.Data.SqlCeProvider
-    Dim Product As MICASAgent.Lib.Data.MfpDevice = ctlLocal.GetMfpDeviceByRegistrationID(ProductRegistrationID)
-    Dim Settings As MICASAgent.Lib.Data.MfpHelperSettings = ctlLocal.GetMfpHelperSettings()
-    ctlLocal = Nothing
+    Dim objProvider As New MICASAgent.Lib.Data.SqlCeProvider
+    Dim Product As MICASAgent.Lib.Data.MfpDevice = objProvider.GetMfpDeviceByRegistrationID(ProductRegistrationID)
+    Dim Settings As MICASAgent.Lib.Data.MfpHelperSettings = objProvider.GetMfpHelperSettings()
+    objProvider = Nothing
     ' In VB a Nothing string equals String.Empty, so a device with no network address is skipped.
     ' In that case nothing is saved and the dialog re-renders unchanged.
     If Product.NetworkAddress <> String.Empty Then
@@ -571,14 +571,14 @@ Public Class AlertsPanel
         IsPast = True
         ScheduledDateTime = DateTime.MinValue
       End If
-      Dim ctlProxy As New MICASAgent.Lib.Proxy.AgentServices
-      Dim Device As MICASAgent.Lib.Models.Device = ctlProxy.GetDevice(Settings.MFPHelperID, ProductRegistrationID, False)
-      ctlProxy = Nothing
-      ctlLocal = New MICASAgent.Lib.Data.SqlCeProvider
+      Dim objProxy As New MICASAgent.Lib.Proxy.AgentServices
+      Dim Device As MICASAgent.Lib.Models.Device = objProxy.GetDevice(Settings.MFPHelperID, ProductRegistrationID, False)
+      objProxy = Nothing
+      objProvider = New MICASAgent.Lib.Data.SqlCeProvider
       ' The firmware version, ID and file name are read from the service at save time, not from
       ' the dialog's hidden fields.
-      ctlLocal.SaveFirmwareUpdate(New MICASAgent.Lib.Data.FirmwareUpdate(ProductRegistrationID, ScheduledDateTime, Device.LatestAvailableFirmwareVersion.Version, Guid.Parse(Device.LatestAvailableFirmwareVersion.ID.ToString), IO.Path.GetFileName(Device.LatestAvailableFirmwareVersion.DownloadUrl)))
-      ctlLocal = Nothing
+      objProvider.SaveFirmwareUpdate(New MICASAgent.Lib.Data.FirmwareUpdate(ProductRegistrationID, ScheduledDateTime, Device.LatestAvailableFirmwareVersion.Version, Device.LatestAvailableFirmwareVersion.ID, IO.Path.GetFileName(Device.LatestAvailableFirmwareVersion.DownloadUrl)))
+      objProvider = Nothing
       pnlFirmwareDetails.Visible = False
       pnlUpdateResult.Visible = True
       lnkStartFirmwareUpdate.Visible = False

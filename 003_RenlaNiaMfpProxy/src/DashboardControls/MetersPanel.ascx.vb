@@ -4,7 +4,6 @@ Imports RenlaNia.MICASAgent.Lib.Proxy
 Imports RenlaNia.MfpProxy.WebControls
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
-Imports RenlaNia.Core
 Imports RenlaNia.MICASAgent.Lib.Data
 
 Namespace DashboardControls
@@ -58,9 +57,9 @@ Partial Public Class MetersPanel
         Dim initDate As Date
         Dim endDate As Date
 
-        Dim sq As New SqlCeProvider()
-        Dim mfphs As MfpHelperSettings = sq.GetMfpHelperSettings()
-        sq = Nothing
+        Dim objProvider As New SqlCeProvider()
+        Dim objSettings As MfpHelperSettings = objProvider.GetMfpHelperSettings()
+        objProvider = Nothing
 
         ' Reset the page if we're told to.
         If ResetPage Then ctlPager.CurrentPage = 0
@@ -82,7 +81,7 @@ Partial Public Class MetersPanel
             Dim oProxy As New AgentServices()
             ' Paging and sorting happen in the service call, so only the current page of rows is
             ' bound.
-            Dim oData As List(Of DeviceMeter) = oProxy.GetDashboardMeters(mfphs.MFPHelperID(), initDate, endDate, ctlPager.CurrentPage, ctlPager.PageSize, SortOrder, Descending)
+            Dim oData As List(Of DeviceMeter) = oProxy.GetDashboardMeters(objSettings.MFPHelperID(), initDate, endDate, ctlPager.CurrentPage, ctlPager.PageSize, SortOrder, Descending)
             repDevices.DataSource = oData
             repDevices.DataBind()
             oProxy = Nothing
@@ -255,7 +254,7 @@ Partial Public Class MetersPanel
             ' "u" writes the date as "yyyy-MM-dd HH:mm:ssZ" with no time zone conversion; sort
             ' order and direction are passed so the export matches the list.
             Return ResolveUrl("~/dashboardcontrols/dashboard.Export.ashx") & _
-                "?type=" & CStr(0) & _
+                "?type=" & Dashboard.ExportType.Meters & _
                 "&start=" & initDate.ToString("u") & _
                 "&finish=" & endDate.ToString("u") & _
                 "&sortorder=" & SortOrder.ToString() & _

@@ -37,7 +37,7 @@ Public Class OverviewPanel
         lnkColor.Attributes("href") = "#" & pnlColor.ClientID
         lnkAll.Attributes("href") = "#" & pnlAll.ClientID
 
-        lnkExportSummary.NavigateUrl = ResolveUrl("~/dashboardcontrols/dashboard.Export.ashx") & "?type=" & 3
+        lnkExportSummary.NavigateUrl = ResolveUrl("~/dashboardcontrols/dashboard.Export.ashx") & "?type=" & Dashboard.ExportType.Summary
 
         'Check if this is the first time the page has been loaded
         'The javascript below will initiate a PostBack to the UpdatePanel
@@ -130,118 +130,118 @@ Public Class OverviewPanel
     ''' panel.
     ''' </summary>
     Public Sub LoadData()
-        Dim ds As DashboardSummary = Nothing
-        Dim sql As New SqlCeProvider
+        Dim objSummary As DashboardSummary = Nothing
+        Dim objProvider As New SqlCeProvider
         ' The settings are read only to obtain MFPHelperID for the summary request below.
-        Dim settings As MfpHelperSettings = sql.GetMfpHelperSettings()
-        sql = Nothing
+        Dim settings As MfpHelperSettings = objProvider.GetMfpHelperSettings()
+        objProvider = Nothing
         Dim agent As New AgentServices
-        ds = agent.GetDashboardSummary(settings.MFPHelperID)
+        objSummary = agent.GetDashboardSummary(settings.MFPHelperID)
         agent = Nothing
 
         ' Raised before any label is filled, so the host page can react to the alerts flag from
         ' the same summary.
-        RaiseEvent EnableAlerts(ds.DashboardAlertsEnabled)
+        RaiseEvent EnableAlerts(objSummary.DashboardAlertsEnabled)
 
         'OVERVIEW
-        lblNewDevices.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.NewDeviceCount)
-        lblNotReporting.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.DeviceNotReportingCount)
-        lblNeverReported.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.NoReportCount)
-        lblMachines.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.DeviceReportingCount)
+        lblNewDevices.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.NewDeviceCount)
+        lblNotReporting.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.DeviceNotReportingCount)
+        lblNeverReported.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.NoReportCount)
+        lblMachines.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.DeviceReportingCount)
 
-        Dim totalDevices As Double = ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.DeviceReportingCount)
-        lblSharpDevicesReporting.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.SharpReportingDeviceCount)
+        Dim totalDevices As Double = objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.DeviceReportingCount)
+        lblSharpDevicesReporting.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.SharpReportingDeviceCount)
         ' Both device percentages are computed against MachinesReported, not against Sharp plus
         ' non-Sharp. If those counts differ, the two percentages need not add to 100. The guard
         ' avoids dividing by zero, and when there are no machines the percent labels keep their
         ' existing text. For example, 30 of 120 gives "25.0%".
         If totalDevices > 0 Then
-            lblSharpDevicesReportingPercent.Text = (ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.SharpReportingDeviceCount) / totalDevices * 100.0).ToString("0.0") & "%"
+            lblSharpDevicesReportingPercent.Text = (objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.SharpReportingDeviceCount) / totalDevices * 100.0).ToString("0.0") & "%"
         End If
 
-        lblNonSharpDevicesReporting.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.ThirdPartyReportingDeviceCount)
+        lblNonSharpDevicesReporting.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.ThirdPartyReportingDeviceCount)
         If totalDevices > 0 Then
-            lblNonSharpDevicesReportingPercent.Text = (ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ThirdPartyReportingDeviceCount) / totalDevices * 100.0).ToString("0.0") & "%"
+            lblNonSharpDevicesReportingPercent.Text = (objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ThirdPartyReportingDeviceCount) / totalDevices * 100.0).ToString("0.0") & "%"
         End If
 
-        lblTotalDevicesReporting.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.DeviceReportingCount)
+        lblTotalDevicesReporting.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.DeviceReportingCount)
 
         ' Values are comma-joined in the order Sharp, then non-Sharp. The chart handler receives
         ' them in this order.
-        Dim strOverviewValues As String = ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.SharpReportingDeviceCount).ToString & "," & ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ThirdPartyReportingDeviceCount).ToString
+        Dim strOverviewValues As String = objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.SharpReportingDeviceCount).ToString & "," & objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ThirdPartyReportingDeviceCount).ToString
         ' The random r parameter gives each load a distinct image URL, so a cached chart from an
         ' earlier load is not shown again.
-        imgDevicesGraph.ImageUrl = SIMPLEGRAPH_URL & "?datatype=" & 1 & "&charttype=Pie&height=150&width=300&ShowDataPointLabels=False&ShowXAxisLabels=False&values=" & strOverviewValues & "&r=" & Guid.NewGuid.ToString
+        imgDevicesGraph.ImageUrl = SIMPLEGRAPH_URL & "?datatype=" & RenderSimpleGraph.DataTypes.DeviceCountSummary & "&charttype=Pie&height=150&width=300&ShowDataPointLabels=False&ShowXAxisLabels=False&values=" & strOverviewValues & "&r=" & Guid.NewGuid.ToString
 
         'MONOCHROME
-        lblMonoPrint.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoPrintTotal)
-        lblMonoCopy.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoCopyTotal)
-        lblMonoScan.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoScanTotal)
-        lblMonoDocFile.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoDocFileTotal)
-        lblMonoFaxReceived.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoFaxReceivedTotal)
-        lblMonoOther.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoOtherTotal)
+        lblMonoPrint.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoPrintTotal)
+        lblMonoCopy.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoCopyTotal)
+        lblMonoScan.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoScanTotal)
+        lblMonoDocFile.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoDocFileTotal)
+        lblMonoFaxReceived.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoFaxReceivedTotal)
+        lblMonoOther.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoOtherTotal)
         ' The monochrome total adds six counters, including fax received. The monochrome bar chart
         ' below gets only five of them (no fax), so its bars need not add up to this figure.
-        lblMonoTotal.Text = (ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoPrintTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoCopyTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoScanTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoDocFileTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoFaxReceivedTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoOtherTotal)).ToString("N0")
+        lblMonoTotal.Text = (objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoPrintTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoCopyTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoScanTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoDocFileTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoFaxReceivedTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoOtherTotal)).ToString("N0")
 
         'COLOR
-        lblColorPrint.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorPrintTotal)
-        lblColorCopy.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorCopyTotal)
-        lblColorScan.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorScanTotal)
-        lblColorDocFile.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorDocFileTotal)
-        lblColorOther.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorOtherTotal)
+        lblColorPrint.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorPrintTotal)
+        lblColorCopy.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorCopyTotal)
+        lblColorScan.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorScanTotal)
+        lblColorDocFile.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorDocFileTotal)
+        lblColorOther.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorOtherTotal)
         ' Colour has no fax-received counter here, so its total adds five counters.
-        lblColorTotal.Text = (ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorPrintTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorCopyTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorScanTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorDocFileTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorOtherTotal)).ToString("N0")
+        lblColorTotal.Text = (objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorPrintTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorCopyTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorScanTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorDocFileTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorOtherTotal)).ToString("N0")
 
         'ALL
-        lblAllPrint.Text = (ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoPrintTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorPrintTotal)).ToString("N0")
-        lblAllCopy.Text = (ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoCopyTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorCopyTotal)).ToString("N0")
-        lblAllScan.Text = (ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoScanTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorScanTotal)).ToString("N0")
-        lblAllDocFile.Text = (ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoDocFileTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorDocFileTotal)).ToString("N0")
-        lblAllOther.Text = (ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoOtherTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorOtherTotal)).ToString("N0")
+        lblAllPrint.Text = (objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoPrintTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorPrintTotal)).ToString("N0")
+        lblAllCopy.Text = (objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoCopyTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorCopyTotal)).ToString("N0")
+        lblAllScan.Text = (objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoScanTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorScanTotal)).ToString("N0")
+        lblAllDocFile.Text = (objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoDocFileTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorDocFileTotal)).ToString("N0")
+        lblAllOther.Text = (objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoOtherTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorOtherTotal)).ToString("N0")
         ' Only the monochrome fax counter feeds the combined fax figure, because colour has no fax
         ' counter in this panel.
-        lblAllFaxReceived.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoFaxReceivedTotal)
+        lblAllFaxReceived.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoFaxReceivedTotal)
         ' The combined total is the eleven counters behind the monochrome and colour totals, so it
         ' equals their sum.
-        lblAllTotal.Text = (ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoPrintTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorPrintTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoCopyTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorCopyTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoScanTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorScanTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoDocFileTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorDocFileTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoFaxReceivedTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoOtherTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorOtherTotal)).ToString("N0")
+        lblAllTotal.Text = (objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoPrintTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorPrintTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoCopyTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorCopyTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoScanTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorScanTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoDocFileTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorDocFileTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoFaxReceivedTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoOtherTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorOtherTotal)).ToString("N0")
 
         ' Bar order is print, copy, scan, document file, other. The colour and combined series
         ' below use the same order, so the three charts line up.
-        Dim strMonoValues As String = ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoPrintTotal).ToString & "," & ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoCopyTotal).ToString & "," & ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoScanTotal).ToString & "," & ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoDocFileTotal).ToString & "," & ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoOtherTotal).ToString
-        imgMonochromeTotals.ImageUrl = SIMPLEGRAPH_URL & "?datatype=" & 2 & "&charttype=Bar&height=120&width=250&ShowDataPointLabels=True&ShowXAxisLabels=False&ShowLegend=False&values=" & strMonoValues & "&r=" & Guid.NewGuid.ToString
+        Dim strMonoValues As String = objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoPrintTotal).ToString & "," & objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoCopyTotal).ToString & "," & objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoScanTotal).ToString & "," & objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoDocFileTotal).ToString & "," & objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoOtherTotal).ToString
+        imgMonochromeTotals.ImageUrl = SIMPLEGRAPH_URL & "?datatype=" & RenderSimpleGraph.DataTypes.JobCounterSummary & "&charttype=Bar&height=120&width=250&ShowDataPointLabels=True&ShowXAxisLabels=False&ShowLegend=False&values=" & strMonoValues & "&r=" & Guid.NewGuid.ToString
 
-        Dim strColorValues As String = ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorPrintTotal).ToString & "," & ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorCopyTotal).ToString & "," & ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorScanTotal).ToString & "," & ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorDocFileTotal).ToString & "," & ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorOtherTotal).ToString
-        imgColorTotals.ImageUrl = SIMPLEGRAPH_URL & "?datatype=" & 2 & "&charttype=Bar&height=120&width=250&ShowDataPointLabels=True&ShowXAxisLabels=False&ShowLegend=False&values=" & strColorValues & "&r=" & Guid.NewGuid.ToString
+        Dim strColorValues As String = objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorPrintTotal).ToString & "," & objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorCopyTotal).ToString & "," & objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorScanTotal).ToString & "," & objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorDocFileTotal).ToString & "," & objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorOtherTotal).ToString
+        imgColorTotals.ImageUrl = SIMPLEGRAPH_URL & "?datatype=" & RenderSimpleGraph.DataTypes.JobCounterSummary & "&charttype=Bar&height=120&width=250&ShowDataPointLabels=True&ShowXAxisLabels=False&ShowLegend=False&values=" & strColorValues & "&r=" & Guid.NewGuid.ToString
 
         ' Each combined bar is the monochrome plus the colour value for the same function, in the
         ' same order as the other two bar charts.
-        Dim strAllValues As String = (ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoPrintTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorPrintTotal)).ToString & "," & (ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoCopyTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorCopyTotal)).ToString & "," & (ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoScanTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorScanTotal)).ToString & "," & (ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoDocFileTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorDocFileTotal)).ToString & "," & (ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoOtherTotal) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorOtherTotal)).ToString
-        imgAllTotals.ImageUrl = SIMPLEGRAPH_URL & "?datatype=" & 2 & "&charttype=Bar&height=120&width=250&ShowDataPointLabels=True&ShowXAxisLabels=False&ShowLegend=False&values=" & strAllValues & "&r=" & Guid.NewGuid.ToString
+        Dim strAllValues As String = (objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoPrintTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorPrintTotal)).ToString & "," & (objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoCopyTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorCopyTotal)).ToString & "," & (objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoScanTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorScanTotal)).ToString & "," & (objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoDocFileTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorDocFileTotal)).ToString & "," & (objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoOtherTotal) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorOtherTotal)).ToString
+        imgAllTotals.ImageUrl = SIMPLEGRAPH_URL & "?datatype=" & RenderSimpleGraph.DataTypes.JobCounterSummary & "&charttype=Bar&height=120&width=250&ShowDataPointLabels=True&ShowXAxisLabels=False&ShowLegend=False&values=" & strAllValues & "&r=" & Guid.NewGuid.ToString
 
         'TOTAL PAGES
-        Dim strLifetimeValues As String = ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoCopyTotal).ToString & "," & ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoPrintTotal).ToString & "," & ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoFaxReceivedTotal).ToString
+        Dim strLifetimeValues As String = objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoCopyTotal).ToString & "," & objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoPrintTotal).ToString & "," & objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoFaxReceivedTotal).ToString
 
-        Dim strSharpValues As String = ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalSharp).ToString & "," & ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalSharp).ToString
-        imgSharpPages.ImageUrl = SIMPLEGRAPH_URL & "?datatype=" & 3 & "&charttype=Pie&height=140&width=160&ShowDataPointLabels=False&ShowXAxisLabels=False&ShowLegend=False&values=" & strSharpValues & "&r=" & Guid.NewGuid.ToString
+        Dim strSharpValues As String = objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalSharp).ToString & "," & objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalSharp).ToString
+        imgSharpPages.ImageUrl = SIMPLEGRAPH_URL & "?datatype=" & RenderSimpleGraph.DataTypes.PagesSummary & "&charttype=Pie&height=140&width=160&ShowDataPointLabels=False&ShowXAxisLabels=False&ShowLegend=False&values=" & strSharpValues & "&r=" & Guid.NewGuid.ToString
 
-        Dim strOEMValues As String = ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalOEM).ToString & "," & ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalOEM).ToString
-        imgOEMPages.ImageUrl = SIMPLEGRAPH_URL & "?datatype=" & 3 & "&charttype=Pie&height=140&width=160&ShowDataPointLabels=False&ShowXAxisLabels=False&ShowLegend=False&values=" & strOEMValues & "&r=" & Guid.NewGuid.ToString
+        Dim strOEMValues As String = objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalOEM).ToString & "," & objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalOEM).ToString
+        imgOEMPages.ImageUrl = SIMPLEGRAPH_URL & "?datatype=" & RenderSimpleGraph.DataTypes.PagesSummary & "&charttype=Pie&height=140&width=160&ShowDataPointLabels=False&ShowXAxisLabels=False&ShowLegend=False&values=" & strOEMValues & "&r=" & Guid.NewGuid.ToString
 
-        ' dblYearBase is taken from the monochrome Sharp/OEM pair and dblThreeYearBase from the
+        ' dblMonoTotal is taken from the monochrome Sharp/OEM pair and dblColorTotal from the
         ' colour pair. Both percentage labels below are shares of their total. For example, 600
         ' and 400 give 60.0% monochrome and 40.0% colour.
-        Dim dblYearBase As Double = ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalSharp, DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalOEM)
-        Dim dblThreeYearBase As Double = ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalSharp, DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalOEM)
-        Dim dblTotalBase As Double = dblYearBase + dblThreeYearBase
+        Dim dblMonoTotal As Double = objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalSharp, DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalOEM)
+        Dim dblColorTotal As Double = objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalSharp, DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalOEM)
+        Dim dblTotalBase As Double = dblMonoTotal + dblColorTotal
 
-        Dim strYearValues As String = ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalSharp, DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalOEM).ToString & "," & ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalSharp, DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalOEM).ToString
-        imgTotalPages.ImageUrl = SIMPLEGRAPH_URL & "?datatype=" & 3 & "&charttype=Pie&height=140&width=160&ShowDataPointLabels=False&ShowXAxisLabels=False&ShowLegend=False&values=" & strYearValues & "&r=" & Guid.NewGuid.ToString
+        Dim strMonoColorValues As String = objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalSharp, DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalOEM).ToString & "," & objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalSharp, DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalOEM).ToString
+        imgTotalPages.ImageUrl = SIMPLEGRAPH_URL & "?datatype=" & RenderSimpleGraph.DataTypes.PagesSummary & "&charttype=Pie&height=140&width=160&ShowDataPointLabels=False&ShowXAxisLabels=False&ShowLegend=False&values=" & strMonoColorValues & "&r=" & Guid.NewGuid.ToString
 
         ' The pie charts are hidden only when every value string is exactly "0,0". This relies on
         ' a zero counter formatting as "0". Any non-zero page counter shows all three pies again,
         ' so a previous hide does not stick.
-        If strSharpValues = "0,0" AndAlso strOEMValues = "0,0" AndAlso strYearValues = "0,0" Then
+        If strSharpValues = "0,0" AndAlso strOEMValues = "0,0" AndAlso strMonoColorValues = "0,0" Then
             imgTotalPages.Visible = False
             imgOEMPages.Visible = False
             imgSharpPages.Visible = False
@@ -252,41 +252,41 @@ Public Class OverviewPanel
         End If
 
         'Mono
-        lblPagesMonoSharp.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalSharp)
+        lblPagesMonoSharp.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalSharp)
         ' The first counter is the one displayed, and the second is its colour counterpart for the
         ' same brand. The colour rows below pass the pair the other way round.
-        lblPagesPercentMonoSharp.Text = ds.GetCounterPercentText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalSharp, DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalSharp)
+        lblPagesPercentMonoSharp.Text = objSummary.GetCounterPercentText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalSharp, DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalSharp)
 
-        lblPagesMonoOEM.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalOEM)
-        lblPagesPercentMonoOEM.Text = ds.GetCounterPercentText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalOEM, DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalOEM)
+        lblPagesMonoOEM.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalOEM)
+        lblPagesPercentMonoOEM.Text = objSummary.GetCounterPercentText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalOEM, DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalOEM)
 
-        ' This label uses the same Sharp/OEM monochrome pair as dblYearBase, so the label and its
+        ' This label uses the same Sharp/OEM monochrome pair as dblMonoTotal, so the label and its
         ' percentage come from the same counters.
-        lblPagesTotalMono.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalSharp, DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalOEM)
+        lblPagesTotalMono.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalSharp, DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalOEM)
 
         ' A zero base skips the division, so the percent label keeps whatever text it already had.
         If dblTotalBase > 0 Then
-            lblPagesPercentMonoTotal.Text = (dblYearBase / dblTotalBase * 100.0).ToString("0.0") & "%"
+            lblPagesPercentMonoTotal.Text = (dblMonoTotal / dblTotalBase * 100.0).ToString("0.0") & "%"
         End If
 
         'Color
-        lblPagesColorSharp.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalSharp)
-        lblPagesPercentColorSharp.Text = ds.GetCounterPercentText(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalSharp, DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalSharp)
+        lblPagesColorSharp.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalSharp)
+        lblPagesPercentColorSharp.Text = objSummary.GetCounterPercentText(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalSharp, DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalSharp)
 
-        lblPagesColorOEM.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalOEM)
-        lblPagesPercentColorOEM.Text = ds.GetCounterPercentText(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalOEM, DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalOEM)
+        lblPagesColorOEM.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalOEM)
+        lblPagesPercentColorOEM.Text = objSummary.GetCounterPercentText(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalOEM, DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalOEM)
 
-        lblPagesTotalColor.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalSharp, DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalOEM)
+        lblPagesTotalColor.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalSharp, DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalOEM)
         If dblTotalBase > 0 Then
-            lblPagesPercentColorTotal.Text = (dblThreeYearBase / dblTotalBase * 100.0).ToString("0.0") & "%"
+            lblPagesPercentColorTotal.Text = (dblColorTotal / dblTotalBase * 100.0).ToString("0.0") & "%"
         End If
 
         'Both
-        lblPagesBothSharp.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalSharp, DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalSharp)
-        lblPagesBothOEM.Text = ds.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalOEM, DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalOEM)
+        lblPagesBothSharp.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalSharp, DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalSharp)
+        lblPagesBothOEM.Text = objSummary.GetCounterText(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalOEM, DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalOEM)
         ' The grand total adds the Sharp pair to the OEM pair, which covers all four image
         ' counters once.
-        lblPagesTotalBoth.Text = (ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalSharp, DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalSharp) + ds.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalOEM, DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalOEM)).ToString("N0")
+        lblPagesTotalBoth.Text = (objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalSharp, DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalSharp) + objSummary.GetCounterValue(DashboardSummary.DashboardCounter.DashboardCounterTypes.MonoTotalOEM, DashboardSummary.DashboardCounter.DashboardCounterTypes.ColorTotalOEM)).ToString("N0")
         pnlUpdateOverview.Update()
     End Sub
 

@@ -187,16 +187,16 @@ Public Class TonerPanel
                 End If
 
                 'Tonerlevelinfo
-                For Each setting As Models.TonerLevel In toner.LatestTonerLevelList
-                    Select Case setting.TonerType
+                For Each objLevel As Models.TonerLevel In toner.LatestTonerLevelList
+                    Select Case objLevel.TonerType
                         Case TonerTypes.Black
-                            lblBlack.Text = setting.TonerRemaining.ToString & "%"
+                            lblBlack.Text = objLevel.TonerRemaining.ToString & "%"
                         Case TonerTypes.Cyan
-                            lblCyan.Text = setting.TonerRemaining.ToString & "%"
+                            lblCyan.Text = objLevel.TonerRemaining.ToString & "%"
                         Case TonerTypes.Magenta
-                            lblMagenta.Text = setting.TonerRemaining.ToString & "%"
+                            lblMagenta.Text = objLevel.TonerRemaining.ToString & "%"
                         Case TonerTypes.Yellow
-                            lblYellow.Text = setting.TonerRemaining.ToString & "%"
+                            lblYellow.Text = objLevel.TonerRemaining.ToString & "%"
                     End Select
                 Next
 

@@ -352,22 +352,22 @@ Namespace DashboardControls
                     Case "jpg"
                         Dim qualityParam As New Imaging.EncoderParameter(Drawing.Imaging.Encoder.Quality, 100L)
                         Dim compressionParam As New Imaging.EncoderParameter(Drawing.Imaging.Encoder.Compression, 0L)
-                        Dim jgpEncoders As Drawing.Imaging.EncoderParameters = New Drawing.Imaging.EncoderParameters(2)
-                        Dim memoryStream2 As New IO.MemoryStream()
+                        Dim jpgEncoderParams As Drawing.Imaging.EncoderParameters = New Drawing.Imaging.EncoderParameters(2)
+                        Dim pngStream As New IO.MemoryStream()
 
-                        jgpEncoders.Param(0) = qualityParam
-                        jgpEncoders.Param(1) = compressionParam
+                        jpgEncoderParams.Param(0) = qualityParam
+                        jpgEncoderParams.Param(1) = compressionParam
 
                         Dim jpgCodec As Imaging.ImageCodecInfo = GetEncoder(Imaging.ImageFormat.Jpeg)
 
                         context.Response.ContentType = "image/jpg"
-                        chart.SaveImage(memoryStream2, Web.UI.DataVisualization.Charting.ChartImageFormat.Png)
-                        Dim bmp As New Bitmap(memoryStream2)
+                        chart.SaveImage(pngStream, Web.UI.DataVisualization.Charting.ChartImageFormat.Png)
+                        Dim bmp As New Bitmap(pngStream)
 
-                        bmp.Save(memoryStream, jpgCodec, jgpEncoders)
+                        bmp.Save(memoryStream, jpgCodec, jpgEncoderParams)
 
                         bmp = Nothing
-                        memoryStream2.Close()
+                        pngStream.Close()
                     Case "gif"
                         context.Response.ContentType = "image/gif"
                         chart.SaveImage(memoryStream, Web.UI.DataVisualization.Charting.ChartImageFormat.Gif)
