@@ -66,17 +66,17 @@ Namespace System.Management
         End Sub
 
         Public Function [Get]() As List(Of ManagementObject)
-            Dim objQuery As Match = Regex.Match(mobjQuery.QueryString, "\bFROM\s+(\w+)(?:\s+WHERE\s+(\w+)\s*=\s*'((?:[^'\\]|\\.)*)')?", RegexOptions.IgnoreCase)
-            If Not objQuery.Success Then Throw New ArgumentException("Invalid query: " & mobjQuery.QueryString)
+            Dim objMatch As Match = Regex.Match(mobjQuery.QueryString, "\bFROM\s+(\w+)(?:\s+WHERE\s+(\w+)\s*=\s*'((?:[^'\\]|\\.)*)')?", RegexOptions.IgnoreCase)
+            If Not objMatch.Success Then Throw New ArgumentException("Invalid query: " & mobjQuery.QueryString)
             Dim lstRows As IEnumerable(Of Dictionary(Of String, Object))
-            Select Case objQuery.Groups(1).Value.ToLowerInvariant()
+            Select Case objMatch.Groups(1).Value.ToLowerInvariant()
                 Case "win32_computersystem" : lstRows = {ComputerSystem()}
                 Case "win32_operatingsystem" : lstRows = {OperatingSystem()}
-                Case "win32_ntlogevent" : lstRows = LogEvents(If(objQuery.Groups(2).Value.Equals("LogFile", StringComparison.OrdinalIgnoreCase), Regex.Unescape(objQuery.Groups(3).Value), "Application"))
-                Case Else : Throw New ArgumentException("Invalid class: " & objQuery.Groups(1).Value)
+                Case "win32_ntlogevent" : lstRows = LogEvents(If(objMatch.Groups(2).Value.Equals("LogFile", StringComparison.OrdinalIgnoreCase), Regex.Unescape(objMatch.Groups(3).Value), "Application"))
+                Case Else : Throw New ArgumentException("Invalid class: " & objMatch.Groups(1).Value)
             End Select
-            If objQuery.Groups(2).Success Then
-                Dim strName As String = objQuery.Groups(2).Value, strValue As String = Regex.Unescape(objQuery.Groups(3).Value)
+            If objMatch.Groups(2).Success Then
+                Dim strName As String = objMatch.Groups(2).Value, strValue As String = Regex.Unescape(objMatch.Groups(3).Value)
                 lstRows = lstRows.Where(Function(r) r.ContainsKey(strName) AndAlso String.Equals(Convert.ToString(r(strName), CultureInfo.InvariantCulture), strValue, StringComparison.OrdinalIgnoreCase))
             End If
             Return lstRows.Select(Function(r) New ManagementObject(r)).ToList()

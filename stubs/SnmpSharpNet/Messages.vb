@@ -83,7 +83,7 @@ Namespace SnmpSharpNet
             Dim pre As Byte() = Ber.Concat(Ber.EncodeOctets(engineId), Ber.EncodeInteger(boots), Ber.EncodeInteger(time), Ber.EncodeOctets(userName))
             Dim usmContent As Byte() = Ber.Concat(pre, Ber.EncodeOctets(authParams), Ber.EncodeOctets(privParams))
             Dim usmSeq As Byte() = Ber.Tlv(Ber.TagSequence, usmContent)
-            Dim version As Byte() = Ber.EncodeInteger(3)
+            Dim version As Byte() = Ber.EncodeInteger(SnmpVersion.Ver3)
             Dim globalData As Byte() = Ber.Seq(Ber.TagSequence, Ber.EncodeInteger(msgId), Ber.EncodeInteger(maxSize),
                                                Ber.EncodeOctets(New Byte() {flags.ToByte()}), Ber.EncodeInteger(3))
             Dim body As Byte() = Ber.Concat(version, globalData, Ber.Tlv(Ber.TagOctetString, usmSeq), msgData)
@@ -103,10 +103,10 @@ Namespace SnmpSharpNet
             Dim msg As BerReader = r.Enter(Ber.TagSequence)
             Dim m As New SnmpMessage With {.Version = CInt(msg.ReadInteger())}
             Select Case m.Version
-                Case 0, 1
+                Case SnmpVersion.Ver1, SnmpVersion.Ver2
                     m.Community = msg.ReadOctets()
                     m.Pdu = Pdu.Decode(msg)
-                Case 3
+                Case SnmpVersion.Ver3
                     Dim p As New SnmpV3Packet()
                     Dim g As BerReader = msg.Enter(Ber.TagSequence)
                     p.MessageId = CInt(g.ReadInteger())

@@ -146,7 +146,7 @@ Namespace SnmpSharpNet
         Friend Shared Sub DecodeInto(r As BerReader, target As Pdu)
             Dim tag As Byte
             Dim body As BerReader = r.Enter(0, tag)
-            If tag < &HA0 OrElse tag > &HA8 OrElse tag = &HA4 Then Throw New SnmpException(String.Format("Unsupported PDU type 0x{0:X2}", tag))
+            If tag < PduType.Get OrElse tag > PduType.Report OrElse tag = PduType.Trap Then Throw New SnmpException(String.Format("Unsupported PDU type 0x{0:X2}", tag))
             target.Type = CType(tag, PduType)
             target.RequestId = CInt(body.ReadInteger())
             target.ErrorStatus = CInt(body.ReadInteger())

@@ -307,9 +307,9 @@ Namespace System.Data.SqlServerCe
             For Each s As Integer In keys
                 Dim part As List(Of Token) = tokens.GetRange(bounds(s) + 1, bounds(s + 1) - bounds(s) - 1)
                 Dim primary As Integer = part.FindIndex(Function(t) t.IsWord("PRIMARY"))
-                Dim open2 As Integer = part.FindIndex(primary, Function(t) t.IsSymbol("("))
-                If open2 < 0 Then Continue For
-                Dim columns As List(Of String) = part.Skip(open2 + 1).
+                Dim columnsOpen As Integer = part.FindIndex(primary, Function(t) t.IsSymbol("("))
+                If columnsOpen < 0 Then Continue For
+                Dim columns As List(Of String) = part.Skip(columnsOpen + 1).
                     Where(Function(t) (t.Kind = TokenKind.Word OrElse t.Kind = TokenKind.Quoted) AndAlso Not t.IsWord("ASC", "DESC")).
                     Select(Function(t) t.Name).ToList()
 

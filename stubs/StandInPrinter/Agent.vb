@@ -95,14 +95,14 @@ Public Class Agent
     ''' <summary>Answers one datagram; Nothing means no answer.</summary>
     Public Function Handle(data As Byte(), length As Integer, source As String) As Byte()
         Dim m As SnmpMessage = SnmpCodec.Decode(data, length)
-        If m.Version = 3 Then Return HandleV3(m.V3, source)
-        Dim version As String = If(m.Version = 0, "v1", "v2c")
+        If m.Version = SnmpVersion.Ver3 Then Return HandleV3(m.V3, source)
+        Dim version As String = If(m.Version = SnmpVersion.Ver1, "v1", "v2c")
         If Not m.Community.SequenceEqual(_community) Then
             Log(String.Format("{0} {1}: bad community '{2}', dropped", source, version, Encoding.UTF8.GetString(m.Community)))
             Return Nothing
         End If
-        If m.Version = 0 AndAlso m.Pdu.Type = PduType.GetBulk Then Return Nothing
-        Dim response As Pdu = Process(m.Pdu, m.Version = 0)
+        If m.Version = SnmpVersion.Ver1 AndAlso m.Pdu.Type = PduType.GetBulk Then Return Nothing
+        Dim response As Pdu = Process(m.Pdu, m.Version = SnmpVersion.Ver1)
         If response Is Nothing Then Return Nothing
         Dim bytes As Byte() = Fit(m.Pdu, response, MaxMessage, Function(p) SnmpCodec.EncodeCommunity(m.Version, m.Community, p))
         Log(Describe(source, version, m.Pdu, response))

@@ -21,8 +21,8 @@ Public Class Mdns
         _listener.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
         _listener.Bind(New IPEndPoint(IPAddress.Any, Port))
         _listener.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.AddMembership, New MulticastOption(IPAddress.Parse(Group)))
-        Dim loop_ As New Thread(AddressOf Listen) With {.IsBackground = True, .Name = "mDNS"}
-        loop_.Start()
+        Dim listenThread As New Thread(AddressOf Listen) With {.IsBackground = True, .Name = "mDNS"}
+        listenThread.Start()
         Announce()
     End Sub
 

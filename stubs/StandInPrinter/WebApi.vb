@@ -23,8 +23,8 @@ Public Class WebApi
 
     Public Sub Start()
         _listener.Start()
-        Dim loop_ As New Thread(AddressOf Listen) With {.IsBackground = True, .Name = "WebApi"}
-        loop_.Start()
+        Dim listenThread As New Thread(AddressOf Listen) With {.IsBackground = True, .Name = "WebApi"}
+        listenThread.Start()
     End Sub
 
     Public Sub [Stop]()

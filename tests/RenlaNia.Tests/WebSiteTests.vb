@@ -9,8 +9,8 @@ Imports RenlaNia.MICASAgent.Lib.Models
 Imports RenlaNia.MfpProxy.WebControls
 
 ''' <summary>
-''' The agent as AgentFixture runs it and the stand-in printer; the settings row marked registered
-''' (the gate comes with the cloud issue): a customer and, as registration gives one too, a
+''' The agent as AgentFixture runs it and the stand-in printer; the settings row marked registered:
+''' a customer and, as registration gives one too, a
 ''' dealership, whose ID keys the settings' encryption; and two users made through the library, as
 ''' nothing in the site makes them: an administrator and a viewer of snmpwalk.aspx.</summary>
 Public NotInheritable Class WebSiteFixture

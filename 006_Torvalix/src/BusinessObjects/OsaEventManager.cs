@@ -880,14 +880,14 @@ namespace Torvalix.BusinessObjects
 
                 OsaAllowance allowance = OsaConverter.CreateAllowance(xmldoclimits);
                 device.SetAllowance(allowance);
-                OsaHelloEventArgs oheargs = OsaConverter.CreateOsaHelloEventArgs(device, acl, allowance, 
+                OsaHelloEventArgs helloArgs = OsaConverter.CreateOsaHelloEventArgs(device, acl, allowance, 
                                                                     osaregapplications, mfpwebservices, 
                                                                     counters, HelloReason.DeviceRestart);
                 OsaConverter.UpdateDeviceInfo(device, deviceinfo);
                 device.ConfigSettings = SessionModule.GetConfigurations();
                 device.ClearEventTable();
                 OsaDeviceManager.GetManager().RegisterDevice(device, false);
-                OsaAccountManager.GetManager().OnHello(oheargs);
+                OsaAccountManager.GetManager().OnHello(helloArgs);
 
                 OsaDeviceManager.RaiseHello(device, HelloReason.DeviceRestart, HttpContext.Current.ApplicationInstance);
             }

@@ -421,8 +421,8 @@ public class OsaScanJob : OsaJob
                 // The part before the first colon is used as the FTP host when looking up the
                 // user's root folder.
                 string[] delivery_access_points = delivery_access_point.Split(':');
-                MetadataCollection FilesecurityType = (MetadataCollection)ftp_destination["Security"][0];
-				MetadataCollection ftpUsernameToken = (MetadataCollection)FilesecurityType["UsernameToken"][0];
+                MetadataCollection ftpSecurity = (MetadataCollection)ftp_destination["Security"][0];
+				MetadataCollection ftpUsernameToken = (MetadataCollection)ftpSecurity["UsernameToken"][0];
 
 				string userName = ((MetadataString)ftpUsernameToken["user-name"][0]).StringValue;
 
@@ -641,11 +641,11 @@ public class OsaScanJob : OsaJob
             {
                 special_mode.StringValue = customScanMode ? "JOB_BUILD" : "NONE";
 
-                MetadataCollection custom_objcet = job_settings["custom"][0] as MetadataCollection;
+                MetadataCollection custom_object = job_settings["custom"][0] as MetadataCollection;
 
-                if (custom_objcet != null)
+                if (custom_object != null)
                 {
-                    MetadataCollection message_object = custom_objcet["message"][0] as MetadataCollection;
+                    MetadataCollection message_object = custom_object["message"][0] as MetadataCollection;
 
                     if (message_object != null)
                     {

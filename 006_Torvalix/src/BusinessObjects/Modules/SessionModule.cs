@@ -458,9 +458,9 @@ namespace Torvalix.BusinessObjects.Modules
 			{
 				// ok, it's not new session, check for session timeout
 				long val = long.Parse(cookie1.Value);
-				long totalTiks = DateTime.Now.Ticks - val;
+				long elapsedTicks = DateTime.Now.Ticks - val;
 
-				if (totalTiks > _timeout || _sessionMode == SessionStateMode.InProc && val < _startStamp)
+				if (elapsedTicks > _timeout || _sessionMode == SessionStateMode.InProc && val < _startStamp)
 				{
 					Context.ApplicationInstance.CompleteRequest ();
 
@@ -547,22 +547,22 @@ namespace Torvalix.BusinessObjects.Modules
 				//
 				// Set the output charset according to browser's preferernce
 				// 
-				string attrsetString = HttpContext.Current.Request.Headers["Accept-Charset"];
-				if ((attrsetString != null) && (attrsetString.Trim().Length > 0))
+				string acceptCharset = HttpContext.Current.Request.Headers["Accept-Charset"];
+				if ((acceptCharset != null) && (acceptCharset.Trim().Length > 0))
 				{
-					string[] attrRegs = attrsetString.Split( new char[] {',', ' '});
+					string[] charsets = acceptCharset.Split( new char[] {',', ' '});
 					
-					Encoding ee = null;
-					foreach (string charstring in attrRegs)
+					Encoding encoding = null;
+					foreach (string charset in charsets)
 					{
-						string encodingName = charstring.Trim();
+						string encodingName = charset.Trim();
 						if (encodingName == "*")  // skip "*"
 						{
 							continue;
 						}
 						try
 						{
-							ee = Encoding.GetEncoding(encodingName);
+							encoding = Encoding.GetEncoding(encodingName);
 							break;		// find the encoding
 						}
 						catch (NotSupportedException)
@@ -573,10 +573,10 @@ namespace Torvalix.BusinessObjects.Modules
 						}
 					}
 	
-					if (ee != null)
+					if (encoding != null)
 					{
-						HttpContext.Current.Response.ContentEncoding = ee;
-						HttpContext.Current.Request.ContentEncoding  = ee;
+						HttpContext.Current.Response.ContentEncoding = encoding;
+						HttpContext.Current.Request.ContentEncoding  = encoding;
 					}
 				}
 				#endregion
@@ -767,7 +767,7 @@ namespace Torvalix.BusinessObjects.Modules
 		static string GetMFPRequestParam(HttpRequest request, string name)
 		{
 			string value = string.Empty;
-			char[] seperator = new char[] {','};
+			char[] separator = new char[] {','};
 		
 			try
 			{
@@ -778,7 +778,7 @@ namespace Torvalix.BusinessObjects.Modules
 					value = request.Params[name];
 					if (value != null && (value.IndexOf(",") >= 0) )
 					{
-						string[] result = value.Split(seperator);	
+						string[] result = value.Split(separator);	
 						value = result[0];
 					}
 				}
