@@ -31,6 +31,7 @@ Module Module1
     Sub Main()
         Dim strPath As String = GetTargetFilePath()
         Dim objService As New ServiceController(SERVICENAME)
+        Dim blnStopped As Boolean = False
 
         Console.WriteLine("MICAS Agent System Information Version " & My.Application.Info.Version.ToString)
         Console.WriteLine("--------------------------------------------------------------------------------")
@@ -45,56 +46,58 @@ Module Module1
                 ' within 15 seconds. If it was already stopped, Stop is skipped and this returns
                 ' at once.
                 objService.WaitForStatus(ServiceControllerStatus.Stopped, New TimeSpan(0, 0, 15))
+                blnStopped = True
                 Console.WriteLine("Done")
                 Console.WriteLine("")
 
-                Dim objZip As ZipArchive = ZipFile.Open(strPath, ZipArchiveMode.Create)
-                Console.Write("Getting Device List ... ")
-                ' Devices and the error log must be gathered before index.txt. GetDevices sets
-                ' mintDeviceCount and GetEventLog sets mobjError, and GetSystemInformation reads
-                ' both; moved after it, index.txt would show 0 devices and no error section.
-                AddEntry(objZip, "devices.csv", GetDevices)
-                Console.WriteLine("Done")
-                Console.Write("Getting Error Log ... ")
-                AddEntry(objZip, "error-log.csv", GetEventLog)
-                Console.WriteLine("Done")
-                Console.Write("Getting System Information ... ")
-                AddEntry(objZip, "index.txt", GetSystemInformation)
-                Console.WriteLine("Done")
-                Console.Write("Getting Network Information ... ")
-                AddEntry(objZip, "network.csv", GetNetworkData)
-                Console.WriteLine("Done")
-                Console.Write("Getting File Version Information ... ")
-                AddEntry(objZip, "version.csv", GetFileVersionData)
-                Console.WriteLine("Done")
-                Console.Write("Getting Database ... ")
-                ' The database file is copied while the service is stopped, and the service is
-                ' started again only after the zip is written.
-                objZip.CreateEntryFromFile(Path.Combine(DatabaseUtilities.GetDataDirectory, "micas-agent.sdf"), "micas-agent.sdf")
-                Console.WriteLine("Done")
-                If File.Exists("upgradelog.txt") Then
-                    Console.Write("Getting upgradelog.txt ... ")
-                    AddEntry(objZip, "upgradelog.txt", GetFile("upgradelog.txt"))
+                Using objZip As ZipArchive = ZipFile.Open(strPath, ZipArchiveMode.Create)
+                    Console.Write("Getting Device List ... ")
+                    ' Devices and the error log must be gathered before index.txt. GetDevices sets
+                    ' mintDeviceCount and GetEventLog sets mobjError, and GetSystemInformation reads
+                    ' both; moved after it, index.txt would show 0 devices and no error section.
+                    AddEntry(objZip, "devices.csv", GetDevices)
                     Console.WriteLine("Done")
-                End If
-                Console.Write("Getting RenlaNia.MICASAgent.exe.config ... ")
-                ' Unlike upgradelog.txt and settings.config, this file and web.config are not
-                ' checked for existence first; if one is missing, OpenRead throws and the
-                ' remaining steps are skipped. Relative paths resolve against the current
-                ' directory.
-                AddEntry(objZip, "RenlaNia.MICASAgent.exe.config", GetFile(Path.Combine("bin", "RenlaNia.MICASAgent.exe.config")))
-                Console.WriteLine("Done")
-                If File.Exists("settings.config") Then
-                    Console.Write("Getting settings.config ... ")
-                    AddEntry(objZip, "settings.config", GetFile("settings.config"))
+                    Console.Write("Getting Error Log ... ")
+                    AddEntry(objZip, "error-log.csv", GetEventLog)
                     Console.WriteLine("Done")
-                End If
-                Console.Write("Getting web.config ... ")
-                AddEntry(objZip, "web.config", GetFile("web.config"))
-                Console.WriteLine("Done")
-                Console.Write("Generating zip file [" & strPath & "] ... ")
-                ' The archive is complete on disk only after Dispose writes the central directory.
-                objZip.Dispose()
+                    Console.Write("Getting System Information ... ")
+                    AddEntry(objZip, "index.txt", GetSystemInformation)
+                    Console.WriteLine("Done")
+                    Console.Write("Getting Network Information ... ")
+                    AddEntry(objZip, "network.csv", GetNetworkData)
+                    Console.WriteLine("Done")
+                    Console.Write("Getting File Version Information ... ")
+                    AddEntry(objZip, "version.csv", GetFileVersionData)
+                    Console.WriteLine("Done")
+                    Console.Write("Getting Database ... ")
+                    ' The database file is copied while the service is stopped, and the service is
+                    ' started again only after the zip is written.
+                    objZip.CreateEntryFromFile(Path.Combine(DatabaseUtilities.GetDataDirectory, "micas-agent.sdf"), "micas-agent.sdf")
+                    Console.WriteLine("Done")
+                    If File.Exists("upgradelog.txt") Then
+                        Console.Write("Getting upgradelog.txt ... ")
+                        AddEntry(objZip, "upgradelog.txt", GetFile("upgradelog.txt"))
+                        Console.WriteLine("Done")
+                    End If
+                    Console.Write("Getting RenlaNia.MICASAgent.exe.config ... ")
+                    ' Unlike upgradelog.txt and settings.config, this file and web.config are not
+                    ' checked for existence first; if one is missing, OpenRead throws and the
+                    ' remaining steps are skipped. Relative paths resolve against the current
+                    ' directory.
+                    AddEntry(objZip, "RenlaNia.MICASAgent.exe.config", GetFile(Path.Combine("bin", "RenlaNia.MICASAgent.exe.config")))
+                    Console.WriteLine("Done")
+                    If File.Exists("settings.config") Then
+                        Console.Write("Getting settings.config ... ")
+                        AddEntry(objZip, "settings.config", GetFile("settings.config"))
+                        Console.WriteLine("Done")
+                    End If
+                    Console.Write("Getting web.config ... ")
+                    AddEntry(objZip, "web.config", GetFile("web.config"))
+                    Console.WriteLine("Done")
+                    Console.Write("Generating zip file [" & strPath & "] ... ")
+                    ' The archive is complete on disk only after Dispose writes the central directory.
+                    objZip.Dispose()
+                End Using
                 Console.WriteLine("Done")
                 ' AddEntry already closed these streams; closing a stream again has no effect.
                 For Each objStream As Stream In mobjStreams
@@ -102,6 +105,7 @@ Module Module1
                 Next
                 Console.WriteLine("")
                 Console.Write("Starting Sharp MICAS Agent Service ... ")
+                blnStopped = False
                 objService.Start()
                 Console.WriteLine("Done")
                 Console.WriteLine("")
@@ -113,6 +117,13 @@ Module Module1
 
         Catch ex As Exception
             Console.WriteLine(ex.ToString)
+            If blnStopped Then
+                Try
+                    objService.Start()
+                Catch exStart As Exception
+                    Console.WriteLine(exStart.ToString)
+                End Try
+            End If
         End Try
     End Sub
 
