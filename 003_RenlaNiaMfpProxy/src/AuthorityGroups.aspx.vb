@@ -71,17 +71,19 @@ Public Class AuthorityGroups
                 Dim chkIsAllowed As CheckBox = e.Item.FindControl("chkIsAllowed")
 
                 ' Blank when equal to the previous row's heading. For rows A, A, B the column
-                ' shows A, blank, B, so equal headings must be adjacent in ACLList. Each column
-                ' compares only with itself, so a repeated property is blanked even under a new
-                ' feature.
+                ' shows A, blank, B, so equal headings must be adjacent in ACLList. A new feature
+                ' or property starts its lower columns afresh, so their headings show again.
                 lblFeature.Text = IIf(objACL.GetFeatureDescription = mstrPreviousFeature, "", objACL.GetFeatureDescription).ToString
                 If lblFeature.Text <> String.Empty Then
                     mstrPreviousFeature = lblFeature.Text
+                    mstrPreviousProperty = ""
+                    mstrPreviousSubFeature = ""
                 End If
 
                 lblProperty.Text = IIf(objACL.GetPropertyDescription = mstrPreviousProperty, "", objACL.GetPropertyDescription).ToString
                 If lblProperty.Text <> String.Empty Then
                     mstrPreviousProperty = lblProperty.Text
+                    mstrPreviousSubFeature = ""
                 End If
 
                 lblSetting.Text = objACL.GetSettingDescription
@@ -186,7 +188,7 @@ Public Class AuthorityGroups
                 Dim lnkEditGroup As LinkButton = e.Item.FindControl("lnkEditGroup")
                 Dim lnkDeleteGroup As LinkButton = e.Item.FindControl("lnkDeleteGroup")
                 Dim ctlResultListItem As HtmlControls.HtmlTableRow = e.Item.FindControl("ctlResultListItem")
-                lblAuthorityGroupName.Text = objAuthorityGroup.Name
+                lblAuthorityGroupName.Text = Server.HtmlEncode(objAuthorityGroup.Name)
                 If e.Item.ItemIndex Mod 2 = 0 Then
                     ctlResultListItem.Attributes.Item("class") = "AlternatingRow"
                 End If
