@@ -147,6 +147,8 @@ Public Class DashboardTests
             ' Three quarters of the pie are the first value's.
             Assert.InRange(intSharp / (intSharp + intOEM), 0.7, 0.8)
         End Using
+        ' A client that sends no Accept-Language gets the graph too.
+        Assert.Equal(HttpStatusCode.OK, AgentTests.Request("http://127.0.0.1:8080/DashboardControls/Dashboard.RenderSimpleGraph.ashx?datatype=1&charttype=Pie&width=200&height=100&values=3,1").StatusCode)
     End Sub
 
     <Fact>

@@ -100,7 +100,7 @@ Namespace DashboardControls
 
         Function Localize(ByVal Key As String, ByVal DefaultValue As String) As String
             Dim Language As String = ""
-            If (HttpContext.Current.Request.UserLanguages.Length > 0) Then
+            If (HttpContext.Current.Request.UserLanguages IsNot Nothing AndAlso HttpContext.Current.Request.UserLanguages.Length > 0) Then
                 Language = HttpContext.Current.Request.UserLanguages(0)
             Else
                 Language = Globalization.CultureInfo.CurrentUICulture.Name
@@ -366,6 +366,7 @@ Namespace DashboardControls
 
                         bmp.Save(memoryStream, jpgCodec, jpgEncoderParams)
 
+                        bmp.Dispose()
                         bmp = Nothing
                         pngStream.Close()
                     Case "gif"
