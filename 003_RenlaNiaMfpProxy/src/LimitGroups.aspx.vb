@@ -177,7 +177,7 @@ Public Class LimitGroups
                 Dim lnkDeleteGroup As LinkButton = CType(e.Item.FindControl("lnkDeleteGroup"), LinkButton)
                 Dim ctlResultListItem As HtmlControls.HtmlTableRow = CType(e.Item.FindControl("ctlResultListItem"), HtmlControls.HtmlTableRow)
 
-                lblLimitGroupName.Text = objGroup.Name
+                lblLimitGroupName.Text = Server.HtmlEncode(objGroup.Name)
 
                 If e.Item.ItemIndex Mod 2 = 0 Then
                     ctlResultListItem.Attributes("class") = "AlternatingRow"

@@ -287,7 +287,7 @@ Public Class WebSiteTests
     Public Sub LimitGroupsAreCreatedWithLimitsPerJobTypeAndColourEditedAndDeleted()
         Using New RequireAuthentication(True)
             Dim objBrowser As Browser = SignIn(Admin)
-            Dim strName As String = "Limits " & mobjSite.Tag
+            Dim strName As String = "Limits & quotas " & mobjSite.Tag
             objBrowser.Get("LimitGroups.aspx")
             objBrowser.Post("cmdNewLimitGroup")
             ' One row per job type and colour, each type named once over its colours.
