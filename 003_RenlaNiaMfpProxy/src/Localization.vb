@@ -54,7 +54,7 @@ Public Class Localization
 			key += ".Text"
 		End If
 
-		Dim cacheKey As String = HttpContext.Current.Request.CurrentExecutionFilePath.Replace("/", "") & "." & language & ":" & key
+		Dim cacheKey As String = "Global." & language & ":" & key
 		Dim cachedValue As Object = Page.Cache.Get(cacheKey)
 		If Not (cachedValue Is Nothing) Then
 			localizationValue = cachedValue.ToString
@@ -70,7 +70,7 @@ Public Class Localization
 				Dim nodeValue As XmlNode = xmlElement.SelectSingleNode("value")
 				If Not (nodeValue Is Nothing) Then
 					' Cache.Add leaves an existing entry in place rather than replacing it.
-					Me.Page.Cache.Add(LocalResourceFile & "." & language & ":" & xmlElement.GetAttribute("name"), nodeValue.InnerText, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, System.Web.Caching.Cache.NoSlidingExpiration, System.Web.Caching.CacheItemPriority.Normal, Nothing)
+					Me.Page.Cache.Add("Global." & language & ":" & xmlElement.GetAttribute("name"), nodeValue.InnerText, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, System.Web.Caching.Cache.NoSlidingExpiration, System.Web.Caching.CacheItemPriority.Normal, Nothing)
 					If xmlElement.GetAttribute("name") = key Then
 						localizationValue = nodeValue.InnerText
 						found = True
@@ -120,7 +120,7 @@ Public Class Localization
 			key += ".Text"
 		End If
 
-		Dim cacheKey As String = HttpContext.Current.Request.CurrentExecutionFilePath.Replace("/", "") & "." & language & ":" & key
+		Dim cacheKey As String = LocalResourceFile & "." & language & ":" & key
 		Dim cachedValue As Object = Page.Cache.Get(cacheKey)
 		If Not (cachedValue Is Nothing) Then
 			localizationValue = cachedValue.ToString
@@ -132,7 +132,7 @@ Public Class Localization
 				Dim xmlElement As XmlElement = xmlNode
 				Dim nodeValue As XmlNode = xmlElement.SelectSingleNode("value")
 				If Not (nodeValue Is Nothing) Then
-					Me.Page.Cache.Add(HttpContext.Current.Request.CurrentExecutionFilePath.Replace("/", "") & "." & language & ":" & xmlElement.GetAttribute("name"), nodeValue.InnerText, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, System.Web.Caching.Cache.NoSlidingExpiration, System.Web.Caching.CacheItemPriority.Normal, Nothing)
+					Me.Page.Cache.Add(LocalResourceFile & "." & language & ":" & xmlElement.GetAttribute("name"), nodeValue.InnerText, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, System.Web.Caching.Cache.NoSlidingExpiration, System.Web.Caching.CacheItemPriority.Normal, Nothing)
 					If xmlElement.GetAttribute("name") = key Then
 						localizationValue = nodeValue.InnerText
 						found = True
