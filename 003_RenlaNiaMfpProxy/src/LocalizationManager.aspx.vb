@@ -137,7 +137,7 @@ Public Class LocalizationManager
         'Import csv to modify translation databases.
 
         Dim TemplateFile As String
-        Dim ResourceName As String = IO.Path.GetFileName(FullPath).Replace(".csv", "")
+        Dim ResourceName As String = IO.Path.GetFileNameWithoutExtension(FullPath)
         Dim ResourceParts As String() = ResourceName.Split(".")
         Dim Extension As String = IO.Path.GetExtension(FullPath).ToLower
         Select Case Extension
@@ -155,93 +155,97 @@ Public Class LocalizationManager
         Parser.TextFieldType = FileIO.FieldType.Delimited
         Parser.SetDelimiters(",")
         Parser.HasFieldsEnclosedInQuotes = True
+        Try
 
-        ' The name without ".csv" must have 3 to 5 dot-separated parts. The second-to-last part is
-        ' the language and is swapped for "en" to find the English template, e.g.
-        ' "Default.aspx.fr.resx" becomes "Default.aspx.en.resx".
-        If ResourceParts.Length = 3 Then
-            TemplateFile = ResourceParts(0) + ".en." + ResourceParts(2)
-        ElseIf ResourceParts.Length = 4 Then
-            TemplateFile = ResourceParts(0) + "." + ResourceParts(1) + ".en." + ResourceParts(3)
-        ElseIf ResourceParts.Length = 5 Then
-            TemplateFile = ResourceParts(0) + "." + ResourceParts(1) + "." + ResourceParts(2) + ".en." + ResourceParts(4)
-        Else
-            lblImport.Text = "Unrecognized resource: " + ResourceName
-            Exit Sub
-        End If
-
-        TemplateFile = System.IO.Path.Combine(HttpContext.Current.Server.MapPath("~\App_LocalResources"), TemplateFile)
-
-        ' Only files whose English template exists are imported. Others are reported and skipped.
-        If IO.File.Exists(TemplateFile) Then
-
-            If Not Parser Is Nothing Then
-
-                Dim xml As XmlDocument = New XmlDocument
-                ' An existing target file is merged into, so rows in the CSV replace matching
-                ' entries and other entries are kept.
-                If IO.File.Exists(TargetFile) Then
-                    xml.Load(TargetFile)
-                Else
-                    ' A new file copies the English template with all data entries removed,
-                    ' keeping its header entries.
-                    xml.Load(TemplateFile)
-                    For Each Node As XmlElement In xml.SelectNodes("//data")
-                        xml.SelectSingleNode("//root").RemoveChild(Node)
-                    Next
-                End If
-
-                Do While (Not done AndAlso Parser.EndOfData = False)
-                    MultiLine = False
-                    count = count + 1
-
-                    Dim Values As String() = Parser.ReadFields()
-                    ' Rows with fewer than two fields are skipped. Fields after the second are
-                    ' ignored.
-                    If Values.Length < 2 Then Continue Do
-                    Dim Name As String = Values(0)
-                    Dim Value As String = Values(1)
-                    ' A header row of "name,value" is skipped in any letter case.
-                    If Name.ToLower = "name" AndAlso Value.ToLower = "value" Then Continue Do
-
-                    Dim Node As XmlElement = Nothing
-                    ' Names are matched case-sensitively. When a name repeats, the last row wins.
-                    For Each Candidate As XmlElement In xml.SelectNodes("//data")
-                        If Candidate.GetAttribute("name") = Name Then
-                            Node = Candidate
-                            Exit For
-                        End If
-                    Next
-                    If Node Is Nothing Then
-                        Node = xml.CreateElement("data")
-                        Node.SetAttribute("name", Name)
-                        ' Keeps leading and trailing whitespace of the value when the resource is
-                        ' read.
-                        Node.SetAttribute("xml:space", "preserve")
-                        xml.SelectSingleNode("//root").AppendChild(Node)
-                    End If
-
-                    Dim ValueElement As XmlElement = Node.SelectSingleNode("value")
-                    If ValueElement Is Nothing Then
-                        ValueElement = xml.CreateElement("value")
-                        Node.AppendChild(ValueElement)
-                    End If
-
-                    ValueElement.InnerText = Value
-                Loop
-
-                xml.Save(TargetFile)
-
-                Parser.Close()
-
-                lblUploadMessage.Text = "Import Complete."
+            ' The name without ".csv" must have 3 to 5 dot-separated parts. The second-to-last part is
+            ' the language and is swapped for "en" to find the English template, e.g.
+            ' "Default.aspx.fr.resx" becomes "Default.aspx.en.resx".
+            If ResourceParts.Length = 3 Then
+                TemplateFile = ResourceParts(0) + ".en." + ResourceParts(2)
+            ElseIf ResourceParts.Length = 4 Then
+                TemplateFile = ResourceParts(0) + "." + ResourceParts(1) + ".en." + ResourceParts(3)
+            ElseIf ResourceParts.Length = 5 Then
+                TemplateFile = ResourceParts(0) + "." + ResourceParts(1) + "." + ResourceParts(2) + ".en." + ResourceParts(4)
+            Else
+                lblImport.Text = "Unrecognized resource: " + ResourceName
+                Exit Sub
             End If
 
-        Else
-            lblImport.Text = "Unrecognized resource: " + ResourceName
-            Exit Sub
-        End If
+            TemplateFile = System.IO.Path.Combine(HttpContext.Current.Server.MapPath("~\App_LocalResources"), TemplateFile)
 
+            ' Only files whose English template exists are imported. Others are reported and skipped.
+            If IO.File.Exists(TemplateFile) Then
+
+                If Not Parser Is Nothing Then
+
+                    Dim xml As XmlDocument = New XmlDocument
+                    ' An existing target file is merged into, so rows in the CSV replace matching
+                    ' entries and other entries are kept.
+                    If IO.File.Exists(TargetFile) Then
+                        xml.Load(TargetFile)
+                    Else
+                        ' A new file copies the English template with all data entries removed,
+                        ' keeping its header entries.
+                        xml.Load(TemplateFile)
+                        For Each Node As XmlElement In xml.SelectNodes("//data")
+                            xml.SelectSingleNode("//root").RemoveChild(Node)
+                        Next
+                    End If
+
+                    Do While (Not done AndAlso Parser.EndOfData = False)
+                        MultiLine = False
+                        count = count + 1
+
+                        Dim Values As String() = Parser.ReadFields()
+                        ' Rows with fewer than two fields are skipped. Fields after the second are
+                        ' ignored.
+                        If Values.Length < 2 Then Continue Do
+                        Dim Name As String = Values(0)
+                        Dim Value As String = Values(1)
+                        ' A header row of "name,value" is skipped in any letter case.
+                        If Name.ToLower = "name" AndAlso Value.ToLower = "value" Then Continue Do
+
+                        Dim Node As XmlElement = Nothing
+                        ' Names are matched case-sensitively. When a name repeats, the last row wins.
+                        For Each Candidate As XmlElement In xml.SelectNodes("//data")
+                            If Candidate.GetAttribute("name") = Name Then
+                                Node = Candidate
+                                Exit For
+                            End If
+                        Next
+                        If Node Is Nothing Then
+                            Node = xml.CreateElement("data")
+                            Node.SetAttribute("name", Name)
+                            ' Keeps leading and trailing whitespace of the value when the resource is
+                            ' read.
+                            Node.SetAttribute("xml:space", "preserve")
+                            xml.SelectSingleNode("//root").AppendChild(Node)
+                        End If
+
+                        Dim ValueElement As XmlElement = Node.SelectSingleNode("value")
+                        If ValueElement Is Nothing Then
+                            ValueElement = xml.CreateElement("value")
+                            Node.AppendChild(ValueElement)
+                        End If
+
+                        ValueElement.InnerText = Value
+                    Loop
+
+                    xml.Save(TargetFile)
+
+                    Parser.Close()
+
+                    lblUploadMessage.Text = "Import Complete."
+                End If
+
+            Else
+                lblImport.Text = "Unrecognized resource: " + ResourceName
+                Exit Sub
+            End If
+
+        Finally
+            Parser.Close()
+        End Try
 
     End Sub
 
