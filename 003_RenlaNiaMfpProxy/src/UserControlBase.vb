@@ -91,7 +91,7 @@ Public Class UserControlBase
     End Sub
 
     Public Overloads Sub Localize(ByVal Control As Literal, ByVal Key As String)
-        Me.Localization.Localize(Control)
+        Me.Localization.Localize(Control, Key)
     End Sub
 
 
