@@ -68,6 +68,7 @@ Public Class DeviceQueryEngine
         ' Clearing comes before the timer starts, so no tick or discovery can see entries from an
         ' earlier run.
         objSqlProvider.ClearDiscoveryQueue()
+        objSqlProvider.Dispose()
         objSqlProvider = Nothing
 
         If mobjTimer Is Nothing Then
@@ -77,13 +78,13 @@ Public Class DeviceQueryEngine
             mobjTimer.AutoReset = False
             mobjTimer.Interval = TIMER_INTERVAL
             AddHandler mobjTimer.Elapsed, AddressOf TimerElapsed
-            mobjTimer.Start()
         End If
+        mobjTimer.Start()
     End Sub
 
     Public Sub [Stop]()
-        ' ExecuteDiscovery reads this flag only while queueing work. Discovery actions already
-        ' queued still run.
+        ' TimerElapsed reads this flag before restarting the timer, and ExecuteDiscovery only
+        ' while queueing work. Discovery actions already queued still run.
         mblnIsStopping = True
         mobjTimer.Stop()
     End Sub
@@ -209,7 +210,9 @@ Public Class DeviceQueryEngine
 
         ' Restarted even after an exception, so one failed tick does not stop polling.
         mobjTimer.Interval = TIMER_INTERVAL
-        mobjTimer.Start()
+        If Not mblnIsStopping Then
+            mobjTimer.Start()
+        End If
 
     End Sub
 
@@ -232,6 +235,7 @@ Public Class DeviceQueryEngine
         If listUpdates.Count > 0 OrElse blnStartDiscovery Then
             Dim objSqlProvider As New SqlCeProvider()
             objHelperSettings = objSqlProvider.GetMfpHelperSettings()
+            objSqlProvider.Dispose()
             objSqlProvider = Nothing
 
             Dim objServices As New AgentServices()
@@ -305,6 +309,7 @@ Public Class DeviceQueryEngine
                     listUpdates.Add(objUpdate)
                 End If
             Next
+            objSqlProvider.Dispose()
             objSqlProvider = Nothing
 
             If listUpdates.Count > 0 Then
@@ -312,6 +317,7 @@ Public Class DeviceQueryEngine
                 Dim objResult As New TelemetryUpdate(MfpDevice.DeviceTypes.Printer)
                 objResult.Device.ID = Device.RenlaNiaRegistrationId
                 objResult.PrinterTelemetry.JobCounters = listUpdates
+                objServices.UpdateTelemetry(MfpHelperID, New List(Of TelemetryUpdate) From {objResult})
 
                 objServices = Nothing
             End If
@@ -329,32 +335,37 @@ Public Class DeviceQueryEngine
     End Sub
 
     Public Sub ExecuteDiscovery()
-        Dim objSqlProvider As New SqlCeProvider()
-        Dim objQueue As List(Of DiscoveryQueueItem) = objSqlProvider.ListDiscoveryQueue()
-        objSqlProvider = Nothing
+        Try
+            Dim objSqlProvider As New SqlCeProvider()
+            Dim objQueue As List(Of DiscoveryQueueItem) = objSqlProvider.ListDiscoveryQueue()
+            objSqlProvider.Dispose()
+            objSqlProvider = Nothing
 
-        Dim listWorkActions As New List(Of System.Action)
-        For Each objItem As DiscoveryQueueItem In objQueue
-            If mblnIsStopping Then
-                Exit For
+            Dim listWorkActions As New List(Of System.Action)
+            For Each objItem As DiscoveryQueueItem In objQueue
+                If mblnIsStopping Then
+                    Exit For
+                End If
+
+                If objItem.State = DiscoveryQueueItem.Status.Queued Then
+                    ' Each pending item gets its own worker. Items in other states are left as they
+                    ' are.
+                    Dim objAction As New System.Action(AddressOf (New ExecuteDiscoveryThread(objItem, AddressOf OnDeviceAddedLocal, AddressOf OnNoResponse)).Start)
+                    listWorkActions.Add(objAction)
+                End If
+
+            Next
+
+            Dim objParallelOptions As New ParallelOptions()
+            objParallelOptions.MaxDegreeOfParallelism = 20
+            System.Threading.Tasks.Parallel.Invoke(objParallelOptions, listWorkActions.ToArray())
+
+            If OsaController.IsAgentRegistered() Then
+                AutomaticUpdateController.ReportAgentSettings()
             End If
-
-            If objItem.State = DiscoveryQueueItem.Status.Queued Then
-                ' Each pending item gets its own worker. Items in other states are left as they
-                ' are.
-                Dim objAction As New System.Action(AddressOf (New ExecuteDiscoveryThread(objItem, AddressOf OnDeviceAddedLocal, AddressOf OnNoResponse)).Start)
-                listWorkActions.Add(objAction)
-            End If
-
-        Next
-
-        Dim objParallelOptions As New ParallelOptions()
-        objParallelOptions.MaxDegreeOfParallelism = 20
-        System.Threading.Tasks.Parallel.Invoke(objParallelOptions, listWorkActions.ToArray())
-
-        If OsaController.IsAgentRegistered() Then
-            AutomaticUpdateController.ReportAgentSettings()
-        End If
+        Catch ex As Exception
+            Globals.LogException(ex)
+        End Try
 
     End Sub
 
@@ -371,6 +382,7 @@ Public Class DeviceQueryEngine
         SyncLock GetType(DetectedDevice)
             Dim objSqlProvider As New SqlCeProvider()
             objSqlProvider.UpdateDiscoveryQueue(objItem)
+            objSqlProvider.Dispose()
             objSqlProvider = Nothing
 
         End SyncLock
@@ -389,6 +401,7 @@ Public Class DeviceQueryEngine
         SyncLock GetType(DetectedDevice)
             Dim objSqlProvider As New SqlCeProvider()
             objSqlProvider.UpdateDiscoveryQueue(objItem)
+            objSqlProvider.Dispose()
             objSqlProvider = Nothing
 
         End SyncLock
@@ -494,6 +507,7 @@ Public Class DeviceQueryEngine
                 Dim objSqlProvider As New SqlCeProvider()
                 objSqlProvider.ClearMfpDeviceNetworkAddress(ex.ExpectedDevice)
                 Dim objHelperSettings As MfpHelperSettings = objSqlProvider.GetMfpHelperSettings()
+                objSqlProvider.Dispose()
                 OnDeviceAdded(ex.DetectedDevice)
                 Globals.LogInformation(String.Format("Unexpected device {0}/{1} at {2}. Expected {3}/{4}.  Network address reset.", ex.DetectedDevice.Model, ex.DetectedDevice.Serial, ex.DetectedDevice.Address.ToString(), ex.ExpectedDevice.ModelName, ex.ExpectedDevice.SerialNumber))
                 objSqlProvider = Nothing
