@@ -54,6 +54,7 @@ Public Class FirmwareUpgrader
         Dim objFirmwareUpdates As List(Of FirmwareUpdate)
         Dim objFirmwareBuffer As IO.MemoryStream = Nothing
         Dim objFirmwareID As Guid
+        Dim strFirmwareFilename As String = Nothing
         Dim objDevice As MfpDevice
 
         objProvider = New SqlCeProvider
@@ -98,6 +99,7 @@ Public Class FirmwareUpgrader
                 If objDevice IsNot Nothing Then
                     If objFirmwareID <> Nothing AndAlso objFirmwareBuffer IsNot Nothing AndAlso objFirmwareID = objFirmwareUpdate.FirmwareID Then
                         'we already have the firmware downloaded
+                        objFirmwareUpdate.FirmwareFilename = strFirmwareFilename
                     Else
                         'download the firmware
                         Try
@@ -108,31 +110,33 @@ Public Class FirmwareUpgrader
                             End If
 
                             objFirmwareID = objFirmwareUpdate.FirmwareID
+                            strFirmwareFilename = objFirmwareUpdate.FirmwareFilename
                         Catch ex As Exception
                             Me.UpdateFirmwareUpdateStatus(objFirmwareUpdate, FirmwareUpdate.FirmwareUpdateStatus.Failed, "Error downloading firmware from RenlaNia: " & ex.Message)
                             LogException(ex, "Error downloading firmware from RenlaNia [" & objFirmwareUpdate.FirmwareID.ToString & "]")
                         End Try
+                    End If
 
 
-                        If objFirmwareUpdate.Status = FirmwareUpdate.FirmwareUpdateStatus.Downloading Then
-                            'send the firmware update
-                            Me.UpdateFirmwareUpdateStatus(objFirmwareUpdate, FirmwareUpdate.FirmwareUpdateStatus.SendingToMFP)
+                    If objFirmwareUpdate.Status = FirmwareUpdate.FirmwareUpdateStatus.Downloading OrElse objFirmwareUpdate.Status = FirmwareUpdate.FirmwareUpdateStatus.Scheduled Then
+                        'send the firmware update
+                        Me.UpdateFirmwareUpdateStatus(objFirmwareUpdate, FirmwareUpdate.FirmwareUpdateStatus.SendingToMFP)
 
-                            Try
+                        Try
 
-                                Me.TransmitFirmware(objDevice, objFirmwareUpdate, objFirmwareBuffer)
-                                If objFirmwareUpdate.ScheduledDateTime = Nothing Then
-                                    objFirmwareUpdate.ScheduledDateTime = Now
-                                End If
+                            If Not Me.TransmitFirmware(objDevice, objFirmwareUpdate, objFirmwareBuffer) Then
+                                Throw New ApplicationException(objFirmwareUpdate.StatusDescription)
+                            End If
+                            If objFirmwareUpdate.ScheduledDateTime = Nothing Then
+                                objFirmwareUpdate.ScheduledDateTime = Now
+                            End If
 
-                                Me.UpdateFirmwareUpdateStatus(objFirmwareUpdate, FirmwareUpdate.FirmwareUpdateStatus.Complete)
-                            Catch ex As Exception
-                                Me.UpdateFirmwareUpdateStatus(objFirmwareUpdate, FirmwareUpdate.FirmwareUpdateStatus.Failed, "Error transmitting firmware to MFP: " & ex.Message)
-                                LogException(ex, "Error transmitting firmware to MFP: [" & objFirmwareUpdate.ProductRegistrationID.ToString & "]. ")
+                            Me.UpdateFirmwareUpdateStatus(objFirmwareUpdate, FirmwareUpdate.FirmwareUpdateStatus.Complete)
+                        Catch ex As Exception
+                            Me.UpdateFirmwareUpdateStatus(objFirmwareUpdate, FirmwareUpdate.FirmwareUpdateStatus.Failed, "Error transmitting firmware to MFP: " & ex.Message)
+                            LogException(ex, "Error transmitting firmware to MFP: [" & objFirmwareUpdate.ProductRegistrationID.ToString & "]. ")
 
-                            End Try
-                        End If
-
+                        End Try
                     End If
 
                 End If
@@ -173,16 +177,18 @@ Public Class FirmwareUpgrader
 
         objFirmwareResponse = objFirmwareRequest.GetResponse()
 
-        If Me.IsZipFile(FirmwareUpdate) Then
+        Try
+            If Me.IsZipFile(FirmwareUpdate) Then
 
-            objBuffer = Me.UnzipSFU(FirmwareUpdate, objFirmwareResponse)
+                objBuffer = Me.UnzipSFU(FirmwareUpdate, objFirmwareResponse)
 
-        Else
-            objBuffer = Me.GetFullResponse(objFirmwareResponse)
+            Else
+                objBuffer = Me.GetFullResponse(objFirmwareResponse)
 
-        End If
-
-        objFirmwareResponse.Close()
+            End If
+        Finally
+            objFirmwareResponse.Close()
+        End Try
         objFirmwareRequest = Nothing
         DownloadFirmware = objBuffer
 
@@ -259,25 +265,32 @@ Public Class FirmwareUpgrader
 
         objFtpRequestStream = objFtpRequest.GetRequestStream()
 
-        FirmwareBuffer.Seek(0, IO.SeekOrigin.Begin)
+        Try
+            FirmwareBuffer.Seek(0, IO.SeekOrigin.Begin)
 
-        FirmwareBuffer.CopyTo(objFtpRequestStream)
-        objFtpRequestStream.Close()
+            FirmwareBuffer.CopyTo(objFtpRequestStream)
+        Finally
+            objFtpRequestStream.Close()
+        End Try
 
         objFtpResponse = objFtpRequest.GetResponse()
 
-        Select Case objFtpResponse.StatusCode
-            Case Net.FtpStatusCode.CommandOK, Net.FtpStatusCode.ClosingData
-                FirmwareUpdate.Status = FirmwareUpdate.FirmwareUpdateStatus.Complete
-                Return True
+        Try
+            Select Case objFtpResponse.StatusCode
+                Case Net.FtpStatusCode.CommandOK, Net.FtpStatusCode.ClosingData
+                    FirmwareUpdate.Status = FirmwareUpdate.FirmwareUpdateStatus.Complete
+                    Return True
 
-            Case Else
-                FirmwareUpdate.Status = FirmwareUpdate.FirmwareUpdateStatus.Failed
-                FirmwareUpdate.StatusDescription = "Error sending update to MFP: " & _
-                            objFtpResponse.StatusDescription & " [" & objFtpResponse.StatusCode & "]"
-                Return False
+                Case Else
+                    FirmwareUpdate.Status = FirmwareUpdate.FirmwareUpdateStatus.Failed
+                    FirmwareUpdate.StatusDescription = "Error sending update to MFP: " & _
+                                objFtpResponse.StatusDescription & " [" & objFtpResponse.StatusCode & "]"
+                    Return False
 
-        End Select
+            End Select
+        Finally
+            objFtpResponse.Close()
+        End Try
 
 
     End Function
@@ -435,15 +448,17 @@ Public Class DeviceDetectListener
             End If
 
         Catch ex As Net.Sockets.SocketException
-            If ex.ErrorCode = 10054 Then     'connection reset by peer
-                If Not mblnIsClosing Then
-                    Me.Restart()
-
+            If Not mblnIsClosing Then
+                If ex.ErrorCode <> 10054 Then     'connection reset by peer
+                    LogException(ex)
                 End If
+                Me.Restart()
+
             End If
         Catch ex As Exception
             If Not mblnIsClosing Then
                 LogException(ex)
+                Me.Restart()
             End If
         End Try
     End Sub
@@ -465,19 +480,26 @@ Public Class DeviceDetectListener
         objQuery = Nothing
 
         objClient = New UdpClient
+        objSocket = Nothing
 
-        objSocket = New System.Net.Sockets.Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
-        objSocket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.Socket, _
-                                  System.Net.Sockets.SocketOptionName.ReuseAddress, True)
-        objSocket.Bind(New System.Net.IPEndPoint(System.Net.IPAddress.Any, Port))
-        objClient.Client = objSocket
+        Try
+            objClient.Client.Close()
+            objSocket = New System.Net.Sockets.Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
+            objSocket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.Socket, _
+                                      System.Net.Sockets.SocketOptionName.ReuseAddress, True)
+            objSocket.Bind(New System.Net.IPEndPoint(System.Net.IPAddress.Any, Port))
+            objClient.Client = objSocket
 
-        objClient.MulticastLoopback = False
-        objClient.JoinMulticastGroup(System.Net.IPAddress.Parse(Address), 8)
+            objClient.MulticastLoopback = False
+            objClient.JoinMulticastGroup(System.Net.IPAddress.Parse(Address), 8)
 
-        intCount = objClient.Send(objData, objData.Length, Address, Port)
-
-        objClient.Close()
+            intCount = objClient.Send(objData, objData.Length, Address, Port)
+        Finally
+            objClient.Close()
+            If objSocket IsNot Nothing Then
+                objSocket.Close()
+            End If
+        End Try
 
 
     End Sub
