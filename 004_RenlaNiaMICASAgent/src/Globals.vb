@@ -9,15 +9,16 @@ Public Module Globals
     ''' and stack trace are dropped.
     ''' </summary>
     Public Sub LogException(ByVal Ex As Exception)
-        Dim Log As New System.Diagnostics.EventLog
-        ' Each call builds its own EventLog and writes under the EVENTLOG source name.
-        Log.Source = EVENTLOG
+        Using Log As New System.Diagnostics.EventLog
+            ' Each call builds its own EventLog and writes under the EVENTLOG source name.
+            Log.Source = EVENTLOG
 
-        If Ex.InnerException IsNot Nothing Then
-            Log.WriteEntry(Ex.InnerException.ToString, EventLogEntryType.Error)
-        Else
-            Log.WriteEntry(Ex.ToString, EventLogEntryType.Error)
-        End If
+            If Ex.InnerException IsNot Nothing Then
+                Log.WriteEntry(Ex.InnerException.ToString, EventLogEntryType.Error)
+            Else
+                Log.WriteEntry(Ex.ToString, EventLogEntryType.Error)
+            End If
+        End Using
     End Sub
 
     ''' <summary>
@@ -25,27 +26,30 @@ Public Module Globals
     ''' text.
     ''' </summary>
     Public Sub LogException(ByVal Ex As Exception, ByVal SupplementalInfo As String)
-        Dim Log As New System.Diagnostics.EventLog
-        Log.Source = EVENTLOG
+        Using Log As New System.Diagnostics.EventLog
+            Log.Source = EVENTLOG
 
-        If Ex.InnerException IsNot Nothing Then
-            Log.WriteEntry(Ex.InnerException.ToString & vbNewLine & SupplementalInfo, EventLogEntryType.Error)
-        Else
-            Log.WriteEntry(Ex.ToString & vbNewLine & SupplementalInfo, EventLogEntryType.Error)
-        End If
+            If Ex.InnerException IsNot Nothing Then
+                Log.WriteEntry(Ex.InnerException.ToString & vbNewLine & SupplementalInfo, EventLogEntryType.Error)
+            Else
+                Log.WriteEntry(Ex.ToString & vbNewLine & SupplementalInfo, EventLogEntryType.Error)
+            End If
+        End Using
     End Sub
 
     Public Sub LogInformation(ByVal Message As String)
-        Dim Log As New System.Diagnostics.EventLog
-        Log.Source = EVENTLOG
+        Using Log As New System.Diagnostics.EventLog
+            Log.Source = EVENTLOG
 
-        Log.WriteEntry(Message, EventLogEntryType.Information)
+            Log.WriteEntry(Message, EventLogEntryType.Information)
+        End Using
     End Sub
 
     Public Sub LogWarning(ByVal Message As String)
-        Dim Log As New System.Diagnostics.EventLog
-        Log.Source = EVENTLOG
+        Using Log As New System.Diagnostics.EventLog
+            Log.Source = EVENTLOG
 
-        Log.WriteEntry(Message, EventLogEntryType.Warning)
+            Log.WriteEntry(Message, EventLogEntryType.Warning)
+        End Using
     End Sub
 End Module
