@@ -151,12 +151,14 @@ Public Class HttpListenerController
             Me.mblnListening = False
             RaiseEvent Stopped(False, "ThreadAbort")
         Catch ex As HttpListenerException
-            ' For any other HttpListenerException message the thread ends with no log entry and no
-            ' Stopped event.
+            ' Any other HttpListenerException message is logged and raises Stopped without
+            ' requesting termination.
+            Globals.LogException(ex)
+            Me.mblnListening = False
             If ex.Message.ToLower.IndexOf("failed to listen on prefix") >= 0 Then
-                Globals.LogException(ex)
-                Me.mblnListening = False
                 RaiseEvent Stopped(True, "ListenerException")
+            Else
+                RaiseEvent Stopped(False, "ListenerException")
             End If
         Catch ex As Exception
             Globals.LogException(ex)
