@@ -37,6 +37,7 @@ Public Module Firewall
             Next
         Catch ex As Exception
             Console.WriteLine("Error while running : netsh advfirewall firewall delete rule name=""NOMAD" + ruleName + """")
+            Throw
         End Try
     End Sub
 End Module
