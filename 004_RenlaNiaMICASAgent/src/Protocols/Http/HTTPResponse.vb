@@ -136,6 +136,12 @@ Public Class HttpResponse
       Catch
         mintCloseConnection = ConnectionState.Close
       End Try
+    Else
+      mintCloseConnection = ConnectionState.Close
+      Try
+        mobjSocket.Shutdown(SocketShutdown.Send)
+      Catch
+      End Try
     End If
     ' This is set even when the poll fails or Send throws, so the headers are never attempted a
     ' second time.
