@@ -110,6 +110,7 @@ Friend Class HTTPServerWorker
           End If
         Loop
         Dim HttpArray() As String
+        Dim decoder As Decoder = System.Text.UTF8Encoding.UTF8.GetDecoder()
         ' Receive the rest of the request, if any
         Try
           ' The 500 here is microseconds, and reading stops as soon as no data is ready.
@@ -119,14 +120,19 @@ Friend Class HTTPServerWorker
             Array.Clear(buffer, 0, buffer.Length)
             Dim intLength As Integer = mobjSocket.Receive(buffer, If(mobjSocket.Available > buffer.Length, buffer.Length, mobjSocket.Available), SocketFlags.None)
             ' Append received information onto any bytes read earlier
-            strRequest &= New String(System.Text.UTF8Encoding.UTF8.GetChars(buffer, 0, intLength))
+            Dim chars(System.Text.UTF8Encoding.UTF8.GetMaxCharCount(buffer.Length) - 1) As Char
+            Dim intChars As Integer = decoder.GetChars(buffer, 0, intLength, chars, 0)
+            strRequest &= New String(chars, 0, intChars)
           End While
         Catch
         End Try
 
 
         ' No data before the timeout ends this worker without any reply.
-        If strRequest = "" Then Exit Do
+        If strRequest = "" Then
+          Close()
+          Exit Do
+        End If
 
         ' Abort immediately if there is no CRLF (must at least be in the request)
         If strRequest.IndexOf(vbCrLf) = -1 Then
@@ -208,12 +214,12 @@ Friend Class HTTPServerWorker
   End Sub
 
   ''' <summary>
-  ''' Replies over HTTP/1.0 with status 500 and "Connection: close", then always closes the socket,
+  ''' Replies over HTTP/1.0 with status 400 and "Connection: close", then always closes the socket,
   ''' so the reply ends at connection close.
   ''' </summary>
   Private Sub Abort()
     ' Send a bad request notice
-    Dim strBadRequest As String = "HTTP/1.0 500 Bad request" & vbNewLine _
+    Dim strBadRequest As String = "HTTP/1.0 400 Bad request" & vbNewLine _
         & "Content-Type: text/plain" & vbNewLine _
         & "Connection: close" & vbNewLine & vbNewLine _
         & "Bad Request."
