@@ -29,7 +29,7 @@ Public Class WebSocket
 
             strVersion = context.Request.Headers.Get("Sec-WebSocket-Version")
 
-            Dim strOrigin As String = context.Request.Headers.Get("Origin").ToLower()
+            Dim strOrigin As String = If(context.Request.Headers.Get("Origin"), String.Empty).ToLower()
 
             If strVersion = "13" Then 'RFC6455
 
@@ -62,6 +62,10 @@ Public Class WebSocket
                 Status = WebSocketStatus.Failed
 
             End If
+
+        Else
+
+            Status = WebSocketStatus.Failed
 
         End If
 
@@ -133,6 +137,8 @@ Public Class WebSocket
 
                             End While
 
+                        Else
+                            mblnClose = True
                         End If
                     End If
 
@@ -192,7 +198,9 @@ Public Class WebSocket
     Private Sub SendCloseFrame()
         Dim objFrame As New WebSocketFrame()
         objFrame.SetupCloseFrame()
-        Send(objFrame)
+        SyncLock (mobjSocket)
+            mobjSocket.Send(objFrame.Serialize())
+        End SyncLock
     End Sub
 
 End Class
