@@ -14,8 +14,14 @@ Public Class AutomaticUpdateController
     Private Const MINUTES_PER_6_HOURS = 360
 
     Private Shared mobjTimer As Timer
+    Private Shared mblnStopped As Boolean
+    Private Shared ReadOnly mobjTimerLock As New Object()
 
     Public Sub Start()
+        SyncLock mobjTimerLock
+            mblnStopped = False
+        End SyncLock
+
         If mobjTimer Is Nothing Then
             mobjTimer = New Timer()
             ' AutoReset is off, so the timer fires once and TimerElapsed restarts it when the
@@ -29,7 +35,10 @@ Public Class AutomaticUpdateController
     End Sub
 
     Public Sub [Stop]()
-        mobjTimer.Stop()
+        SyncLock mobjTimerLock
+            mblnStopped = True
+            mobjTimer.Stop()
+        End SyncLock
     End Sub
 
     Public ReadOnly Property Timer As Timer
@@ -47,9 +56,11 @@ Public Class AutomaticUpdateController
             LogException(ex)
         End Try
 
-        ' Restarted whatever the outcome, because AutoReset is off. An exception is only
-        ' logged and the schedule keeps running.
-        mobjTimer.Start()
+        ' Restarted whatever the outcome, unless Stop was called, because AutoReset is off.
+        ' An exception is only logged and the schedule keeps running.
+        SyncLock mobjTimerLock
+            If Not mblnStopped Then mobjTimer.Start()
+        End SyncLock
     End Sub
 
     Private Sub CheckAutomaticUpdateSettings()
