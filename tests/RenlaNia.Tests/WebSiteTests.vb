@@ -261,12 +261,12 @@ Public Class WebSiteTests
             Dim strName As String = "Group " & mobjSite.Tag
             objBrowser.Get("AuthorityGroups.aspx")
             objBrowser.Post("cmdNewAuthorityGroup")
-            Assert.Equal("common;;;;", objBrowser.Field("repACL$ctl01$ctlKey"))
+            Assert.Equal("common;;;billingcodechange;", objBrowser.Field("repACL$ctl01$ctlKey"))
             Dim strSecond As String = objBrowser.Field("repACL$ctl02$ctlKey")
             objBrowser.Post("lnkSaveGroup", Values("txtName", strName, "repACL$ctl01$chkIsAllowed", Nothing))
             Assert.Contains(strName, objBrowser.Texts("lblAuthorityGroupName"))
             Dim objSaved As AuthorityGroup = mobjProvider.GetAuthorityGroup(strName, True)
-            Assert.False(objSaved.ACLList("common;;;;").IsAllowed)
+            Assert.False(objSaved.ACLList("common;;;billingcodechange;").IsAllowed)
             Assert.True(objSaved.ACLList(strSecond).IsAllowed)
 
             objBrowser.Post(objBrowser.LinkIn(strName, "lnkEditGroup"))
@@ -274,7 +274,7 @@ Public Class WebSiteTests
             Assert.Equal({Nothing, "on"}, {objBrowser.Field("repACL$ctl01$chkIsAllowed"), objBrowser.Field("repACL$ctl02$chkIsAllowed")})
             objBrowser.Post("lnkSaveGroup", Values("txtName", strName & " edited", "repACL$ctl01$chkIsAllowed", "on", "repACL$ctl02$chkIsAllowed", Nothing))
             objSaved = mobjProvider.GetAuthorityGroup(strName & " edited", True)
-            Assert.True(objSaved.ACLList("common;;;;").IsAllowed)
+            Assert.True(objSaved.ACLList("common;;;billingcodechange;").IsAllowed)
             Assert.False(objSaved.ACLList(strSecond).IsAllowed)
 
             objBrowser.Post(objBrowser.LinkIn(strName & " edited", "lnkDeleteGroup"))

@@ -235,6 +235,8 @@ Namespace Data
             End If
 
             Select Case Me.MFPFeature
+                Case ACL.MFPFeatures.COMMON
+                    Return GetEnumName(Me.SubFeature, GetType(MFPSubFeatures_Common))
                 Case ACL.MFPFeatures.PRINT
                     Return GetEnumName(Me.SubFeature, GetType(MFPSubFeatures_Print))
                 Case ACL.MFPFeatures.COPY
@@ -331,7 +333,7 @@ Namespace Data
         ''' Returns the member name as declared. Case is dropped later by key.
         ''' </summary>
         Private Function GetEnumName(value As Integer, Type As Type) As String
-            Dim fi As FieldInfo = Type.GetField(Type.GetEnumName(value))
+            Dim fi As FieldInfo = If(Type.GetEnumName(value) Is Nothing, Nothing, Type.GetField(Type.GetEnumName(value)))
 
             If fi Is Nothing Then
                 Return Nothing
@@ -344,7 +346,7 @@ Namespace Data
         ''' MFPProperties.Finishing gives "Finishing".
         ''' </summary>
         Private Function GetEnumDescription(value As Integer, Type As Type) As String
-            Dim fi As FieldInfo = Type.GetField(Type.GetEnumName(value))
+            Dim fi As FieldInfo = If(Type.GetEnumName(value) Is Nothing, Nothing, Type.GetField(Type.GetEnumName(value)))
 
             If fi Is Nothing Then
                 Return Nothing
