@@ -27,7 +27,7 @@ Namespace Data
 
     Public ReadOnly Property IsClosed() As Boolean Implements System.Data.IDataReader.IsClosed
       Get
-        Return mobjStream IsNot Nothing
+        Return mblnIsClosed OrElse mobjStream Is Nothing
       End Get
     End Property
 
