@@ -85,12 +85,15 @@ Public MustInherit Class JobSettingsBase
         ' 20000 ms is 20 seconds per attempt, so about a minute at worst over three tries.
         objRequest.Timeout = 20000
         Dim objResponse As WebResponse = objRequest.GetResponse
-        mobjJobSettableElementsData.Load(objResponse.GetResponseStream)
-        ' The manager is rebuilt on the document's name table with the same prefix after each
-        ' load.
-        mobjNamespaceMgr = New XmlNamespaceManager(mobjJobSettableElementsData.NameTable)
-        mobjNamespaceMgr.AddNamespace("osa", "urn:schemas-sc-jp:mfp:osa-1-1")
-        objResponse.Close()
+        Try
+          mobjJobSettableElementsData.Load(objResponse.GetResponseStream)
+          ' The manager is rebuilt on the document's name table with the same prefix after each
+          ' load.
+          mobjNamespaceMgr = New XmlNamespaceManager(mobjJobSettableElementsData.NameTable)
+          mobjNamespaceMgr.AddNamespace("osa", "urn:schemas-sc-jp:mfp:osa-1-1")
+        Finally
+          objResponse.Close()
+        End Try
         objResponse = Nothing
         objRequest = Nothing
         Exit For
