@@ -341,33 +341,37 @@ Public Class MfpDevice
             If (mobjSimulatedDevices Is Nothing) Then
                 SyncLock GetType(MfpDevice)
                     If (mobjSimulatedDevices Is Nothing) Then
-                        mobjSimulatedDevices = New Dictionary(Of String, String)
+                        Dim objDevices As New Dictionary(Of String, String)
                         Dim strPath As String = Path.Combine(DatabaseUtilities.GetDataDirectory, "simulator.dat")
 
                         Try
                             If (File.Exists(strPath)) Then
 
                                 Dim objReader As StreamReader = File.OpenText(strPath)
-                                Dim strLine As String = objReader.ReadLine
+                                Try
+                                    Dim strLine As String = objReader.ReadLine
 
-                                ' Stops at the first empty line or at end of file, because
-                                ' ReadLine returns Nothing there and VB compares Nothing as equal
-                                ' to "". Each line is "address,walk file". The first entry for an
-                                ' address wins. A line without a comma throws, and the entries
-                                ' read before it are kept.
-                                Do Until (strLine = String.Empty)
-                                    If (Not (mobjSimulatedDevices.ContainsKey(strLine.Split(",")(0)))) Then
-                                        mobjSimulatedDevices.Add(strLine.Split(",")(0), strLine.Split(",")(1))
-                                    End If
-                                    strLine = objReader.ReadLine
-                                Loop
+                                    ' Stops at the first empty line or at end of file, because
+                                    ' ReadLine returns Nothing there and VB compares Nothing as equal
+                                    ' to "". Each line is "address,walk file". The first entry for an
+                                    ' address wins. A line without a comma throws, and the entries
+                                    ' read before it are kept.
+                                    Do Until (strLine = String.Empty)
+                                        If (Not (objDevices.ContainsKey(strLine.Split(",")(0)))) Then
+                                            objDevices.Add(strLine.Split(",")(0), strLine.Split(",")(1))
+                                        End If
+                                        strLine = objReader.ReadLine
+                                    Loop
 
-                                objReader.Close()
-                                objReader = Nothing
+                                Finally
+                                    objReader.Close()
+                                    objReader = Nothing
+                                End Try
                             End If
                         Catch ex As Exception
                             LogException(ex)
                         End Try
+                        mobjSimulatedDevices = objDevices
                     End If
                 End SyncLock
             End If
