@@ -44,14 +44,19 @@ Namespace Data
                     Else
                         Dim objFile As StreamReader = System.IO.File.OpenText(strFilename)
 
-                        Dim strLine As String = objFile.ReadLine
-                        Do While strLine IsNot Nothing
-                            AddLine(strLine)
+                        Try
+                            Dim strLine As String = objFile.ReadLine
+                            Do While strLine IsNot Nothing
+                                AddLine(strLine)
 
-                            strLine = objFile.ReadLine
-                        Loop
-
-                        objFile.Close()
+                                strLine = objFile.ReadLine
+                            Loop
+                        Catch
+                            mobjData = Nothing
+                            Throw
+                        Finally
+                            objFile.Close()
+                        End Try
                         objFile = Nothing
                     End If
                 End If
@@ -108,6 +113,8 @@ Namespace Data
             If OID = String.Empty AndAlso Data.Count > 0 Then
                 'request start's at the 0 record
                 objData = New OctetString(Data.Values(0))
+                objNextOID = Data.Keys(0)
+                bolFound = True
             Else
                 ' Returns the entry after the first key whose text starts with the requested OID.
                 ' This relies on the keys being sorted.
