@@ -49,7 +49,8 @@ Namespace Data
         SqlCeHelper.ExecuteNonQuery(Connection, strSql, New SqlCeParameter("@ID", objExisting.ID), New SqlCeParameter("@DeviceKey", DeviceSetting.DeviceKey), New SqlCeParameter("@JobType", DeviceSetting.JobType), New SqlCeParameter("@Name", DeviceSetting.Name), New SqlCeParameter("@Value", DeviceSetting.Value))
 
 
-        For Each item As DeviceSettingListItem In objExisting.ListItems
+        For Each item As DeviceSettingListItem In DeviceSetting.ListItems
+          item.SettingID = objExisting.ID
           SaveDeviceSettingListItem(item)
         Next
 
@@ -160,7 +161,7 @@ Namespace Data
         Dim strSql As String = _
         "UPDATE DeviceSettingListItem SET " & _
         "Value = @Value " & _
-          "WHERE SettingID = @SettingID"
+          "WHERE SettingID = @SettingID AND Value = @Value"
         SqlCeHelper.ExecuteNonQuery(Connection, strSql, New SqlCeParameter("@SettingID", SettingListItem.SettingID), New SqlCeParameter("@Value", SettingListItem.Value))
       End If
 
