@@ -64,10 +64,9 @@ Namespace Data
       Dim strSQL As String
       Dim objMfpHelperSettings As MfpHelperSettings
 
-      objMfpHelperSettings = GetMfpHelperSettings(Connection)
+      objMfpHelperSettings = ReadMfpHelperSettings(Connection)
 
-      ' Updates when a System row can be read; otherwise, including after a failed read, a row is
-      ' inserted.
+      ' Updates when a System row exists; otherwise a row is inserted. Read errors propagate.
       If objMfpHelperSettings IsNot Nothing Then
 
         ' There is no WHERE clause, so every System row is rewritten. The table is treated as
@@ -110,12 +109,16 @@ Namespace Data
         "WHERE TABLE_NAME = @TableName"
 
       objConnection = New SqlCeConnection(ConnectionString)
-      objConnection.Open()
+      Try
+        objConnection.Open()
 
-      intCount = Convert.ToInt32(SqlCeHelper.ExecuteScalar(objConnection, strSQL,
-        New SqlCeParameter("@TableName", TableName)))
+        intCount = Convert.ToInt32(SqlCeHelper.ExecuteScalar(objConnection, strSQL,
+          New SqlCeParameter("@TableName", TableName)))
 
-      objConnection.Close()
+        objConnection.Close()
+      Finally
+        objConnection.Dispose()
+      End Try
 
       If intCount > 0 Then
         Return True
@@ -154,6 +157,7 @@ Namespace Data
 
         Dim strConnectionString As String
         Dim objException As Exception = Nothing
+        Dim objConnection As SqlCeConnection
 
         If mobjConnection Is Nothing Then
 
@@ -163,24 +167,25 @@ Namespace Data
               If mobjConnection Is Nothing Then
 
                 strConnectionString = DatabaseUtilities.GetConnectionString()
-                mobjConnection = New SqlCeConnection(strConnectionString)
+                objConnection = New SqlCeConnection(strConnectionString)
 
                 ' On first use the database file is created by copying master.sdf from the master
                 ' data directory. An existing file is never overwritten, so data already stored
                 ' survives a restart.
-                If Not File.Exists(mobjConnection.Database) Then
-                  File.Copy(Path.Combine(DatabaseUtilities.GetMasterDataDirectory(), "master.sdf"), mobjConnection.Database)
+                If Not File.Exists(objConnection.Database) Then
+                  File.Copy(Path.Combine(DatabaseUtilities.GetMasterDataDirectory(), "master.sdf"), objConnection.Database)
                   ' Clears only the read-only bit and keeps all other attributes. For example,
                   ' ReadOnly plus Archive (&H21) And &HFFFFFFFE gives &H20, Archive alone. This
                   ' lets a copy of a read-only master file be written to.
-                  File.SetAttributes(mobjConnection.Database, File.GetAttributes(mobjConnection.Database) And &HFFFFFFFE)
+                  File.SetAttributes(objConnection.Database, File.GetAttributes(objConnection.Database) And &HFFFFFFFE)
                 End If
 
                 ' The version check runs before the connection is opened, after the file is known
                 ' to exist.
                 DatabaseUtilities.CheckDatabaseVersion()
 
-                mobjConnection.Open()
+                objConnection.Open()
+                mobjConnection = objConnection
 
               End If
 
@@ -285,7 +290,7 @@ Namespace Data
 
       Dim objAppSchema As AppSchema
 
-      objAppSchema = GetAppSchema(Connection, Name)
+      objAppSchema = ReadAppSchema(Connection, Name)
 
       If objAppSchema Is Nothing Then
 
@@ -308,7 +313,7 @@ Namespace Data
     End Function
 
     ''' <summary>
-    ''' Inserts when no schema with this name can be read, and otherwise updates it. The return
+    ''' Inserts when no schema with this name exists, and otherwise updates it. The return
     ''' value is the record as it was before the save, or Nothing when a new row was inserted.
     ''' Callers must not treat it as the saved state.
     ''' </summary>
@@ -317,7 +322,7 @@ Namespace Data
       Dim strSQL As String
       Dim objAppSchemaExisting As AppSchema
 
-      objAppSchemaExisting = GetAppSchema(Connection, AppSchema.Name)
+      objAppSchemaExisting = ReadAppSchema(Connection, AppSchema.Name)
 
       If objAppSchemaExisting Is Nothing Then
         strSQL = "INSERT INTO AppSchema  " &
@@ -378,13 +383,28 @@ Namespace Data
 
     End Function
 
+    Private Shared Function ReadMfpHelperSettings(ByVal Connection As SqlCeConnection) As MfpHelperSettings
+
+      Dim objDataReader As IDataReader
+      Dim objMfpHelperSettings As MfpHelperSettings = Nothing
+
+      objDataReader = SqlCeHelper.ExecuteReader(Connection, "SELECT * FROM System ")
+      If objDataReader.Read Then
+        objMfpHelperSettings = New MfpHelperSettings(objDataReader)
+      End If
+      objDataReader.Close()
+
+      Return objMfpHelperSettings
+
+    End Function
+
     ''' <summary>
     ''' The existence check decides between UPDATE and INSERT, so at most one row is added through
     ''' this path.
     ''' </summary>
     Public Sub SaveMfpHelperSettings(ByVal MfpHelperSettings As MfpHelperSettings)
 
-      If GetMfpHelperSettings() IsNot Nothing Then
+      If ReadMfpHelperSettings(Connection) IsNot Nothing Then
         UpdateMfpHelperSettings(MfpHelperSettings)
       Else
         AddMfpHelperSettings(MfpHelperSettings)
@@ -958,9 +978,9 @@ Namespace Data
 #Region " Protected Methods "
 
     ''' <summary>
-    ''' Errors are swallowed here and give Nothing, the same result as "not found". A failed read
-    ''' therefore sends SaveAppSchema down its insert path. This method is Shared so it can run on a
-    ''' connection passed in, without the instance connection.
+    ''' Errors are swallowed here and give Nothing, the same result as "not found". SaveAppSchema
+    ''' reads through ReadAppSchema instead, which lets errors propagate. This method is Shared so it
+    ''' can run on a connection passed in, without the instance connection.
     ''' </summary>
     Private Shared Function GetAppSchema(ByVal Connection As SqlCeConnection, ByVal Name As String) As AppSchema
 
@@ -980,6 +1000,22 @@ Namespace Data
       Catch ex As Exception
         objAppSchema = Nothing
       End Try
+
+      Return objAppSchema
+
+    End Function
+
+    Private Shared Function ReadAppSchema(ByVal Connection As SqlCeConnection, ByVal Name As String) As AppSchema
+
+      Dim objDataReader As IDataReader
+      Dim objAppSchema As AppSchema = Nothing
+
+      objDataReader = SqlCeHelper.ExecuteReader(Connection, "SELECT * FROM AppSchema WHERE Name = @Name",
+        New SqlCeParameter("@Name", Name))
+      If objDataReader.Read Then
+        objAppSchema = New AppSchema(objDataReader)
+      End If
+      objDataReader.Close()
 
       Return objAppSchema
 
