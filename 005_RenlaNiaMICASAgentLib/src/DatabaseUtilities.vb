@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Text.RegularExpressions
 Imports System.Web
 Imports System.Configuration
 Imports System.Data
@@ -74,16 +75,16 @@ Public Class DatabaseUtilities
     End Function
 
     Private Shared Sub RunDatabaseScripts(ByVal ConnectionString As String, ByVal LatestScriptVersion As Version)
-        ' Keyed by lower-cased file name, so scripts run in text order, not version order:
-        ' 1.10.0.sql comes before 1.9.0.sql.
-        Dim scripts As New SortedList(Of String, String)
+        ' Keyed by the version in the file name, so scripts run in version order:
+        ' 1.9.0.sql comes before 1.10.0.sql.
+        Dim scripts As New SortedList(Of Version, String)
         Dim scriptPath As String = GetScriptDirectory()
 
         If scriptPath <> String.Empty AndAlso ConnectionString <> String.Empty Then
             ' Every .sql file here must be named as a version, or the Version constructor
-            ' below throws.
+            ' throws.
             For Each scriptFile As String In Directory.GetFiles(scriptPath, "*.sql")
-                scripts.Add(Path.GetFileName(scriptFile).ToLower(), Path.GetFileName(scriptFile))
+                scripts.Add(New Version(Path.GetFileNameWithoutExtension(scriptFile).ToLower()), Path.GetFileName(scriptFile))
             Next
 
             Dim scriptIndex As Integer = 0
@@ -161,10 +162,10 @@ Public Class DatabaseUtilities
             con.Open()
             SqlCeHelper.SetCommandTimeout(240)
 
-            ' Batches are split on every occurrence of uppercase "GO", case-sensitive. Scripts
-            ' must not contain that text except as a separator.
-            For Each commandText In script.Trim().Split(New String() {"GO"}, StringSplitOptions.RemoveEmptyEntries)
-                SqlCeHelper.ExecuteNonQuery(con, commandText, Nothing)
+            ' Batches are split on uppercase "GO" standing as a whole word, case-sensitive.
+            ' Scripts must not contain that word except as a separator.
+            For Each commandText In Regex.Split(script.Trim(), "\bGO\b")
+                If commandText.Length > 0 Then SqlCeHelper.ExecuteNonQuery(con, commandText, Nothing)
             Next
 
             SqlCeHelper.SetCommandTimeout(-1)
@@ -242,12 +243,12 @@ Public Class DatabaseUtilities
     End Function
 
     Private Shared Sub RunDatabaseScriptsByAppSchema(ByVal ConnectionString As String, ByVal LatestScriptVersion As Version, ByVal AppSchemaName As String)
-        Dim scripts As New SortedList(Of String, String)
+        Dim scripts As New SortedList(Of Version, String)
         Dim scriptPath As String = GetScriptDirectory(AppSchemaName)
 
         If scriptPath <> String.Empty AndAlso ConnectionString <> String.Empty Then
             For Each scriptFile As String In Directory.GetFiles(scriptPath, "*.sql")
-                scripts.Add(Path.GetFileName(scriptFile).ToLower(), Path.GetFileName(scriptFile))
+                scripts.Add(New Version(Path.GetFileNameWithoutExtension(scriptFile).ToLower()), Path.GetFileName(scriptFile))
             Next
 
             Dim scriptIndex As Integer = 0
@@ -354,8 +355,9 @@ Public Class DeviceSNMPQueryList
     End Sub
 
     Public Function GetDeviceSNMPQuery(ByVal DeviceID As String) As SNMPQuery
-        If ContainsKey(DeviceID) Then
-            Return Item(DeviceID)
+        Dim query As SNMPQuery = Nothing
+        If TryGetValue(DeviceID, query) Then
+            Return query
 
         Else
             Return Nothing
