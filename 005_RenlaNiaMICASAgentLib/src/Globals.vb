@@ -151,6 +151,9 @@ Public Module Globals
         ' UriBuilder also accepts a host with no scheme, assuming http, before the scheme is
         ' replaced.
         Dim objUri As New UriBuilder(Url)
+        If objUri.Scheme = "http" AndAlso objUri.Port = 80 Then
+            objUri.Port = -1
+        End If
         objUri.Scheme = "https"
 
         Return objUri.ToString
@@ -159,57 +162,61 @@ Public Module Globals
 
 #Region "Logging"
     Public Sub LogException(ByVal Device As MfpDevice, ByVal Ex As Exception)
-        Dim objLog As New EventLog()
-        Dim strInfo As String = ""
+        Using objLog As New EventLog()
+            Dim strInfo As String = ""
 
-        If Device IsNot Nothing Then
-            ' When Device is given, its NetworkAddress must be set, because ToString on
-            ' Nothing throws.
-            strInfo = "Model: " & Device.ModelName & ", Serial: " & Device.SerialNumber & ", Network Address: " & Device.NetworkAddress.ToString & vbCrLf
-        End If
+            If Device IsNot Nothing Then
+                ' When Device is given, its NetworkAddress must be set, because ToString on
+                ' Nothing throws.
+                strInfo = "Model: " & Device.ModelName & ", Serial: " & Device.SerialNumber & ", Network Address: " & Device.NetworkAddress.ToString & vbCrLf
+            End If
 
-        ' The source must be set before WriteEntry. If it is not registered yet, WriteEntry
-        ' tries to register it, which needs administrative rights.
-        objLog.Source = EVENTLOG
+            ' The source must be set before WriteEntry. If it is not registered yet, WriteEntry
+            ' tries to register it, which needs administrative rights.
+            objLog.Source = EVENTLOG
 
-        ' Only the first inner exception is logged when one exists, so the outer message is
-        ' not written.
-        If Ex.InnerException IsNot Nothing Then
-            objLog.WriteEntry(strInfo & Ex.InnerException.ToString, EventLogEntryType.Error)
-        Else
-            objLog.WriteEntry(strInfo & Ex.ToString, EventLogEntryType.Error)
-        End If
+            ' Only the first inner exception is logged when one exists, so the outer message is
+            ' not written.
+            If Ex.InnerException IsNot Nothing Then
+                objLog.WriteEntry(strInfo & Ex.InnerException.ToString, EventLogEntryType.Error)
+            Else
+                objLog.WriteEntry(strInfo & Ex.ToString, EventLogEntryType.Error)
+            End If
+        End Using
     End Sub
 
     Public Sub LogException(ByVal Message As System.Net.Http.HttpRequestMessage, ByVal Ex As RenlaNia.MICASAgent.Lib.OData.ODataException)
-        Dim objLog As New EventLog()
-        Dim strInfo As String = ""
+        Using objLog As New EventLog()
+            Dim strInfo As String = ""
 
-        If Message IsNot Nothing Then
-            strInfo = "RequestUri: " & Message.RequestUri.ToString
-        End If
+            If Message IsNot Nothing Then
+                strInfo = "RequestUri: " & Message.RequestUri.ToString
+            End If
 
-        objLog.Source = EVENTLOG
+            objLog.Source = EVENTLOG
 
-        ' The status code is written as a number, for example "(404)". Ex must not be Nothing.
-        objLog.WriteEntry(Ex.ToString & "(" & CInt(Ex.StatusCode).ToString & "): " & strInfo, EventLogEntryType.Error)
+            ' The status code is written as a number, for example "(404)". Ex must not be Nothing.
+            objLog.WriteEntry(Ex.ToString & "(" & CInt(Ex.StatusCode).ToString & "): " & strInfo, EventLogEntryType.Error)
+        End Using
 
     End Sub
     Public Sub LogException(ByVal Ex As Exception)
-        Dim objLog As New EventLog()
-        objLog.Source = EVENTLOG
+        Using objLog As New EventLog()
+            objLog.Source = EVENTLOG
 
-        If Ex.InnerException IsNot Nothing Then
-            objLog.WriteEntry(Ex.InnerException.ToString, EventLogEntryType.Error)
-        Else
-            objLog.WriteEntry(Ex.ToString, EventLogEntryType.Error)
-        End If
+            If Ex.InnerException IsNot Nothing Then
+                objLog.WriteEntry(Ex.InnerException.ToString, EventLogEntryType.Error)
+            Else
+                objLog.WriteEntry(Ex.ToString, EventLogEntryType.Error)
+            End If
+        End Using
     End Sub
 
     Public Sub LogError(ByVal Message As String)
-        Dim objLog As New EventLog()
-        objLog.Source = EVENTLOG
-        objLog.WriteEntry(Message, EventLogEntryType.Error)
+        Using objLog As New EventLog()
+            objLog.Source = EVENTLOG
+            objLog.WriteEntry(Message, EventLogEntryType.Error)
+        End Using
     End Sub
     Public Sub LogInformation(ByVal Message As String)
     End Sub
@@ -339,9 +346,9 @@ Public Module Globals
                     objDevice.Location = ""
                 End If
 
-                ' Manufacturer must be set by this point, because ToLower on Nothing throws.
+                ' An unset manufacturer leaves the device third-party.
                 ' Only the one name compared here makes the device first-party.
-                objDevice.IsThirdParty = If(objDevice.Manufacturer.ToLower = "sharp", False, True)
+                objDevice.IsThirdParty = If(objDevice.Manufacturer IsNot Nothing AndAlso objDevice.Manufacturer.ToLower = "sharp", False, True)
 
                 objDevice.Address = Address
 
@@ -644,7 +651,7 @@ Public Module Globals
                         ' In Visual Basic, a Nothing string compares equal to String.Empty, so
                         ' an unset manufacturer also takes the Else path below.
                         If objData.Manufacturer <> String.Empty Then
-                            If objResult.Value.ToString.ToLower.IndexOf(objData.Manufacturer & " ") = 0 Then
+                            If objResult.Value.ToString.ToLower.IndexOf(objData.Manufacturer.ToLower & " ") = 0 Then
                                 objData.Model = Replace(objResult.Value.ToString, objData.Manufacturer & " ", "").Trim
                             ElseIf objResult.Value.ToString.ToLower.IndexOf(" ") < 0 Then
                                 'single word
@@ -1087,13 +1094,11 @@ Public Module Globals
     End Sub
 
     ''' <summary>
-    ''' The search text is treated as a regular expression, matched case-insensitively, and
-    ''' every occurrence is replaced, not only a leading one. Characters such as ".", "+" or "("
-    ''' in a model or manufacturer name change what is matched. An unbalanced "(" makes Regex
-    ''' throw ArgumentException.
+    ''' The search text is matched literally and case-insensitively, and every occurrence is
+    ''' replaced, not only a leading one.
     ''' </summary>
     Public Function Replace(ByVal Value As String, ByVal StringToReplace As String, ByVal ReplaceWith As String) As String
-        Return System.Text.RegularExpressions.Regex.Replace(Value, StringToReplace, ReplaceWith, RegexOptions.IgnoreCase)
+        Return System.Text.RegularExpressions.Regex.Replace(Value, System.Text.RegularExpressions.Regex.Escape(StringToReplace), ReplaceWith, RegexOptions.IgnoreCase)
     End Function
 
     ''' <summary>
@@ -1165,15 +1170,8 @@ Public Module Globals
             ' UnexpectedDeviceException is thrown. With no model, the method returns False.
             If (Device.ModelName = String.Empty OrElse (objDevice.Model IsNot Nothing AndAlso objDevice.Model.ToLower = Device.ModelName.ToLower)) AndAlso
                 (Device.SerialNumber = String.Empty OrElse strSerial.ToLower = Device.SerialNumber.ToLower) Then
-                objDevice.CopyTo(Device)
-
                 If objDevice.DeviceType = MfpDevice.DeviceTypes.Printer Then
-                    If Device.Name = String.Empty Then
-                        ' A printer with no name falls back to its network address.
-                        Device.Name = Device.NetworkAddress
-                    End If
-
-                    If objDevice.Manufacturer.ToLower = "sharp" Then
+                    If objDevice.Manufacturer IsNot Nothing AndAlso objDevice.Manufacturer.ToLower = "sharp" Then
                         objDevice.IsThirdParty = False
                     Else
                         objDevice.IsThirdParty = True
@@ -1181,6 +1179,15 @@ Public Module Globals
 
                     If objDevice.Location = "unknown" Then
                         objDevice.Location = ""
+                    End If
+                End If
+
+                objDevice.CopyTo(Device)
+
+                If objDevice.DeviceType = MfpDevice.DeviceTypes.Printer Then
+                    If Device.Name = String.Empty Then
+                        ' A printer with no name falls back to its network address.
+                        Device.Name = Device.NetworkAddress
                     End If
                 End If
             Else
