@@ -144,7 +144,7 @@ Public Class DashboardSummary
         If dblTotal = 0 Then
             Return "-"
         Else
-            Return (dblCount1 / dblTotal * 100).ToString("0.0") & "%"
+            Return (If(dblCount1 = Integer.MinValue, 0.0, dblCount1) / dblTotal * 100).ToString("0.0") & "%"
         End If
     End Function
 
