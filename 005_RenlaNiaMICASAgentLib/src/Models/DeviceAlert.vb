@@ -48,6 +48,7 @@ Public Class DeviceAlert : Inherits DeviceBase
         objTonerLevel.TonerType = Type
         objTonerLevel.TonerRemaining = TonerRemaining
         objTonerLevel.DateTime = TonerDate
+        If Me.LatestTonerLevelList Is Nothing Then Me.LatestTonerLevelList = New List(Of TonerLevel)
         Me.LatestTonerLevelList.Add(objTonerLevel)
     End Sub
 
