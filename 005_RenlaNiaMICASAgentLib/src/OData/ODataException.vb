@@ -21,7 +21,7 @@ Public Class ODataException
             Me.ResponseMessage.Content.Headers.ContentType.MediaType = "application/json" Then
             ' Reads the body synchronously, blocking until it has arrived.
             Dim ErrorResults As ODataError = JsonConvert.DeserializeObject(Of ODataError)(Me.ResponseMessage.Content.ReadAsStringAsync().Result)
-            Me.ErrorDetails = ErrorResults.Error
+            If ErrorResults IsNot Nothing Then Me.ErrorDetails = ErrorResults.Error
         End If
     End Sub
 
