@@ -152,13 +152,14 @@ Public Class ODataServiceClientBase
             ' The header value has the form "Bearer AccessKey:signature".
             Message.Headers.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", Me.AccessKey & ":" & RequestSigningHelper.GenerateSignature(Message, Me.SharedSecret))
         End If
-        Dim Client As New HttpClient(HandlerSettings)
-        Dim Response As HttpResponseMessage = Client.SendAsync(Message).Result
-        If Response.IsSuccessStatusCode Then
-            Return Response
-        Else
-            Throw New OData.ODataException(Response)
-        End If
+        Using Client As New HttpClient(HandlerSettings)
+            Dim Response As HttpResponseMessage = Client.SendAsync(Message).Result
+            If Response.IsSuccessStatusCode Then
+                Return Response
+            Else
+                Throw New OData.ODataException(Response)
+            End If
+        End Using
     End Function
 
     ''' <summary>
