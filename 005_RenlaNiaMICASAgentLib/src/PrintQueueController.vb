@@ -3,7 +3,9 @@ Imports RenlaNia.MICASAgent.Lib.Proxy.RenlaNia.EmailToPrint
 
 Public Class PrintQueueController
     Private Shared mobjTimer As Timers.Timer
+    Private Shared mblnStopRequested As Boolean
     Public Sub Start()
+        mblnStopRequested = False
         If mobjTimer Is Nothing Then
             mobjTimer = New Timers.Timer
 
@@ -23,6 +25,7 @@ Public Class PrintQueueController
     End Sub
 
     Public Sub [Stop]()
+        mblnStopRequested = True
         mobjTimer.Stop()
     End Sub
 
@@ -42,7 +45,11 @@ Public Class PrintQueueController
             With New Data.SqlCeProvider()
                 For Each objDevice In .ListMfpDevices(Data.MfpDevice.RegistrationStates.Registered)
                     If objDevice.AllowEmailToPrint Then
-                        CheckJobsInPrintQueue(objDevice)
+                        Try
+                            CheckJobsInPrintQueue(objDevice)
+                        Catch exDevice As Exception
+                            [Lib].Globals.LogException(exDevice)
+                        End Try
                     End If
                 Next
             End With
@@ -50,7 +57,9 @@ Public Class PrintQueueController
             [Lib].Globals.LogException(ex)
         End Try
 
-        mobjTimer.Start()
+        If Not mblnStopRequested Then
+            mobjTimer.Start()
+        End If
 
     End Sub
 
@@ -82,6 +91,7 @@ Public Class PrintQueueController
         objPrintQueue = New [Lib].Proxy.RenlaNia.EmailToPrint.PrintQueueServices([Lib].Globals.GetRenlaNiaServerUrlSetting())
 
         For Each objEmailToPrintMessage As [Lib].Proxy.RenlaNia.EmailToPrint.EmailToPrintMessage In objPrintQueue.ListPrintQueueByProductRegistrationId(objDevice.RenlaNiaRegistrationId)
+            Dim blnAttachmentFailed As Boolean = False
 
             For Each objAttachment As [Lib].Proxy.RenlaNia.EmailToPrint.EmailToPrintAttachment In objEmailToPrintMessage.Attachments
                 If IsAcceptedContentType(objAttachment.ContentType) Then
@@ -91,15 +101,19 @@ Public Class PrintQueueController
 
                     objOsaController = New OsaController()
                     If objOsaController.PrintPDFByFTP(strAttachmentUrl, objAttachment.FileName, objDevice) Then
-                        objEmailToPrintMessage.Status = PrintQueueController.EmailPrintStatus.EmailProcessedPrinted
+                        If Not blnAttachmentFailed Then
+                            objEmailToPrintMessage.Status = PrintQueueController.EmailPrintStatus.EmailProcessedPrinted
+                        End If
                         UpdatePrintStatus(objAttachment.ID, PrintStatus.Printed)
                     Else
+                        blnAttachmentFailed = True
                         objEmailToPrintMessage.Status = PrintQueueController.EmailPrintStatus.EmailPrintJobFailed
                         UpdatePrintStatus(objAttachment.ID, PrintStatus.InQueue)
                     End If
                     objOsaController = Nothing
 
                 Else
+                    blnAttachmentFailed = True
                     objEmailToPrintMessage.Status = PrintQueueController.EmailPrintStatus.EmailSaveAttachmentFailed
                     UpdatePrintStatus(objAttachment.ID, PrintStatus.InQueue)
                 End If
