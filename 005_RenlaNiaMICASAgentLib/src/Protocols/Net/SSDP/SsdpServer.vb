@@ -73,10 +73,11 @@ Namespace Protocols.Net.SSDP
         ''' <remarks></remarks>
         Public Sub Close()
             ' The flag keeps the receive callback from re-arming and Restart from reopening. The
-            ' socket itself is not closed here. Calling Close before StartSSDP throws because the
-            ' timer does not exist yet.
+            ' socket is closed as well, which ends the pending receive. Calling Close before
+            ' StartSSDP throws because the timer does not exist yet.
             mblnClosed = True
             mobjTimer.Stop()
+            mobjClient.Close()
         End Sub
 
         ''' <summary>
@@ -116,6 +117,7 @@ Namespace Protocols.Net.SSDP
             ' Only the IPv4 group is joined, so searches sent to the IPv6 group are not received
             ' here.
             mobjClient.JoinMulticastGroup(IPAddress.Parse(SSDP_MULTICAST_IPV4))
+            If Not (mobjTimer Is Nothing) Then mobjTimer.Dispose()
             mobjTimer = New Timers.Timer
             ' 30 * 60 * 1000 = 1,800,000 ms, a re-announcement every 30 minutes. That is half the
             ' 3600-second max-age, so control points refresh the entry before it expires.
@@ -240,7 +242,7 @@ Namespace Protocols.Net.SSDP
                 End If
 
                 ' The next receive is queued only after the current packet is handled. An
-                ' exception before this line ends the loop, except socket error 10054, which
+                ' exception before this line ends the loop, except a socket error, which
                 ' rebuilds the client through Restart.
                 If Not (mblnClosed) Then
                     us.UDPClient = udp
@@ -248,9 +250,10 @@ Namespace Protocols.Net.SSDP
                 End If
 
             Catch sockex As SocketException
-                If (sockex.ErrorCode = 10054) Then
-                    Restart()
+                If (sockex.ErrorCode <> 10054) Then
+                    LogException(sockex)
                 End If
+                Restart()
 
             Catch ex As Exception
                 LogException(ex)
@@ -264,6 +267,7 @@ Namespace Protocols.Net.SSDP
         ''' answered and announced by every instance.
         ''' </summary>
         Private Shared mobjDeviceList As ArrayList
+        Private Shared ReadOnly mobjDeviceListLock As New Object()
 
         ''' <summary>
         ''' Returns the device or nothing if device is not found
@@ -295,7 +299,9 @@ Namespace Protocols.Net.SSDP
 
             If sd Is Nothing Then Return
             NotifyDevice(sd, False)
-            mobjDeviceList.Remove(sd)
+            SyncLock mobjDeviceListLock
+                mobjDeviceList.Remove(sd)
+            End SyncLock
         End Sub
 
         ''' <summary>
@@ -305,13 +311,15 @@ Namespace Protocols.Net.SSDP
         ''' <remarks></remarks>
         Public Sub RegisterDevice(ByVal device As SsdpDevice)
 
-            If mobjDeviceList Is Nothing Then
-                mobjDeviceList = New ArrayList()
-            End If
+            SyncLock mobjDeviceListLock
+                If mobjDeviceList Is Nothing Then
+                    mobjDeviceList = New ArrayList()
+                End If
 
-            ' Duplicates are not checked. Adding the same device twice doubles its search
-            ' responses and announcements.
-            mobjDeviceList.Add(device)
+                ' Duplicates are not checked. Adding the same device twice doubles its search
+                ' responses and announcements.
+                mobjDeviceList.Add(device)
+            End SyncLock
             NotifyDevice(device, True)
         End Sub
 
@@ -321,12 +329,16 @@ Namespace Protocols.Net.SSDP
         ''' <remarks></remarks>
         Public Sub NotifyDevices()
             ' Runs from the timer's Elapsed handler on a pool thread as well as from direct calls.
-            If mobjDeviceList Is Nothing Then
-                Return
-            End If
+            Dim devices As Object()
+            SyncLock mobjDeviceListLock
+                If mobjDeviceList Is Nothing Then
+                    Return
+                End If
+                devices = mobjDeviceList.ToArray()
+            End SyncLock
 
 
-            For Each device As SsdpDevice In mobjDeviceList
+            For Each device As SsdpDevice In devices
                 NotifyDevice(device, True)
             Next
         End Sub
@@ -359,16 +371,18 @@ Namespace Protocols.Net.SSDP
 
                         ' Only NTS differs between alive and byebye, so a control point can pair
                         ' the byebye with the earlier announcement by USN.
+                        Dim ip As String = address.ToString()
+                        If address.AddressFamily = AddressFamily.InterNetworkV6 Then ip = "[" & ip & "]"
                         resp = "NOTIFY * HTTP/1.1" & vbCrLf & _
                         "HOST:" & SSDP_MULTICAST.ToString & ":1900" & vbCrLf & _
-                        "LOCATION:http://" & address.ToString() & ":8080/" & SSDP_SERVICEINFO_URL & "?svc=" & device.UDN.Replace("uuid:", "") & vbCrLf & _
+                        "LOCATION:http://" & ip & ":8080/" & SSDP_SERVICEINFO_URL & "?svc=" & device.UDN.Replace("uuid:", "") & vbCrLf & _
                         "SERVER:Contoso MICAS Agent Service/" & GetFrameworkVersion() & " " & "UPnP/1.1 " & device.Name & vbCrLf & _
                         "CACHE-CONTROL:max-age=3600" & vbCrLf & _
                         "NT:upnp:rootdevice" & vbCrLf & _
                         "NTS:ssdp:" & If(isAlive, "alive", "byebye") & vbCrLf & _
                         "BOOTID.UPNP.ORG:" & mintBootID.ToString() & vbCrLf & _
                         "CONFIGID.UPNP.ORG: 0" & vbCrLf & _
-                        "USN:" & device.UDN.ToString() & "::upnp:rootdevice" & vbCrLf
+                        "USN:" & device.UDN.ToString() & "::upnp:rootdevice" & vbCrLf & vbCrLf
 
                         buf = System.Text.Encoding.UTF8.GetBytes(resp)
                         ' Sent three times because UDP multicast gives no delivery guarantee. A
