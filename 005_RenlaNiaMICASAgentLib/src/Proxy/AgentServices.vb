@@ -128,9 +128,9 @@ Public Class AgentServices
         ' The request expands Dealership because the option is read from it below.
         Dim oMessage As HttpRequestMessage = CreateMessage(HttpMethod.Get, String.Format("Agents({0})?$expand=Dealership", AgentID))
         Dim oAgent As Agent = GetResult(Of Agent)(oMessage, ExceptionHandlingOptions.LogAndReturnEmpty)
-        ' When an agent comes back, its Dealership is read without a null check. When no agent
-        ' comes back, a default option is returned instead.
-        If oAgent IsNot Nothing Then Return oAgent.Dealership.SupplyNotificationOption
+        ' When an agent with a Dealership comes back, the dealership's option is returned. When no
+        ' agent or no Dealership comes back, a default option is returned instead.
+        If oAgent IsNot Nothing AndAlso oAgent.Dealership IsNot Nothing Then Return oAgent.Dealership.SupplyNotificationOption
         Return New SupplyNotificationOption
     End Function
 #End Region
