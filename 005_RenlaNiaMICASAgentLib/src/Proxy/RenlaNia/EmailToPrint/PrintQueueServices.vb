@@ -106,10 +106,12 @@ Namespace Proxy.RenlaNia.EmailToPrint
                 'Verification de la version requise pour ce WS
                 If Not objReturn.Headers("ws-version") Is Nothing Then
                     If (New System.Version(objReturn.Headers("ws-version")) < RequiredVersion) Then
+                        objReturn.Close()
                         Throw New ApplicationException("This application requires a new version of the web service " & _
                             "(required: " & RequiredVersion.ToString & ", installed version: " & objReturn.Headers("ws-version") & ").")
                     End If
                 Else
+                    objReturn.Close()
                     Throw New ApplicationException("This application requires a new version of the web service " & _
                         "(required: " & RequiredVersion.ToString & ", installed version: Unknown).")
                 End If
