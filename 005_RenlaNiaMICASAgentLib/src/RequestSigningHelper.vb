@@ -44,7 +44,7 @@ Public Class RequestSigningHelper
         ' - create a hash
         ' - return the hash as base64
 
-        Dim objKeyValues As New SortedDictionary(Of String, String)
+        Dim objKeyValues As New SortedDictionary(Of String, String)(StringComparer.Ordinal)
         Dim strCanonicalCustomHeader As String = ""
         Dim strHeaderValue As String
         Dim strHostName As String = ""
@@ -235,9 +235,9 @@ Public Class RequestSigningHelper
     ''' </summary>
     Private Shared Function HmacSha256Hash(ByVal Value As String, ByVal Secret As String) As String
         Dim binBody() As Byte = Encoding.UTF8.GetBytes(Value)
-        Dim hmac As New HMACSHA256(Encoding.ASCII.GetBytes(Secret))
-
-        Return System.Convert.ToBase64String(hmac.ComputeHash(binBody, 0, binBody.Length))
+        Using hmac As New HMACSHA256(Encoding.ASCII.GetBytes(Secret))
+            Return System.Convert.ToBase64String(hmac.ComputeHash(binBody, 0, binBody.Length))
+        End Using
     End Function
 
 End Class
