@@ -90,7 +90,7 @@ Public Class SubscriptionUtilities
     Public Shared Async Sub NotifySubscriber(ByVal Subscription As DeviceSubscription, ByVal Devices As List(Of DeviceInfo))
         Dim client As HttpClient
         Dim httpContent As HttpContent
-        Dim response As HttpResponseMessage
+        Dim response As HttpResponseMessage = Nothing
 
         client = New HttpClient
         client.DefaultRequestHeaders.Accept.Clear()
@@ -118,6 +118,10 @@ Public Class SubscriptionUtilities
             HandleBrokenSubscription(Subscription, Devices, httpex)
         Catch ex As Exception
             HandleBrokenSubscription(Subscription, Devices, ex)
+        Finally
+            If response IsNot Nothing Then response.Dispose()
+            httpContent.Dispose()
+            client.Dispose()
         End Try
 
     End Sub
