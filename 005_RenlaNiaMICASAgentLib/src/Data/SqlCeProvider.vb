@@ -360,6 +360,19 @@ Namespace Data
     ''' </summary>
     Protected Shared Function GetMfpHelperSettings(ByVal Connection As SqlCeConnection) As MfpHelperSettings
 
+      Try
+        Return ReadMfpHelperSettings(Connection)
+      Catch ex As Exception
+        Return Nothing
+      End Try
+
+    End Function
+
+    ''' <summary>
+    ''' Reads only the first System row, or gives Nothing for an empty table. Errors propagate.
+    ''' </summary>
+    Private Shared Function ReadMfpHelperSettings(ByVal Connection As SqlCeConnection) As MfpHelperSettings
+
       Dim strSQL As String
       Dim objDataReader As IDataReader
       Dim objMfpHelperSettings As MfpHelperSettings = Nothing
@@ -367,31 +380,12 @@ Namespace Data
       strSQL = "SELECT * " &
         "FROM System "
 
-      Try
-        objDataReader = SqlCeHelper.ExecuteReader(Connection, strSQL)
+      objDataReader = SqlCeHelper.ExecuteReader(Connection, strSQL)
 
-        If objDataReader.Read Then
-          objMfpHelperSettings = New MfpHelperSettings(objDataReader)
-        End If
-
-        objDataReader.Close()
-      Catch ex As Exception
-        objMfpHelperSettings = Nothing
-      End Try
-
-      Return objMfpHelperSettings
-
-    End Function
-
-    Private Shared Function ReadMfpHelperSettings(ByVal Connection As SqlCeConnection) As MfpHelperSettings
-
-      Dim objDataReader As IDataReader
-      Dim objMfpHelperSettings As MfpHelperSettings = Nothing
-
-      objDataReader = SqlCeHelper.ExecuteReader(Connection, "SELECT * FROM System ")
       If objDataReader.Read Then
         objMfpHelperSettings = New MfpHelperSettings(objDataReader)
       End If
+
       objDataReader.Close()
 
       Return objMfpHelperSettings
@@ -984,34 +978,27 @@ Namespace Data
     ''' </summary>
     Private Shared Function GetAppSchema(ByVal Connection As SqlCeConnection, ByVal Name As String) As AppSchema
 
+      Try
+        Return ReadAppSchema(Connection, Name)
+      Catch ex As Exception
+        Return Nothing
+      End Try
+
+    End Function
+
+    ''' <summary>
+    ''' Gives Nothing when no schema has this name. Errors propagate.
+    ''' </summary>
+    Private Shared Function ReadAppSchema(ByVal Connection As SqlCeConnection, ByVal Name As String) As AppSchema
+
       Dim strSQL As String
       Dim objDataReader As IDataReader
       Dim objAppSchema As AppSchema = Nothing
 
       strSQL = "SELECT * FROM AppSchema WHERE Name = @Name"
 
-      Try
-        objDataReader = SqlCeHelper.ExecuteReader(Connection, strSQL,
-         New SqlCeParameter("@Name", Name))
-        If objDataReader.Read Then
-          objAppSchema = New AppSchema(objDataReader)
-        End If
-        objDataReader.Close()
-      Catch ex As Exception
-        objAppSchema = Nothing
-      End Try
-
-      Return objAppSchema
-
-    End Function
-
-    Private Shared Function ReadAppSchema(ByVal Connection As SqlCeConnection, ByVal Name As String) As AppSchema
-
-      Dim objDataReader As IDataReader
-      Dim objAppSchema As AppSchema = Nothing
-
-      objDataReader = SqlCeHelper.ExecuteReader(Connection, "SELECT * FROM AppSchema WHERE Name = @Name",
-        New SqlCeParameter("@Name", Name))
+      objDataReader = SqlCeHelper.ExecuteReader(Connection, strSQL,
+       New SqlCeParameter("@Name", Name))
       If objDataReader.Read Then
         objAppSchema = New AppSchema(objDataReader)
       End If
