@@ -27,6 +27,24 @@ Public Class HttpListenerWrapper
 
         Return AuthenticationSchemes.Anonymous
     End Function
+    ''' <summary>
+    ''' While the agent's settings require authentication, a device-wide action starts only for a
+    ''' signed-in user with full control of the page it lands on.
+    ''' </summary>
+    Private Shared Function IsActionAllowed(ByVal Ctx As HttpListenerContext, ByVal ResourceIdentifier As String) As Boolean
+        Using objProvider As New Data.SqlCeProvider
+            Dim objSettings As Data.MfpHelperSettings = objProvider.GetMfpHelperSettings
+            If objSettings Is Nothing OrElse Not objSettings.RequireAuthentication Then Return True
+            Dim objCookie As Cookie = Ctx.Request.Cookies(FormsAuthentication.FormsCookieName)
+            If objCookie Is Nothing Then Return False
+            Try
+                Dim objTicket As FormsAuthenticationTicket = FormsAuthentication.Decrypt(objCookie.Value)
+                Return objTicket IsNot Nothing AndAlso Not objTicket.Expired AndAlso (objProvider.GetUserPermission(objTicket.Name, ResourceIdentifier) And Data.AuthorizationRolePermission.PermissionTypes.FullControl) <> 0
+            Catch ex As Exception
+                Return False
+            End Try
+        End Using
+    End Function
     Public Sub Configure(ByVal prefixes() As String, ByVal vdir As String, ByVal pdir As String)
         mstrVirtualDir = vdir
         mstrPhysicalDir = pdir
@@ -86,6 +104,9 @@ Public Class HttpListenerWrapper
             ElseIf Ctx.Request.Url.LocalPath.ToLower = "/completeregister.aspx" Then
                 RaiseEvent TriggerServerEvent(Me, New EventArgs, EventFlags.IsJustRegistered, False)
                 Ctx.Response.Redirect(GetPageURL(Ctx, "default.aspx"))
+                Ctx.Response.Close()
+            ElseIf {"/registerall.aspx", "/takecontrolall.aspx", "/checkdevices.aspx"}.Contains(Ctx.Request.Url.LocalPath.ToLower) AndAlso Not IsActionAllowed(Ctx, "devices.aspx") Then
+                Ctx.Response.Redirect(GetPageURL(Ctx, "login.aspx?ReturnUrl=" & HttpUtility.UrlEncode(Ctx.Request.Url.PathAndQuery)))
                 Ctx.Response.Close()
             ElseIf Ctx.Request.Url.LocalPath.ToLower = "/registerall.aspx" Then
                 RaiseEvent TriggerServerEvent(Me, New EventArgs, EventFlags.RegisterAll, False)

@@ -215,6 +215,11 @@ Public Class WebSiteTests
             Dim objViewer As Browser = SignIn(Viewer)
             objViewer.Get("Settings.aspx")
             Assert.Equal("/login.aspx?ReturnUrl=%2fSettings.aspx", objViewer.Location)
+            ' The device-wide actions, which the agent serves before the site, ask for full control too.
+            objViewer.Get("takecontrolall.aspx")
+            Assert.EndsWith("/login.aspx?ReturnUrl=%2ftakecontrolall.aspx", objViewer.Location)
+            objBrowser.Get("takecontrolall.aspx")
+            Assert.EndsWith("/devices.aspx?a=takecontrolall", objBrowser.Location)
         End Using
     End Sub
 

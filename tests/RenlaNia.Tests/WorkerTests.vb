@@ -75,7 +75,7 @@ Public NotInheritable Class WorkerFixture
         Next
     End Sub
 
-    Private Shared Function Zip(Name As String, Entry As String, Content As String) As String
+    Friend Shared Function Zip(Name As String, Entry As String, Content As String) As String
         Dim strZip As String = Path.Combine(Path.GetTempPath(), Name)
         Using objZip As New IO.Compression.ZipArchive(File.Create(strZip), IO.Compression.ZipArchiveMode.Create), objWriter As New StreamWriter(objZip.CreateEntry(Entry).Open())
             objWriter.Write(Content)
@@ -315,6 +315,13 @@ Public Class WorkerTests
         Dim objSettings As MfpHelperSettings = objProvider.GetMfpHelperSettings()
         WorkerFixture.SaveDevice("MX-M2651", "99990004", "127.0.0.13", MfpDevice.RegistrationStates.Detected)
         WorkerFixture.SaveDevice("MX-M3551", "99990005", "127.0.0.14", MfpDevice.RegistrationStates.HandledByOtherAgent)
+        ' While the settings require signing in, an anonymous request is sent to log in.
+        objProvider.UpdateSecuritySettings(True, objSettings.UseWindowsAuthentication)
+        Try
+            Assert.EndsWith("/login.aspx?ReturnUrl=%2fregisterall.aspx", AgentTests.Request("http://127.0.0.1:8080/registerall.aspx").Headers("Location"))
+        Finally
+            objProvider.UpdateSecuritySettings(objSettings.RequireAuthentication, objSettings.UseWindowsAuthentication)
+        End Try
         For Each strAction As String In {"registerall", "takecontrolall"}
             Assert.EndsWith("/devices.aspx?a=" & strAction, AgentTests.Request("http://127.0.0.1:8080/" & strAction & ".aspx").Headers("Location"))
         Next
