@@ -210,37 +210,58 @@ Public Class OsaEventManager
         Return "http://" & deviceinfo.network_address & strPort & "/"
     End Function
 
+    ''' <summary>
+    ''' The caches are shared by every request thread, so each access holds the list's lock. A get
+    ''' returns a copy, as each login sets the copy's permissions for its own group.
+    ''' </summary>
     Private Shared Property ACLCache(ByVal DeviceID As String) As ACL_TYPE
         Get
-            If mobjACL.ContainsKey(DeviceID) Then
-                Return mobjACL(DeviceID)
-            End If
-            Return Nothing
+            SyncLock mobjACL
+                If mobjACL.ContainsKey(DeviceID) Then
+                    Return CopyOf(mobjACL(DeviceID))
+                End If
+                Return Nothing
+            End SyncLock
         End Get
         Set(ByVal value As ACL_TYPE)
-            If mobjACL.ContainsKey(DeviceID) Then
-                mobjACL(DeviceID) = value
-            Else
-                mobjACL.Add(DeviceID, value)
-            End If
+            SyncLock mobjACL
+                If mobjACL.ContainsKey(DeviceID) Then
+                    mobjACL(DeviceID) = value
+                Else
+                    mobjACL.Add(DeviceID, value)
+                End If
+            End SyncLock
         End Set
     End Property
 
     Private Shared Property LCLCache(ByVal DeviceID As String) As LCL_TYPE
         Get
-            If mobjLCL.ContainsKey(DeviceID) Then
-                Return mobjLCL(DeviceID)
-            End If
-            Return Nothing
+            SyncLock mobjLCL
+                If mobjLCL.ContainsKey(DeviceID) Then
+                    Return CopyOf(mobjLCL(DeviceID))
+                End If
+                Return Nothing
+            End SyncLock
         End Get
         Set(ByVal value As LCL_TYPE)
-            If mobjLCL.ContainsKey(DeviceID) Then
-                mobjLCL(DeviceID) = value
-            Else
-                mobjLCL.Add(DeviceID, value)
-            End If
+            SyncLock mobjLCL
+                If mobjLCL.ContainsKey(DeviceID) Then
+                    mobjLCL(DeviceID) = value
+                Else
+                    mobjLCL.Add(DeviceID, value)
+                End If
+            End SyncLock
         End Set
     End Property
+
+    Private Shared Function CopyOf(Of T)(ByVal Value As T) As T
+        Dim objSerializer As New XmlSerializer(GetType(T))
+        Using objStream As New MemoryStream()
+            objSerializer.Serialize(objStream, Value)
+            objStream.Position = 0
+            Return CType(objSerializer.Deserialize(objStream), T)
+        End Using
+    End Function
 
     Private Function CreateEventOperations(ByVal objOperation As COMPLEX_DSC_TYPE) As COMPLEX_TYPE
         Dim objComplex As New COMPLEX_TYPE
@@ -423,39 +444,40 @@ Public Class OsaEventManager
         ' Print job
         If TypeOf (jobresults) Is JOB_RESULTS_PRINT_COMPLETED_TYPE Then
             Dim objJobResult As JOB_RESULTS_PRINT_COMPLETED_TYPE = DirectCast(jobresults, JOB_RESULTS_PRINT_COMPLETED_TYPE)
+            ' Each page count adds to the colour or the mono total of the job.
             For Each objPageCount In objJobResult.resources.pageCounts
                 strColorMode = GetPropertyValue(objPageCount.property, "ColorMode")
                 intCount = Integer.Parse(objPageCount.count)
+                jobColorType = -1
+
+                Select Case strColorMode
+                    Case "auto"
+                        jobColorType = Models.JobCounter.JobColorTypes.FullColor
+                    Case "fullcolor"
+                        jobColorType = Models.JobCounter.JobColorTypes.FullColor
+                    Case "triplecolor"
+                        jobColorType = Models.JobCounter.JobColorTypes.FullColor
+                    Case "dualcolor"
+                        jobColorType = Models.JobCounter.JobColorTypes.FullColor
+                    Case "singlecolor"
+                        jobColorType = Models.JobCounter.JobColorTypes.FullColor
+                    Case "monochrome"
+                        jobColorType = Models.JobCounter.JobColorTypes.Monochrome
+                    Case "grayscale"
+                        jobColorType = Models.JobCounter.JobColorTypes.Monochrome
+                End Select
+
+                If intCount > 0 Then
+                    Select Case jobColorType
+                        Case Models.JobCounter.JobColorTypes.FullColor
+                            JobLog.ColorCount += intCount
+                        Case Models.JobCounter.JobColorTypes.Monochrome
+                            JobLog.MonoCount += intCount
+                    End Select
+                End If
             Next
             objJobResult = Nothing
         End If
-
-        Select Case strColorMode
-            Case "auto"
-                jobColorType = Models.JobCounter.JobColorTypes.FullColor
-            Case "fullcolor"
-                jobColorType = Models.JobCounter.JobColorTypes.FullColor
-            Case "triplecolor"
-                jobColorType = Models.JobCounter.JobColorTypes.FullColor
-            Case "dualcolor"
-                jobColorType = Models.JobCounter.JobColorTypes.FullColor
-            Case "singlecolor"
-                jobColorType = Models.JobCounter.JobColorTypes.FullColor
-            Case "monochrome"
-                jobColorType = Models.JobCounter.JobColorTypes.Monochrome
-            Case "grayscale"
-                jobColorType = Models.JobCounter.JobColorTypes.Monochrome
-        End Select
-
-        If intCount > 0 Then
-            Select Case jobColorType
-                Case Models.JobCounter.JobColorTypes.FullColor
-                    JobLog.ColorCount = intCount
-                Case Models.JobCounter.JobColorTypes.Monochrome
-                    JobLog.MonoCount = intCount
-            End Select
-        End If
-
 
     End Sub
 

@@ -228,9 +228,11 @@ Public Class EventServiceTests
         Dim arrOperations() As COMPLEX_DSC_TYPE = {New COMPLEX_DSC_TYPE With {.sysname = "JOBRESULTS", .property = {New PROPERTY_DSC_TYPE With {.sysname = "interval"}}}}
         Dim arrAnswer() As COMPLEX_TYPE = mobjFixture.Device().ActNotifyJobResults(mobjFixture.Info(), arrOperations, {New JOB_RESULTS_PRINT_COMPLETED_TYPE With {.jobId = "JB9" & mobjFixture.Tag,
             .jobMode = "print", .timestamp = {New TDSTAMP_TYPE With {.mark = E_TDSTAMP_MARK_TYPE.JobEnd, .Value = Now}}, .userInfo = objUser, .properties = {Prop("JobLogId", "2")},
-            .resources = New RESOURCE_LIST_PRINT_COMPLETED_TYPE With {.pageCounts = {}}}}, False, "1", "1.0", "2.1", objScreen)
+            .resources = New RESOURCE_LIST_PRINT_COMPLETED_TYPE With {.pageCounts = {New PAGE_COUNT_TYPE With {.count = "4", .property = {Prop("ColorMode", "fullcolor")}},
+                New PAGE_COUNT_TYPE With {.count = "2", .property = {Prop("ColorMode", "monochrome")}}}}}}, False, "1", "1.0", "2.1", objScreen)
         Assert.Equal("1", Value(arrAnswer.Single().property, "interval"))
-        Assert.Contains(New SqlCeProvider().ListJobLog("Sharp", "MX-" & mobjFixture.Tag, "S" & mobjFixture.Tag, False).Values, Function(j) j.JobID = "9" & mobjFixture.Tag AndAlso j.LoginName = "bob")
+        ' Both page counts of the job are logged.
+        Assert.Contains(New SqlCeProvider().ListJobLog("Sharp", "MX-" & mobjFixture.Tag, "S" & mobjFixture.Tag, False).Values, Function(j) j.JobID = "9" & mobjFixture.Tag AndAlso j.LoginName = "bob" AndAlso j.ColorCount = 4 AndAlso j.MonoCount = 2)
 
         Dim arrSet() As AUTH_EXTENSION_TYPE = Nothing
         Assert.Equal("undelivered", Value(mobjFixture.Device().ActAlive(mobjFixture.Info(), {New COMPLEX_DSC_TYPE With {.sysname = "JOBRESULTS", .property = {New PROPERTY_DSC_TYPE With {.sysname = "reqType"}}}},
