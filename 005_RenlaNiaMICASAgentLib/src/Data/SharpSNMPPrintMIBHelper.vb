@@ -25,7 +25,7 @@ Public Class SharpSNMPPrintMIBHelper
     Public Const SUPPLIES_LEVEL_OID As String = SUPPLIES_ENTRY_OID & ".9"
 
     Public Const SUPPLIES_TYPE_TONER_VALUE As String = "3"
-    Public Const SUPPLIES_TYPE_INK_VALUE As String = "6"
+    Public Const SUPPLIES_TYPE_INK_VALUE As String = "5"
     Public Const SUPPLIES_TYPE_INKCARTRIDGE_VALUE As String = "6"
     Public Const SUPPLIES_TYPE_TONERCARTRIDGE_VALUE As String = "21"
 
@@ -106,7 +106,7 @@ Public Class SharpSNMPPrintMIBHelper
         If strIndexSuffix = String.Empty Then
             Return String.Empty
         Else
-            Return SHARP_HOST_COUNTER_BASE & strIndexSuffix
+            Return SHARP_HOST_COUNTER_VALUE & strIndexSuffix
         End If
     End Function
 
@@ -115,8 +115,7 @@ Public Class SharpSNMPPrintMIBHelper
 
         For Each kvpOID As KeyValuePair(Of Oid, AsnType) In GetResultSubset(Results, SUPPLIES_TYPE_OID, "")
             Select Case kvpOID.Value.ToString
-                ' Ink and ink cartridge share the value 6, so listing the ink value covers both.
-                Case SUPPLIES_TYPE_TONER_VALUE, SUPPLIES_TYPE_INK_VALUE, SUPPLIES_TYPE_TONERCARTRIDGE_VALUE
+                Case SUPPLIES_TYPE_TONER_VALUE, SUPPLIES_TYPE_INK_VALUE, SUPPLIES_TYPE_INKCARTRIDGE_VALUE, SUPPLIES_TYPE_TONERCARTRIDGE_VALUE
                     'We have our Index
                     lstIndexes.Add(kvpOID.Key.ToString.Replace(SUPPLIES_TYPE_OID, ""))
                 Case Else
