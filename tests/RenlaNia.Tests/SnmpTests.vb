@@ -116,11 +116,15 @@ Public Class SnmpTests
         Assert.Contains(objTelemetry.JobCounters, Function(c) c.JobColorTypeIndex = JobCounter.JobColorTypes.FullColor AndAlso c.JobCounterTypeIndex = JobCounter.JobCounterTypes.Print AndAlso c.Count = 41207)
         Assert.Contains(objTelemetry.TonerLevels, Function(t) t.TonerType = TonerLevel.TonerTypes.Black AndAlso t.TonerRemaining = 72)
         Assert.Contains(objTelemetry.TonerLevels, Function(t) t.TonerType = TonerLevel.TonerTypes.Magenta AndAlso t.TonerLow)
+        ' A toner row without a unit gives no reading, rather than an empty toner.
+        Assert.DoesNotContain(objTelemetry.TonerLevels, Function(t) t.TonerRemaining = 0)
         Assert.NotEmpty(objTelemetry.SupplyLevels)
         Dim objAlert As SNMPAlert = objTelemetry.Alerts.Single(Function(a) a.AlertCode = SNMPAlert.AlertCodes.MarkerTonerAlmostEmpty)
         Assert.Equal(SNMPAlert.SeverityLevels.Warning, objAlert.SeverityLevel)
         Assert.Equal(SNMPAlert.SubUnitTypes.MarkerSupplies, objAlert.SubUnitType)
         Assert.Contains(objTelemetry.Alerts, Function(a) a.AlertCode = SNMPAlert.AlertCodes.InputMediaSupplyEmpty)
+        ' A console alert shows the console display buffer row that its group index names.
+        Assert.Equal("Magenta toner low.", objTelemetry.Alerts.Single(Function(a) a.SubUnitType = SNMPAlert.SubUnitTypes.ConsoleDisplayBuffer).Description)
     End Sub
 
     <Fact>

@@ -704,7 +704,7 @@ Namespace SNMP
             Dim objTonerLevel As Models.TonerLevel
             Dim objReturn As List(Of Models.TonerLevel) = New List(Of Models.TonerLevel)
             ' The flag starts False and turns True only once some toner row has a non-negative
-            ' level. Callers can then tell an empty list, or a list of flagged-only rows, from
+            ' level in a known unit. Callers can then tell an empty list, or a list of flagged-only rows, from
             ' real readings.
             blnReadingsValid = False
 
@@ -734,6 +734,8 @@ Namespace SNMP
                     End If
                     If Not strMaxCapacity = String.Empty Then
                         intMaxCapacity = Convert.ToInt32(strMaxCapacity)
+                    Else
+                        intMaxCapacity = 0
                     End If
                     If Not strClassType = String.Empty AndAlso Not strLevel = String.Empty Then
                         objTonerLevel = New Models.TonerLevel
@@ -760,8 +762,11 @@ Namespace SNMP
                                     Else
                                         objTonerLevel.TonerRemaining = intLevel
                                     End If
+                                Else
+                                    ' A unit of 2 or less gives no reading, so the row is dropped.
+                                    objTonerLevel = Nothing
                                 End If
-                                blnReadingsValid = True
+                                blnReadingsValid = blnReadingsValid OrElse objTonerLevel IsNot Nothing
                             Else
                                 ' Negative levels other than -3 drop the row.
                                 objTonerLevel = Nothing
@@ -815,7 +820,7 @@ Namespace SNMP
                     ' Console display buffer alerts take their text from the console display table
                     ' instead of the alert description column.
                     Dim objNodeList As Dictionary(Of Oid, AsnType) = SNMPWrapper.List("1.3.6.1.2.1.43.16.5")
-                    strConsoleDisplayBuffer = SNMPHelper.GetResultValueByOID(objNodeList, "1.3.6.1.2.1.43.16.5.1.2", ".1." & Index, True)
+                    strConsoleDisplayBuffer = SNMPHelper.GetResultValueByOID(objNodeList, "1.3.6.1.2.1.43.16.5.1.2", ".1." & strSubUnitSubType, True)
                 Else
                     ' For every other sub-unit type, the alert's own description column becomes
                     ' the description.
