@@ -207,7 +207,7 @@ Public Class SkywellUtilities
 		objSqlProvider = Nothing
 
 		If Device.NetworkAddress.StartsWith("ftp://") = True Then
-			Return Device.NetworkAddress & ":" & objSettings.FtpPort.ToString & "/datalog"
+			Return Device.NetworkAddress & ":" & objSettings.FtpPort.ToString & "/datalog/"
 		Else
 			Return "ftp://" & Device.NetworkAddress & ":" & objSettings.FtpPort.ToString & "/datalog/"
 		End If
@@ -401,11 +401,11 @@ Public Class SkywellUtilities
 					LogException(ex)
 				End Try
 			End While
-			Response.Close()
-			objDataReader.Close()
 			ReadingHistoryList.AddRange(SummarizeReadings(readingDictionary))
 			EventList.AddRange(lstNewEvents)
 		End If
+		Response.Close()
+		objDataReader.Close()
 	End Sub
 
 	Public Sub CheckEvent(ByVal EventDateTime As DateTime, ByVal EventType As SkywellEvent.SkywellEventTypes, ByVal Input As DelimitedDataReader, ByVal CurrentStatus As Dictionary(Of SkywellEvent.SkywellEventTypes, Boolean), ByVal EventDictionary As List(Of SkywellEvent))
