@@ -181,7 +181,7 @@ namespace Torvalix.BusinessObjects
                         {
                             job.NotifyEnd();
                         }
-                        else
+                        else if (promptUrl != null)
                         {
                             string statusScreenUrl = string.Format("{0}?jobid={1}", promptUrl, scancompleteinfo.JobInfo.JobId);
                             job.Device.ShowStatusScreen(statusScreenUrl, scancompleteinfo.DeviceInfo.OsaSession.UISessionId);
