@@ -240,6 +240,18 @@ Module Upgrade
             LogMessage(strTargetFolder, ex.Message)
             LogMessage(strTargetFolder, "Upgrade Failed.")
         End Try
+        ' A failure after the agent was stopped hands its port back and starts it again.
+        If mobjController IsNot Nothing AndAlso Status.CurrentState < StatusData.StatusStates.StartingMICASAgent Then
+            Try
+                StopHttpListener()
+                mobjIPCService.Stop()
+                LogMessage(strTargetFolder, "Starting Agent Service...", 0, True)
+                StartAgentService()
+                FinishMessage(strTargetFolder, "OK")
+            Catch ex As Exception
+                LogMessage(strTargetFolder, ex.Message)
+            End Try
+        End If
         ' This runs on every path, including failure, so every run leaves an archived copy.
         Try
             ArchiveLogFile(GetLogFileName(strTargetFolder), Path.Combine(strTargetFolder, LOG_FOLDER))

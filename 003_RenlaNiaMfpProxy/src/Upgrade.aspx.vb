@@ -669,6 +669,13 @@ Partial Public Class Upgrade
             Return False
 
         Catch ex As Exception
+            ' Any other failure is shown in the same dialog, and the status is reset as well.
+            lblErrorMessage.Text = Server.HtmlEncode(ex.Message)
+            Page.ClientScript.RegisterStartupScript(GetType(Upgrade), "displaymanualdialogerror", ClientID & "_DisplayManualDialogError('#" & pnlManualUpdate.ClientID & "');", True)
+            Dim objIPCServices As New IPCServiceProxy()
+            objIPCServices.Service().SetCurrentState(0, Data.StatusData.StatusStates.NotUpgrading)
+            objIPCServices = Nothing
+            pnlProgressBar.Visible = False
             Return False
         End Try
 

@@ -49,6 +49,14 @@ Public Class UpdateTests
     Public Sub CheckUpgradeInstallsTheNewerPackageThroughTheUpgrader()
         Dim strCopied As String = Path.Combine(AgentFixture.Root, "bin", "upgrade-test.txt")
         Try
+            ' A file that can't be copied (a link to itself stands in its place) fails the upgrade, and the agent is started again.
+            Process.Start("ln", "-s upgrade-test.txt """ & strCopied & """").WaitForExit()
+            AgentTests.Request("http://127.0.0.1:8080/checkupgrade.aspx")
+            WorkerFixture.WaitUntil(Function() File.Exists(Path.Combine(AgentFixture.Root, "upgradelog.txt")) AndAlso
+                Text.RegularExpressions.Regex.IsMatch(File.ReadAllText(Path.Combine(AgentFixture.Root, "upgradelog.txt")), "Copy failed[\s\S]*Upgrade Failed\.[\s\S]*Starting Agent Service\.\.\.OK"), 120)
+            File.Delete(strCopied)
+            WaitForAgent()
+
             Assert.EndsWith("/upgrade.aspx", AgentTests.Request("http://127.0.0.1:8080/checkupgrade.aspx").Headers("Location"))
             ' The upgrader stops the agent, copies the package's files over the install root and starts the agent again.
             WorkerFixture.WaitUntil(Function() File.Exists(strCopied), 120)
@@ -101,6 +109,18 @@ Public Class UpdateTests
         objBrowser.Get("upgrade.aspx")
         objBrowser.Post("lnkManualUpgrade", Upload:=Tuple.Create("broken.zip", Text.Encoding.UTF8.GetBytes("not a zip")))
         Assert.Equal("Invalid zip file.  Please upload a valid upgrade zip file to install.", objBrowser.Text("lblErrorMessage"))
+
+        ' A package whose upgrader can't be started fails with its error shown, and the status goes back.
+        Dim strUpgrader As String = Path.Combine(AgentFixture.Root, "bin", "RenlaNia.Upgrader.exe")
+        File.Move(strUpgrader, strUpgrader & ".away")
+        Try
+            objBrowser.Get("upgrade.aspx")
+            objBrowser.Post("lnkManualUpgrade", Upload:=Tuple.Create("manual.zip", File.ReadAllBytes(WorkerFixture.Zip("manual.zip", "bin/manual-test.txt", "manual"))))
+            Assert.NotEqual("", objBrowser.Text("lblErrorMessage"))
+            Assert.StartsWith("{""CurrentState"":0,", AgentTests.Text(AgentTests.Request("http://127.0.0.1:8080/status")))
+        Finally
+            File.Move(strUpgrader & ".away", strUpgrader)
+        End Try
     End Sub
 
     <Fact>
