@@ -116,6 +116,8 @@ Public Class LimitGroups
 
 #Region "Save"
     Private Sub lnkSaveGroup_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkSaveGroup.Click
+        ' An empty or non-numeric limit is marked by its validators, and nothing is saved.
+        If Not Page.IsValid Then Exit Sub
 
         Dim objLimitGroup As LimitGroup
 
@@ -138,8 +140,9 @@ Public Class LimitGroups
                 Case ListItemType.Item, ListItemType.AlternatingItem, ListItemType.EditItem, ListItemType.SelectedItem
                     Dim ctlKey As HiddenField = CType(item.FindControl("ctlKey"), HiddenField)
                     Dim txtValue As TextBox = CType(item.FindControl("txtValue"), TextBox)
-                    ' Convert.ToInt32 throws on empty, non-numeric or out-of-range text. The
-                    ' exception leaves the handler before SaveLimitGroup, so nothing is written.
+                    ' The validators have checked the text, but Convert.ToInt32 still throws on a
+                    ' value out of range. The exception leaves the handler before SaveLimitGroup,
+                    ' so nothing is written.
                     objLimitGroup.LimitList(ctlKey.Value).Value = Convert.ToInt32(txtValue.Text)
             End Select
         Next

@@ -304,6 +304,10 @@ Public Class WebSiteTests
 
             objBrowser.Post(objBrowser.LinkIn(strName, "lnkEditGroup"))
             Assert.Equal({"99999999", "250", "100"}, {"01", "02", "03"}.Select(Function(n) objBrowser.Field("repLimitList$ctl" & n & "$txtValue")).ToArray())
+            ' An empty limit is marked by its validator, and nothing is saved.
+            objBrowser.Post("lnkSaveGroup", Values("repLimitList$ctl02$txtValue", ""))
+            Assert.Equal(HttpStatusCode.OK, objBrowser.Status)
+            Assert.Equal(250, mobjProvider.GetLimitGroup(strName, True).LimitList("copy;colormode;fullcolor").Value)
             objBrowser.Post("lnkSaveGroup", Values("txtName", strName & " edited", "repLimitList$ctl02$txtValue", "5"))
             Dim objSaved As LimitGroup = mobjProvider.GetLimitGroup(strName & " edited", True)
             Assert.Equal(5, objSaved.LimitList("copy;colormode;fullcolor").Value)
