@@ -113,8 +113,9 @@ Friend Class HTTPServerWorker
         Dim decoder As Decoder = System.Text.UTF8Encoding.UTF8.GetDecoder()
         ' Receive the rest of the request, if any
         Try
-          ' The 500 here is microseconds, and reading stops as soon as no data is ready.
-          While mobjSocket.Poll(500, SelectMode.SelectRead)
+          ' The 500 here is microseconds, and reading stops as soon as no data is ready. While a
+          ' request has begun but is not complete, the wait is the request timeout instead.
+          While mobjSocket.Poll(If(strRequest <> "" AndAlso Not IsComplete(strRequest), MAX_REQUEST_TIMEOUT * 1000000, 500), SelectMode.SelectRead)
             ' Readable with nothing available means the peer has closed.
             If mobjSocket.Available = 0 Then Exit While
             Array.Clear(buffer, 0, buffer.Length)
@@ -200,6 +201,15 @@ Friend Class HTTPServerWorker
       context.Response.Write(ex.Message)
     End Try
   End Sub
+  ''' <summary>
+  ''' A request is complete once its headers have ended and its body holds Content-Length bytes.
+  ''' </summary>
+  Private Shared Function IsComplete(Request As String) As Boolean
+    Dim intHeaderEnd As Integer = Request.IndexOf(vbCrLf & vbCrLf)
+    If intHeaderEnd < 0 Then Return False
+    Dim objLength As RegularExpressions.Match = RegularExpressions.Regex.Match(Request.Substring(0, intHeaderEnd), "^Content-Length:\s*(\d+)", RegularExpressions.RegexOptions.IgnoreCase Or RegularExpressions.RegexOptions.Multiline)
+    Return Not objLength.Success OrElse Encoding.UTF8.GetByteCount(Request.Substring(intHeaderEnd + 4)) >= Long.Parse(objLength.Groups(1).Value)
+  End Function
   Private Sub Close()
     ' Check for nothing, then try to close
     Try

@@ -167,6 +167,11 @@ Public Class WebSocketFrame
                 End If
 
             Case Else
+                ' Other frames, such as ping and close, are not read, but their payload is skipped.
+                If (intPointer + intPayloadLength) > Length Then
+                    Return -1
+                End If
+                intPointer += intPayloadLength
 
         End Select
 
