@@ -21,7 +21,8 @@ Namespace SNMP.TonerLevelReadingProviders
             Dim objTonerLevel As Models.TonerLevel
             Dim lstTonerLevels As New List(Of Models.TonerLevel)
 
-            ' Stays False unless at least one consumed-supply row reports a level of zero or more.
+            ' Stays False unless at least one consumed-supply row reports a level of zero or more in a
+            ' known unit.
             ReadingsValid = False
 
             objPartialResult = SNMPHelper.GetResultSubset(SNMPProvider.SuppliesResults, "1.3.6.1.2.1.43.11.1.1.5", "", False)
@@ -40,12 +41,13 @@ Namespace SNMP.TonerLevelReadingProviders
                     If strSupplyUnit <> String.Empty Then
                         intSupplyUnit = Convert.ToInt32(strSupplyUnit)
                     Else
-                        ' With no unit, 2 fails both unit branches below, so the entry is added
-                        ' without TonerRemaining being set.
+                        ' With no unit, 2 fails both unit branches below, so the entry is dropped.
                         intSupplyUnit = 2
                     End If
                     If strMaxCapacity <> String.Empty Then
                         intMaxCapacity = Convert.ToInt32(strMaxCapacity)
+                    Else
+                        intMaxCapacity = 0
                     End If
 
                     If strClass <> String.Empty AndAlso strLevel <> String.Empty Then
@@ -76,8 +78,11 @@ Namespace SNMP.TonerLevelReadingProviders
                                     Else
                                         objTonerLevel.TonerRemaining = intLevel
                                     End If
+                                Else
+                                    ' A unit of 2 or less gives no reading, so the row is dropped.
+                                    objTonerLevel = Nothing
                                 End If
-                                ReadingsValid = True
+                                ReadingsValid = ReadingsValid OrElse objTonerLevel IsNot Nothing
                             Else
                                 objTonerLevel = Nothing
                             End If
