@@ -214,26 +214,7 @@ Namespace Data
     ''' methods below let errors propagate.
     ''' </summary>
     Public Function GetAppSchemaByName(ByVal Name As String) As AppSchema
-
-      Dim strSQL As String
-      Dim objDataReader As IDataReader
-      Dim objAppSchema As AppSchema = Nothing
-
-      strSQL = "SELECT * FROM AppSchema WHERE Name = @Name"
-
-      Try
-        objDataReader = SqlCeHelper.ExecuteReader(Connection, strSQL,
-         New SqlCeParameter("@Name", Name))
-        If objDataReader.Read Then
-          objAppSchema = New AppSchema(objDataReader)
-        End If
-        objDataReader.Close()
-      Catch ex As Exception
-        objAppSchema = Nothing
-      End Try
-
-      Return objAppSchema
-
+      Return GetAppSchema(Connection, Name)
     End Function
 
     ''' <summary>
