@@ -98,6 +98,7 @@ Public Class WebSocket
         Dim intBytesRead As Integer
         Dim intReadPosition As Integer
         Dim intDeserialize As Integer
+        Dim intBytesKept As Integer = 0
 
         intBytesRead = -1
 
@@ -109,8 +110,11 @@ Public Class WebSocket
                         mblnClose = True
                     Else
                         If mobjSocket.Available > 0 Then
-                            Array.Clear(objBuffer, 0, objBuffer.Length())
-                            intBytesRead = mobjSocket.Receive(objBuffer, If(mobjSocket.Available > objBuffer.Length(), objBuffer.Length(), mobjSocket.Available), SocketFlags.None)
+                            ' The bytes of a frame that the last read left unfinished stay at the front, and a
+                            ' buffer that they fill is doubled.
+                            If intBytesKept = objBuffer.Length() Then ReDim Preserve objBuffer(objBuffer.Length() * 2 - 1)
+                            Array.Clear(objBuffer, intBytesKept, objBuffer.Length() - intBytesKept)
+                            intBytesRead = intBytesKept + mobjSocket.Receive(objBuffer, intBytesKept, Math.Min(mobjSocket.Available, objBuffer.Length() - intBytesKept), SocketFlags.None)
 
                             intDeserialize = objFrame.Deserialize(objBuffer, 0, intBytesRead)
                             intReadPosition = 0
@@ -136,6 +140,9 @@ Public Class WebSocket
                                 End If
 
                             End While
+
+                            intBytesKept = If(intDeserialize = -1, intBytesRead - intReadPosition, 0)
+                            Array.Copy(objBuffer, intReadPosition, objBuffer, 0, intBytesKept)
 
                         Else
                             mblnClose = True

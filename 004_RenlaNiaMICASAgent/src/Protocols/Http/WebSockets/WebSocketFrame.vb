@@ -134,7 +134,7 @@ Public Class WebSocketFrame
         intPointer += 4
 
         Select Case OpCode
-            Case OpCodes.Text
+            Case OpCodes.Text, OpCodes.Ping
 
                 Dim objString As New StringBuilder()
                 Dim objDecoder As Decoder = Encoding.UTF8.GetDecoder()
@@ -167,7 +167,7 @@ Public Class WebSocketFrame
                 End If
 
             Case Else
-                ' Other frames, such as ping and close, are not read, but their payload is skipped.
+                ' Other frames, such as close, are not read, but their payload is skipped.
                 If (intPointer + intPayloadLength) > Length Then
                     Return -1
                 End If
