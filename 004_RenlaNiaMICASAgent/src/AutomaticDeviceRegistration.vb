@@ -32,7 +32,8 @@ Public Class AutomaticDeviceRegistration
     Public Sub RegisterDetectedDevices()
         Dim objDevices As MfpDeviceList
         Using objProvider As New SqlCeProvider
-            If Not objProvider.GetMfpHelperSettings().AgentAllowAutomaticRegistration Then Return
+            Dim objSettings As MfpHelperSettings = objProvider.GetMfpHelperSettings()
+            If objSettings Is Nothing OrElse Not objSettings.AgentAllowAutomaticRegistration Then Return
             objDevices = objProvider.ListMfpDevices(MfpDevice.RegistrationStates.Detected)
         End Using
         For Each objDevice As MfpDevice In objDevices

@@ -87,7 +87,7 @@ Public Class OsaController
     Dim oSQL As New SqlCeProvider
     objMfpHelperSettings = oSQL.GetMfpHelperSettings()
     oSQL = Nothing
-    If objMfpHelperSettings.AgentAllowAutomaticRegistration AndAlso objDevice.RegistrationStatus = MfpDevice.RegistrationStates.Detected Then
+    If objMfpHelperSettings IsNot Nothing AndAlso objMfpHelperSettings.AgentAllowAutomaticRegistration AndAlso objDevice.RegistrationStatus = MfpDevice.RegistrationStates.Detected Then
       RegisterRenlaNiaDevice(objDevice, False)
     End If
 
